@@ -1,0 +1,260 @@
+Partial Friend NotInheritable Class QueryDesignerForm
+	Inherits Form
+
+	''' <summary>
+	''' Loads the schema for the current dialect, then rebuilds the tree and editor menu from it;
+	''' any failure is shown as a message and the cursor is always reset.
+	''' </summary>
+	Private Sub ConnectToDatabase()
+		Try
+			Me.Cursor = Cursors.WaitCursor
+			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).LoadSchema(_connection.ConnectionString)
+			RebuildTree()
+			editor.PopulateEditorContextMenu(_schema, _query, GetDialect())
+		Catch ex As Exception
+			IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Localizer.GetMessage(StringTable.ReadString(69041), StringTable.ReadString(69078)), Me)
+		Finally
+			Me.Cursor = Cursors.Default
+		End Try
+	End Sub
+	''' <summary>
+	''' Does nothing when the grid or the column is missing; the current header text is the
+	''' fallback.
+	''' </summary>
+	Private Sub SetColumnHeader(ByVal key_ As String, ByVal resource_ As String)
+		If (grid Is Nothing) Then
+			Return
+		End If
+		If (grid.Columns.Contains(key_)) Then
+			Dim col_ As DataGridViewColumn = grid.Columns(key_)
+			If (col_ Is Nothing) Then
+				Return
+			End If
+			col_.HeaderText = Localizer.GetMessage(resource_, col_.HeaderText)
+		End If
+	End Sub
+	''' <summary>
+	''' Relabels every visible control for the current culture; each call falls back to the shown
+	''' default when a key has no translation. The command selection is saved first and restored
+	''' near the end so relabeling leaves the chosen command unchanged.
+	''' </summary>
+	Private Sub ApplyLocalizedText()
+		Dim i_ As Int32
+		i_ = cboCommand.SelectedIndex
+		Me.Text = Localizer.GetMessage(StringTable.ReadString(69133), Me.Text)
+		If (tree.Nodes.ContainsKey(StringTable.ReadString(69152))) Then
+			tree.Nodes(StringTable.ReadString(69152)).Text = Localizer.GetMessage(StringTable.ReadString(69163), StringTable.ReadString(69152))
+		End If
+		btnNewSession.Text = Localizer.GetMessage(StringTable.ReadString(69174), StringTable.ReadString(69195))
+		btnOpenSession.Text = Localizer.GetMessage(StringTable.ReadString(69206), StringTable.ReadString(69229))
+		btnSaveSession.Text = Localizer.GetMessage(StringTable.ReadString(69238), StringTable.ReadString(69261))
+		btnRefreshTree.Text = Localizer.GetMessage(StringTable.ReadString(69272), StringTable.ReadString(69299))
+		btnRefreshTree.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69348), StringTable.ReadString(66076))
+		btnCreate.Text = Localizer.GetMessage(StringTable.ReadString(54392), StringTable.ReadString(54760))
+		btnExecuteProfiler.Text = Localizer.GetMessage(StringTable.ReadString(69381), StringTable.ReadString(69412))
+		btnExecuteProfiler.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69443), StringTable.ReadString(69480))
+		btnCreateDatabase.Text = Localizer.GetMessage(StringTable.ReadString(54587), StringTable.ReadString(54616))
+		btnCreateTable.Text = Localizer.GetMessage(StringTable.ReadString(52925), StringTable.ReadString(52948))
+		btnCreateView.Text = Localizer.GetMessage(StringTable.ReadString(58607), StringTable.ReadString(58628))
+		btnCreateIndex.Text = Localizer.GetMessage(StringTable.ReadString(53266), StringTable.ReadString(53289))
+		If (_contextCopyItem IsNot Nothing) Then
+			_contextCopyItem.Text = Localizer.GetMessage(StringTable.ReadString(53617), StringTable.ReadString(53636))
+		End If
+		If (_contextPasteItem IsNot Nothing) Then
+			_contextPasteItem.Text = Localizer.GetMessage(StringTable.ReadString(39005), StringTable.ReadString(38015))
+		End If
+		If (_contextDeleteItem IsNot Nothing) Then
+			_contextDeleteItem.Text = Localizer.GetMessage(StringTable.ReadString(69603), StringTable.ReadString(69618))
+		End If
+		btnExit.Text = Localizer.GetMessage(StringTable.ReadString(69633), StringTable.ReadString(69642))
+		btnImportData.Text = Localizer.GetMessage(StringTable.ReadString(68785), StringTable.ReadString(68806))
+		btnExportData.Text = Localizer.GetMessage(StringTable.ReadString(68989), StringTable.ReadString(69010))
+		btnFile.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69651), StringTable.ReadString(69674))
+		btnNewSession.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69721), StringTable.ReadString(69748))
+		btnOpenSession.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69813), StringTable.ReadString(69842))
+		btnSaveSession.ToolTipText = Localizer.GetMessage(StringTable.ReadString(69911), StringTable.ReadString(69940))
+
+		' These controls fall back to their own current text rather than a fixed default.
+		btnConnect.Text = Localizer.GetMessage(StringTable.ReadString(70011), btnConnect.Text)
+		btnAddTables.Text = Localizer.GetMessage(StringTable.ReadString(70026), btnAddTables.Text)
+		btnAutoJoin.Text = Localizer.GetMessage(StringTable.ReadString(70045), btnAutoJoin.Text)
+		btnFunctions.Text = Localizer.GetMessage(StringTable.ReadString(70064), btnFunctions.Text)
+		btnGenerateSQL.Text = Localizer.GetMessage(StringTable.ReadString(70083), btnGenerateSQL.Text)
+		btnSql.Text = Localizer.GetMessage(StringTable.ReadString(70106), btnSql.Text)
+		btnValidate.Text = Localizer.GetMessage(StringTable.ReadString(70121), btnValidate.Text)
+		btnImportSql.Text = Localizer.GetMessage(StringTable.ReadString(35334), btnImportSql.Text)
+		btnFormatSql.Text = Localizer.GetMessage(StringTable.ReadString(70144), btnFormatSql.Text)
+		RefreshControlStates()
+
+		btnExecute.Text = Localizer.GetMessage(StringTable.ReadString(70163), btnExecute.Text)
+		btnExecute.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70188), StringTable.ReadString(67264))
+		btnCancelQuery.Text = Localizer.GetMessage(StringTable.ReadString(70219), btnCancelQuery.Text)
+		btnCancelQuery.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70242), btnCancelQuery.ToolTipText)
+
+		btnCopySQL.Text = Localizer.GetMessage(StringTable.ReadString(70271), btnCopySQL.Text)
+		btnClear.Text = Localizer.GetMessage(StringTable.ReadString(70286), btnClear.Text)
+		btnQuoteOnlySpaces.Text = Localizer.GetMessage(StringTable.ReadString(70303), btnQuoteOnlySpaces.Text)
+		btnQuoteOnlySpaces.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70334), btnQuoteOnlySpaces.ToolTipText)
+		btnIncludeSchema.Text = Localizer.GetMessage(StringTable.ReadString(70371), btnIncludeSchema.Text)
+		btnIncludeSchema.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70398), btnIncludeSchema.ToolTipText)
+		lblCommandType.Text = Localizer.GetMessage(StringTable.ReadString(70431), lblCommandType.Text)
+		lblTarget.Text = Localizer.GetMessage(StringTable.ReadString(70440), lblTarget.Text)
+		' This label is not passed through the localizer.
+		lblTop.Text = StringTable.ReadString(66802)
+		lblLanguage.Text = Localizer.GetMessage(StringTable.ReadString(70453), lblLanguage.Text)
+		' Language entries are relabeled only when both exist.
+		If cboLanguage.Items.Count >= 2 Then
+			cboLanguage.Items(0) = Localizer.GetMessage(StringTable.ReadString(70484), StringTable.ReadString(67572))
+			cboLanguage.Items(1) = Localizer.GetMessage(StringTable.ReadString(70515), StringTable.ReadString(70546))
+		End If
+		txtTop.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70561), txtTop.ToolTipText)
+		cboTarget.ToolTipText = Localizer.GetMessage(StringTable.ReadString(70574), cboTarget.ToolTipText)
+
+		SetColumnHeader(StringTable.ReadString(68007), StringTable.ReadString(70593))
+		SetColumnHeader(StringTable.ReadString(68063), StringTable.ReadString(70612))
+		SetColumnHeader(StringTable.ReadString(68080), StringTable.ReadString(70631))
+		SetColumnHeader(StringTable.ReadString(68136), StringTable.ReadString(70650))
+		SetColumnHeader(StringTable.ReadString(68202), StringTable.ReadString(70681))
+		SetColumnHeader(StringTable.ReadString(68244), StringTable.ReadString(70708))
+		SetColumnHeader(StringTable.ReadString(68298), StringTable.ReadString(70731))
+		SetColumnHeader(StringTable.ReadString(68346), StringTable.ReadString(70750))
+		SetColumnHeader(StringTable.ReadString(68404), StringTable.ReadString(70773))
+		SetColumnHeader(StringTable.ReadString(68454), StringTable.ReadString(70794))
+		SetColumnHeader(StringTable.ReadString(68500), StringTable.ReadString(70819))
+		SetColumnHeader(StringTable.ReadString(68532), StringTable.ReadString(70836))
+		SetColumnHeader(StringTable.ReadString(68578), StringTable.ReadString(70861))
+
+		' Status labels are only relabeled while there is no connection, so live connection
+		' details are not overwritten.
+		If (_connection Is Nothing) Then
+			statusLabel.Text = Localizer.GetMessage(StringTable.ReadString(70884), statusLabel.Text)
+		End If
+		If (_connection Is Nothing) Then
+			statusUserLabel.Text = Localizer.GetMessage(StringTable.ReadString(40842), statusUserLabel.Text)
+		End If
+		' Setting SelectedIndex raises cboLanguage.SelectedIndexChanged, but OnLanguageChanged
+		' then sees the culture already matches and returns, so this cannot recurse.
+		cboLanguage.SelectedIndex = If(String.Equals(Localizer.CultureName, StringTable.ReadString(13570), StringComparison.OrdinalIgnoreCase), 1, 0)
+		cboCommand.SelectedIndex = i_
+		UpdateTitle()
+		SetCommand()
+		RefreshControlStates()
+	End Sub
+	Private Sub OnLanguageChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboLanguage.SelectedIndexChanged
+		' Selection changes made before the window handle exists are ignored.
+		If Not IsHandleCreated Then
+			Return
+		End If
+
+		Dim targetLanguage_ As String = If(cboLanguage.SelectedIndex = 1, StringTable.ReadString(13570), StringTable.ReadString(59150))
+		' Returning when the culture already matches stops the reapply loop started by
+		' ApplyLocalizedText setting SelectedIndex.
+		If String.Equals(Localizer.CultureName, targetLanguage_, StringComparison.OrdinalIgnoreCase) Then
+			Return
+		End If
+		' The editor text is tested before the culture switch; only text that matches is
+		' regenerated afterwards, and any other SQL in the editor is kept as is.
+		Dim hadSqlFromTextSelecta_ As Boolean = MatchesLanguageFlag(editor.TextareaText)
+		Localizer.SetCulture(targetLanguage_)
+		ApplyLocalizedText()
+		If hadSqlFromTextSelecta_ Then
+			RefreshSql(True)
+		End If
+	End Sub
+	Private Shared Function MatchesLanguageFlag(ByVal text_ As String) As Boolean
+		' Nothing counts as empty; the text is trimmed and compared case-insensitively against two
+		' fixed values.
+		Dim normalized_ As String = If(text_, String.Empty).Trim()
+		Return String.Equals(normalized_, StringTable.ReadString(70909), StringComparison.OrdinalIgnoreCase) _
+			OrElse String.Equals(normalized_, StringTable.ReadString(70976), StringComparison.OrdinalIgnoreCase)
+	End Function
+
+	Private Sub OnFormLoad(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+		btnQuoteOnlySpaces.Checked = IxviVik.UiSettingsStore.LoadQuoteOnlyWhenContainsSpaces()
+		IdentifierQuoter.QuoteOnlyWhenContainsSpaces = btnQuoteOnlySpaces.Checked
+		btnIncludeSchema.Checked = IxviVik.UiSettingsStore.LoadIncludeSchemaNames()
+		IdentifierQuoter.IncludeSchemaNames = btnIncludeSchema.Checked
+		' _sessionDirty works as a once-only guard here: the quote options above are reloaded on
+		' every call, but the layout below is restored only on the first.
+		If _sessionDirty Then
+			Return
+		End If
+		_sessionDirty = True
+
+		Dim mainWidth_ As Integer = splitOuter.ClientSize.Width
+		' With no width yet the designer layout stays; since the flag is already set, this is not
+		' retried.
+		If mainWidth_ <= 0 Then
+			Return
+		End If
+
+		Dim savedTreeWidth_ As Int32? = IxviVik.UiSettingsStore.LoadTreePanelWidth()
+		' Without a saved width the tree takes 20%, e.g. 1000 px gives 200.
+		Dim targetTreeWidth_ As Integer = If(savedTreeWidth_.HasValue, savedTreeWidth_.Value, CInt(mainWidth_ * 0.2))
+		' Keeps Panel2MinSize and the splitter itself on the right, e.g. 1000 - 25 - 4 = 971; the
+		' outer Max keeps the value at least Panel1MinSize when the window is narrow.
+		Dim maxTreeWidth_ As Integer = Math.Max(splitOuter.Panel1MinSize, mainWidth_ - splitOuter.Panel2MinSize - splitOuter.SplitterWidth)
+		' A saved width from a larger window is clamped so SplitContainer accepts it instead of
+		' throwing.
+		splitOuter.SplitterDistance = Math.Max(splitOuter.Panel1MinSize, Math.Min(targetTreeWidth_, maxTreeWidth_))
+
+		Dim mainHeight_ As Integer = splitMain.ClientSize.Height
+		If mainHeight_ > 0 Then
+			Dim savedMainSplit_ As Int32? = IxviVik.UiSettingsStore.LoadMainSplitterDistance()
+			' Default is one third of the height, e.g. 600 px gives 200.
+			Dim targetMainSplit_ As Integer = If(savedMainSplit_.HasValue, savedMainSplit_.Value, CInt(mainHeight_ / 3.0))
+			splitMain.SplitterDistance = ClampSplitterDistance(splitMain, targetMainSplit_)
+		End If
+
+		Dim lowerHeight_ As Integer = splitLower.ClientSize.Height
+		If lowerHeight_ > 0 Then
+			Dim savedLowerSplit_ As Int32? = IxviVik.UiSettingsStore.LoadLowerSplitterDistance()
+			' Default is half of the lower area, e.g. 400 px gives 200.
+			Dim targetLowerSplit_ As Integer = If(savedLowerSplit_.HasValue, savedLowerSplit_.Value, CInt(lowerHeight_ / 2.0))
+			splitLower.SplitterDistance = ClampSplitterDistance(splitLower, targetLowerSplit_)
+		End If
+		LicenseManager.CheckLicense(False)
+	End Sub
+	Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
+		' Each shortcut returns True even when its button is disabled, so the keystroke never
+		' reaches the focused control.
+		Select Case keyData
+			Case Keys.Control Or Keys.N
+				If (btnNewSession.Enabled) Then
+					SessionButton_Click(btnNewSession, EventArgs.Empty)
+				End If
+				Return True
+			Case Keys.Control Or Keys.O
+				If (btnOpenSession.Enabled) Then
+					SessionButton_Click(btnOpenSession, EventArgs.Empty)
+				End If
+				Return True
+			Case Keys.Control Or Keys.S
+				If (btnSaveSession.Enabled) Then
+					btnSaveSession_Click(btnSaveSession, EventArgs.Empty)
+				End If
+				Return True
+		End Select
+		Return MyBase.ProcessCmdKey(msg, keyData)
+	End Function
+
+	Private Sub OnFormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+		' Closing is cancelled if the user keeps unsaved changes; layout and options are saved
+		' only when closing goes ahead.
+		If Not ConfirmDiscardChanges() Then
+			e.Cancel = True
+			Return
+		End If
+		If _persistedLayout IsNot Nothing Then
+			_persistedLayout.CloseControl()
+		End If
+		' The culture is saved with the layout, so the language is kept between sessions.
+		IxviVik.UiSettingsStore.SaveLayout(
+			splitOuter.SplitterDistance,
+			splitMain.SplitterDistance,
+			splitLower.SplitterDistance,
+			btnQuoteOnlySpaces.Checked,
+			btnIncludeSchema.Checked,
+			Localizer.CultureName)
+	End Sub
+End Class

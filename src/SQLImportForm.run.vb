@@ -1,0 +1,36 @@
+#Region "Imports"
+
+Option Strict On
+
+Imports System.Windows.Forms
+
+#End Region
+
+
+Partial Friend NotInheritable Class QueryDesignerForm
+	Inherits Form
+
+	Private Async Function RunQueryAsync() As Task
+		Dim command = QueryCommandBuilder.BuildCommand(_query, _connection.Dialect)
+		' AndAlso shows this prompt only for a command without columns; any answer other than Yes
+		' stops here.
+		If Not QueryCommandBuilder.HasColumns(_query) AndAlso IxviVik.SharedTaskDialog.MsgYesNo("Execute SQL?", IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, "Question: Asking User", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
+			statusLabel.Text = "Cancelled by User"
+			Exit Function
+		End If
+		' Each run replaces the previous CancellableQuery before confirmation, even when the user
+		' then cancels.
+		_persistedLayout = New CancellableQuery()
+		Dim confirmed As Boolean = Await ConfirmCommandAsync(command, _query.CommandType)
+		If Not confirmed Then
+			statusLabel.Text = "Cancelled by User"
+			Exit Function
+		End If
+		' Runs only after both checks pass.
+		Dim affectedRecords As Integer = Await _persistedLayout.ExecuteNonQueryAsync(_connection, command.CommandSql)
+
+        statusLabel.Text = $"Affected Records: {affectedRecords.ToString()}"
+		IxviVik.SharedTaskDialog.MsgOk($"Affected Records: {affectedRecords.ToString()}", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, "Information: Execution Results", Me)
+    End Function
+	
+End Class
