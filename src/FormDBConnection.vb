@@ -13,7 +13,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         If TryGetCommandType(commandText, commandType) = False Then
             Return True
         Else
-            Dim preparedText As String = PrepareCommandText(commandText, commandType)
+            Dim preparedText As String = TrimTrailingTerminators(commandText)
 
             ' Blank text after preparation is handled without calling the database.
             If String.IsNullOrWhiteSpace(preparedText) Then
@@ -56,7 +56,7 @@ Friend NotInheritable Class Fnv1aHash
         If (Not text Is Nothing) Then
 
             For index As Integer = 0 To text.Length - 1
-                hash = (CUInt(AscW(text.Chars(index))) Xor hash) * &H1000193UI
+                hash = (CUInt(Strings.AscW(text.Chars(index))) Xor hash) * &H1000193UI
             Next
         End If
 

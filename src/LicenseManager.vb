@@ -155,7 +155,7 @@ Friend NotInheritable Class LicenseManager
         lngAKeyLen = strAKey.Length
 
         While lngAKeyLen >= 1
-            lngWeight += Asc(strAKey.Substring(lngAKeyLen - 1, 1)) * intModK
+            lngWeight += Strings.Asc(strAKey.Substring(lngAKeyLen - 1, 1)) * intModK
             lngAKeyLen -= 1
             ' Toggles the weight between 3 and 1.
             intModK = 4 - intModK

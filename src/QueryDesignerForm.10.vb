@@ -418,11 +418,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     End Sub
 
-    Private ReadOnly Property CurrentConnection As ConnectionInfo
-        Get
-            Return _connection
-        End Get
-    End Property
+    Private Function GetConnectionInfo() As ConnectionInfo
+        Return _connection
+    End Function
 
 #End Region
 

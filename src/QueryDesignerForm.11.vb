@@ -29,7 +29,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             statusLabel.Text = Localizer.Translate(StringTable.ReadString(78182), StringTable.ReadString(78201))
             If Not btnFormatSql.Checked Then
                 Await PreviewTableAsync(editor.SelectedTextIfAny, Nothing)
-            ElseIf _query.CommandType = QueryCommandType.Select Then
+            ElseIf _query.CommandType = QueryCommandType.SelectCommand Then
                 ' Kept in a field so the running query can be cancelled while it is awaited, and
                 ' so the Catch below can tell a cancel from a real error.
                 _persistedLayout = New CancellableQuery()
@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Else
                 ' With the formatter on, a non-select command goes through
                 ' ExecuteQueryNoResultSetAsync instead of PreviewTableAsync.
-                Await ExecuteQueryNoResultSetAsync()
+                Await RunQueryAsync()
             End If
 
         Catch ex As OperationCanceledException

@@ -8,9 +8,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	Private Sub ConnectToDatabase()
 		Try
 			Me.Cursor = Cursors.WaitCursor
-			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).LoadSchema(_connection.ConnectionString)
+			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).GetEntry(_connection.ConnectionString)
 			RebuildTree()
-			editor.PopulateEditorContextMenu(_schema, _query, GetDialect())
+			editor.SetSchema(_schema, _query, GetDialect())
 		Catch ex As Exception
 			IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Localizer.GetMessage(StringTable.ReadString(69041), StringTable.ReadString(69078)), Me)
 		Finally
@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		End If
 		' The editor text is tested before the culture switch; only text that matches is
 		' regenerated afterwards, and any other SQL in the editor is kept as is.
-		Dim hadSqlFromTextSelecta_ As Boolean = MatchesLanguageFlag(editor.TextareaText)
+		Dim hadSqlFromTextSelecta_ As Boolean = MatchesLanguageFlag(editor.EditorText)
 		Localizer.SetCulture(targetLanguage_)
 		ApplyLocalizedText()
 		If hadSqlFromTextSelecta_ Then
@@ -221,12 +221,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		Select Case keyData
 			Case Keys.Control Or Keys.N
 				If (btnNewSession.Enabled) Then
-					SessionButton_Click(btnNewSession, EventArgs.Empty)
+					btnNewSession_Click(btnNewSession, EventArgs.Empty)
 				End If
 				Return True
 			Case Keys.Control Or Keys.O
 				If (btnOpenSession.Enabled) Then
-					SessionButton_Click(btnOpenSession, EventArgs.Empty)
+					btnOpenSession_Click(btnOpenSession, EventArgs.Empty)
 				End If
 				Return True
 			Case Keys.Control Or Keys.S
@@ -246,7 +246,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			Return
 		End If
 		If _persistedLayout IsNot Nothing Then
-			_persistedLayout.CloseControl()
+			_persistedLayout.Cancel()
 		End If
 		' The culture is saved with the layout, so the language is kept between sessions.
 		IxviVik.UiSettingsStore.SaveLayout(

@@ -64,8 +64,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
         If tableIds.Count > 0 Then
             ' Joins and columns that point at the removed table ids go first, so no join or column
             ' is left referring to a table that is gone.
-            _query.Joins.RemoveAll(Function(j) tableIds.Contains(j.SourceCustomTableId) OrElse tableIds.Contains(j.TargetCustomTableId))
-            _query.Columns.RemoveAll(Function(c) tableIds.Contains(c.CustomTableId))
+            _query.Joins.RemoveAll(Function(j) tableIds.Contains(j.LeftTable.Id) OrElse tableIds.Contains(j.RightTable.Id))
+            _query.Columns.RemoveAll(Function(c) tableIds.Contains(c.Table.Id))
             _query.Tables.RemoveAll(Function(t) tableIds.Contains(t.Id))
             ' The target is cleared if it pointed at a removed table.
             If _query.TargetTableId IsNot Nothing Then
@@ -375,7 +375,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         If index < 26 Then
             ' Indexes 0 to 25 map to A to Z. From 26 on, the fallback prefix is followed by the
             ' 1-based number, so index 26 gives prefix & "27".
-            Return ChrW(65 + index).ToString()
+            Return Strings.ChrW(65 + index).ToString()
         Else
             Return StringTable.ReadString(72256) & (index + 1).ToString()
         End If

@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Return True
         End If
 
-        If _query.CommandType <> QueryCommandType.Select _
+        If _query.CommandType <> QueryCommandType.SelectCommand _
         OrElse _query.TargetTableId.HasValue _
         OrElse _query.Distinct _
         OrElse _query.TopCount.HasValue Then

@@ -224,7 +224,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Return newExpression.Trim()
         End If
 
-        Return currentExpression.Trim() & Space(1) & logicalOperator & Space(1) & newExpression.Trim()
+        Return currentExpression.Trim() & Strings.Space(1) & logicalOperator & Strings.Space(1) & newExpression.Trim()
     End Function
 
     Private Shared Function StripDelimiters(token As String) As String

@@ -51,7 +51,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Dim total = relationCount + suggestedCount
 
             diagram.Invalidate()
-            RefreshJoinsView()
+            RefreshQueryState()
             RefreshSql()
 
             If total = 0 Then

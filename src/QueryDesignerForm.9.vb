@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Dim sqlToExecute As String
             ' Raw editor text runs when formatting is off or no structured command is loaded.
             ' Otherwise SQL is rebuilt from the model, and the editor text is not what runs.
-            If Not btnFormatSql.Checked OrElse _query.CommandType = QueryCommandTypeEnum.Unknown Then
+            If Not btnFormatSql.Checked OrElse _query.CommandType = QueryCommandType.Unknown Then
                 '/// No structured command, or formatting disabled: execute the raw editor text.
                 sqlToExecute = editor.EditorText
             Else
@@ -212,7 +212,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 End If
                 sqlToExecute = QueryCommandBuilder.BuildCommand(_query, _connection.Dialect).CommandSql
             End If
-            SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).ExecuteNonQuery(_connection.ConnectionString, sqlToExecute)
+            SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).SetValue(_connection.ConnectionString, sqlToExecute)
             SharedTaskDialog.MsgOk(Localizer.GetString("frmQueryModeler.Execute.Success", "SQL executed successfully"),
                                    SharedTaskDialog.MsgButtonsIconEnum.MsgInformation,
                                    Localizer.GetString("frmQueryModeler.Execute.Title", "Validate connection"), Me)

@@ -317,7 +317,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         '
         Me.cboCommand.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cboCommand.FlatStyle = System.Windows.Forms.FlatStyle.System
-        Me.cboCommand.Items.AddRange(New Object() {"SELECT", "INSERT INTO", "UPDATE"})
+        Me.cboCommand.Items.AddRange(New Object() {"SELECT", "UPDATE", "DELETE"})
         Me.cboCommand.Name = "cboCommand"
         Me.cboCommand.Size = New System.Drawing.Size(121, 25)
         '

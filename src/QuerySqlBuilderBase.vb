@@ -287,7 +287,7 @@ Friend MustInherit Class QuerySqlBuilderBase
     Protected Function GetQualifiedTableName(item As QueryTable) As String
         Dim schemaName As String = item.SchemaTable.SchemaName
         ' The schema prefix is added only when the option is on and the table has a schema name.
-        If Not ScriptOptions.IncludeSchemaNames OrElse String.IsNullOrWhiteSpace(schemaName) Then
+        If Not IdentifierQuoter.IncludeSchemaNames OrElse String.IsNullOrWhiteSpace(schemaName) Then
             Return QuoteIdentifier(item.SchemaTable.Name)
         End If
 

@@ -21,7 +21,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		' Each run replaces the previous CancellableQuery before confirmation, even when the user
 		' then cancels.
 		_persistedLayout = New CancellableQuery()
-		Dim confirmed As Boolean = Await ConfirmCommandAsync(command, _query.CommandType)
+		Dim confirmed As Boolean = Await CheckCountAsync(command, _query.CommandType)
 		If Not confirmed Then
 			statusLabel.Text = "Cancelled by User"
 			Exit Function

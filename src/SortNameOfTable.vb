@@ -1,5 +1,5 @@
 ''' <summary>
-''' Sorts DesignerModel.Table items by Name with String.CompareTo. Any other item type throws
+''' Sorts TableInfo items by Name with String.CompareTo. Any other item type throws
 ''' InvalidCastException.
 ''' </summary>
 Public Class SortNameOfTable
@@ -10,9 +10,9 @@ Public Class SortNameOfTable
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
 
         If (isAsc) Then
-            Return DirectCast(x, DesignerModel.Table).Name.CompareTo(DirectCast(y, DesignerModel.Table).Name)
+            Return DirectCast(x, TableInfo).Name.CompareTo(DirectCast(y, TableInfo).Name)
         Else
-            Return DirectCast(y, DesignerModel.Table).Name.CompareTo(DirectCast(x, DesignerModel.Table).Name)
+            Return DirectCast(y, TableInfo).Name.CompareTo(DirectCast(x, TableInfo).Name)
         End If
     End Function
 

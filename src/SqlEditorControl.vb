@@ -27,7 +27,7 @@ Partial Friend NotInheritable Class SqlEditorControl
         StringTable.ReadString(43387), StringTable.ReadString(43402), StringTable.ReadString(43419), StringTable.ReadString(43434),
         StringTable.ReadString(43445), StringTable.ReadString(43464), StringTable.ReadString(43483)}
 
-    Public Event CompletionRequested As CompletionHandler
+    Public Event SqlTextChanged As CompletionHandler
     Public Delegate Sub CompletionHandler()
 
     Public Property EditorText() As String
@@ -104,13 +104,13 @@ Partial Friend NotInheritable Class SqlEditorControl
 
     Private Sub Editor_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles editor.TextChanged
         ' HighlightSyntax sets this flag while it selects and recolours text. Change events raised
-        ' during that pass are ignored, so they neither raise CompletionRequested nor queue a list
+        ' during that pass are ignored, so they neither raise SqlTextChanged nor queue a list
         ' refresh.
         If highlightingNow Then
             Return
         End If
 
-        RaiseEvent CompletionRequested()
+        RaiseEvent SqlTextChanged()
 
         If lstAutocomplete.Visible AndAlso Not handlingAuto Then
             ' Deferred so the refresh reads the caret and text after the edit has finished.

@@ -6,6 +6,10 @@ Namespace Global.IxviVik
     ''' </summary>
     Friend Enum QueryCommandType
 
+        ''' <summary>
+        ''' No command chosen, or a statement the designer does not recognise.
+        ''' </summary>
+        Unknown = -1
 
         ''' <summary>
         ''' A ''SELECT'' SQL query command that retrieves fields from a database table or tables.
