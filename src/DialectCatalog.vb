@@ -655,7 +655,7 @@ Module DialectCatalog
     ''' empty string when none qualifies. DbConnectionStringBuilder matches keys without regard
     ''' to case.
     ''' </summary>
-    Private Function ReadString(builder As System.Data.Common.DbConnectionStringBuilder, ParamArray keys As String()) As String
+    Friend Function ReadString(builder As System.Data.Common.DbConnectionStringBuilder, ParamArray keys As String()) As String
         For Each key In keys
             If builder.ContainsKey(key) Then
                 ' A present key whose value is Nothing is skipped, and the next key is tried.

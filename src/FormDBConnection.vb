@@ -25,6 +25,22 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     End Function
 
+    ''' <summary>SELECT and WITH give SelectCommand, UPDATE UpdateCommand, DELETE DeleteCommand, from the first keyword after any leading comments; any other text gives Unknown and False.</summary>
+    Friend Shared Function TryGetCommandType(commandText As String, ByRef commandType As QueryCommandType) As Boolean
+        Select Case GetFirstKeyword(commandText)
+            Case "SELECT", "WITH" : commandType = QueryCommandType.SelectCommand
+            Case "UPDATE" : commandType = QueryCommandType.UpdateCommand
+            Case "DELETE" : commandType = QueryCommandType.DeleteCommand
+            Case Else : commandType = QueryCommandType.Unknown : Return False
+        End Select
+        Return True
+    End Function
+
+    ''' <summary>Text that is blank once prepared runs nothing and is reported as no affected rows.</summary>
+    Private Function HandleEmptyCommand(commandType As QueryCommandType) As Boolean
+        Return ReportAffectedRows(commandType, 0)
+    End Function
+
     Private Async Function ExecuteCommandAsync(queryText As String, commandType As QueryCommandType) As Task(Of Boolean)
 
         Try
@@ -41,6 +57,14 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Return False
         End Try
 
+    End Function
+
+    ''' <summary>Shows the affected row count in the status bar and in a message, and returns True so the caller goes on.</summary>
+    Private Function ReportAffectedRows(commandType As QueryCommandType, affectedRows As Long) As Boolean
+        Dim message = String.Format(Localizer.Translate(StringTable.ReadString(78742), StringTable.ReadString(78767)), affectedRows.ToString(StringTable.ReadString(63094)))
+        statusLabel.Text = message
+        SharedTaskDialog.MsgOk(message, SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Localizer.Translate(StringTable.ReadString(78810), StringTable.ReadString(78847)), Me)
+        Return True
     End Function
 
 End Class

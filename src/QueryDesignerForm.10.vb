@@ -147,7 +147,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             RebuildTree()
 
             ' Reconstruir el SQL
-            editor.SetSchema(_schema, _query, GetCurrentDialect())
+            editor.SetSchema(_schema, _query, DialectCatalog.ResolveDialectOrDefault(_connection))
             btnFormatSql.Checked = design.AutoFormatSql
 
             RefreshControlStates()

@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "Run SQL"
     ''' <summary>Handles the execution of SQL queries asynchronously when the run SQL button is clicked. It checks for an active connection, validates the SQL to be executed, and manages UI updates during the query execution. The method also handles query cancellation and displays results or error messages accordingly.</summary>
-    Private Async Sub btnRunSql_Click(sender As Object, e As EventArgs)
+    Private Async Sub btnRunSql_Click(sender As Object, e As EventArgs) Handles btnExecute.Click
         If _connection Is Nothing Then
             SharedTaskDialog.MsgOk(Localizer.Translate(StringTable.ReadString(52460), StringTable.ReadString(52485)), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Text, Me) : Return
         End If
@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 End Using
             Else
                 ' With the formatter on, a non-select command goes through
-                ' ExecuteQueryNoResultSetAsync instead of PreviewTableAsync.
+                ' RunQueryAsync instead of PreviewTableAsync.
                 Await RunQueryAsync()
             End If
 
@@ -68,6 +68,18 @@ Partial Friend NotInheritable Class QueryDesignerForm
             _persistedLayout = Nothing
             ChangeExecutionStateUI(False)
         End Try
+    End Sub
+
+    ''' <summary>Cancels the running query; the run's Catch then reports the cancel.</summary>
+    Private Sub btnCancelQuery_Click(sender As Object, e As EventArgs) Handles btnCancelQuery.Click
+        If _persistedLayout IsNot Nothing Then _persistedLayout.Cancel()
+    End Sub
+
+    ''' <summary>While a run is going on, Execute is disabled, Cancel enabled and the wait cursor shown; the reverse afterwards.</summary>
+    Private Sub ChangeExecutionStateUI(running As Boolean)
+        btnExecute.Enabled = Not running
+        btnCancelQuery.Enabled = running
+        Cursor = If(running, Cursors.WaitCursor, Cursors.Default)
     End Sub
 
     ''' <summary>Runs the given sql command. A select command shows its result set in the results window, any other command is executed after confirmation and its affected rows count is reported.</summary>
@@ -95,9 +107,33 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 Return
             End If
             affectedRows = Await _persistedLayout.ExecuteNonQueryAsync(_connection, tableName)
-            statusLabel.Text = String.Format(Localizer.Translate(StringTable.ReadString(78742), StringTable.ReadString(78767)), affectedRows.ToString(StringTable.ReadString(63094)))
-            SharedTaskDialog.MsgOk(String.Format(Localizer.Translate(StringTable.ReadString(78742), StringTable.ReadString(78767)), affectedRows.ToString(StringTable.ReadString(63094))), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Localizer.Translate(StringTable.ReadString(78810), StringTable.ReadString(78847)), Me)
+            ReportAffectedRows(QueryCommandType.Unknown, affectedRows)
         End If
+    End Function
+
+    ''' <summary>True when the first keyword after any leading comments is SELECT or WITH.</summary>
+    Friend Shared Function IsSqlSelectCommand(sql As String) As Boolean
+        Dim commandType As QueryCommandType
+        Return TryGetCommandType(sql, commandType) AndAlso commandType = QueryCommandType.SelectCommand
+    End Function
+
+    ''' <summary>The designer's query when sql is the SQL the designer generates from it (leading comments and trailing terminators aside), else Nothing, so the results treat sql as typed SQL.</summary>
+    Private Function GetQueryDefinition(sql As String) As QueryDefinition
+        Dim commandType As QueryCommandType
+        Try
+            If TryGetCommandType(sql, commandType) AndAlso commandType = _query.CommandType AndAlso TrimTrailingTerminators(sql) = TrimTrailingTerminators(GenerateSql()) Then Return _query
+        Catch ex As Exception
+            ' A query the designer cannot generate SQL from is not the source of this text.
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>Asks before a typed statement other than a select runs: with the row count when the text is the designer's own command, else the plain question.</summary>
+    Private Async Function ConfirmCommandAsync(sql As String) As Task(Of Boolean)
+        Dim commandType As QueryCommandType
+        TryGetCommandType(sql, commandType)
+        Dim query = GetQueryDefinition(sql)
+        Return Await CheckCountAsync(If(query Is Nothing, Nothing, QueryCommandBuilder.BuildCommand(query, _connection.Dialect)), commandType)
     End Function
 
     ''' <summary>Checks whether the query may be executed, using the query's count sql when it has one.</summary>
@@ -108,6 +144,17 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Return ConfirmExecution(commandType)
         End If
         Return Await ConfirmRowCountAsync(options.CountSql, commandType)
+    End Function
+
+    ''' <summary>Asks whether the command may run; True on Yes.</summary>
+    Private Function ConfirmExecution(commandType As QueryCommandType) As Boolean
+        Return SharedTaskDialog.MsgYesNo(Localizer.Translate("RunSql.Confirm", "Execute SQL?"), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, Localizer.Translate("RunSql.ConfirmTitle", "Question: Asking User"), SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) = SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes
+    End Function
+
+    ''' <summary>Counts the rows the command will touch through the running CancellableQuery, so Cancel stops the count too, and asks with that count; True on Yes.</summary>
+    Private Async Function ConfirmRowCountAsync(countSql As String, commandType As QueryCommandType) As Task(Of Boolean)
+        Dim count = Await _persistedLayout.ExecuteScalarInt64Async(_connection, countSql)
+        Return SharedTaskDialog.MsgYesNo(String.Format(Localizer.Translate("RunSql.ConfirmRowCount", "{0} rows will be affected. Execute SQL?"), count.ToString(StringTable.ReadString(63094))), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, Localizer.Translate("RunSql.ConfirmTitle", "Question: Asking User"), SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) = SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes
     End Function
 
 #End Region 'Run SQL

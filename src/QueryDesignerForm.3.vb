@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			Me.Cursor = Cursors.WaitCursor
 			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).GetEntry(_connection.ConnectionString)
 			RebuildTree()
-			editor.SetSchema(_schema, _query, GetDialect())
+			editor.SetSchema(_schema, _query, DialectCatalog.ResolveDialectOrDefault(_connection))
 		Catch ex As Exception
 			IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Localizer.GetMessage(StringTable.ReadString(69041), StringTable.ReadString(69078)), Me)
 		Finally
@@ -137,7 +137,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		cboLanguage.SelectedIndex = If(String.Equals(Localizer.CultureName, StringTable.ReadString(13570), StringComparison.OrdinalIgnoreCase), 1, 0)
 		cboCommand.SelectedIndex = i_
 		UpdateTitle()
-		SetCommand()
+		UpdateCommandControls()
 		RefreshControlStates()
 	End Sub
 	Private Sub OnLanguageChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboLanguage.SelectedIndexChanged
@@ -256,5 +256,96 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			btnQuoteOnlySpaces.Checked,
 			btnIncludeSchema.Checked,
 			Localizer.CultureName)
+	End Sub
+	''' <summary>
+	''' The code finds the grid's columns by these names.
+	''' </summary>
+	Private Sub SetupGrid()
+		ColTable.Name = StringTable.ReadString(68007)
+		ColField.Name = StringTable.ReadString(68063)
+		ColAlias.Name = StringTable.ReadString(68080)
+		ColUpdateValue.Name = StringTable.ReadString(68136)
+		ColAggregate.Name = StringTable.ReadString(68202)
+		ColGroupBy.Name = StringTable.ReadString(68244)
+		ColFilter.Name = StringTable.ReadString(68298)
+		ColOrFilter.Name = StringTable.ReadString(68346)
+		ColHaving.Name = StringTable.ReadString(68404)
+		ColOrHaving.Name = StringTable.ReadString(68454)
+		ColSort.Name = StringTable.ReadString(68500)
+		ColSortOrder.Name = StringTable.ReadString(68532)
+		ColVisible.Name = StringTable.ReadString(68578)
+	End Sub
+
+	''' <summary>
+	''' SELECT is the starting command, and the quoting options follow their toolbar toggles.
+	''' </summary>
+	Private Sub InitializeOptions()
+		cboCommand.SelectedIndex = 0
+		IdentifierQuoter.QuoteOnlyWhenContainsSpaces = btnQuoteOnlySpaces.Checked
+		IdentifierQuoter.IncludeSchemaNames = btnIncludeSchema.Checked
+	End Sub
+
+	''' <summary>
+	''' Shows the connection's dialect, host, database and user in the status bar, blank without a
+	''' connection, and enables the controls that need a connection only while one is set.
+	''' </summary>
+	Private Sub UpdateStatus()
+		Dim builder As New System.Data.Common.DbConnectionStringBuilder()
+		If _connection IsNot Nothing Then
+			builder.ConnectionString = _connection.ConnectionString
+			statusLabel.Text = _connection.DisplayName & StringTable.ReadString(2105) & DialectNames.GetDialectName(_connection.Dialect)
+		End If
+		statusHostLabel.Text = DialectCatalog.ReadString(builder, "Data Source", "Server", "Host", "DSN")
+		statusDatabaseLabel.Text = DialectCatalog.ReadString(builder, "Initial Catalog", "Database")
+		statusUserLabel.Text = DialectCatalog.ReadString(builder, "User Id", "Uid", "Username", "User")
+		Dim connected As Boolean = _connection IsNot Nothing
+		btnRefreshTree.Enabled = connected
+		btnCreate.Enabled = connected
+		btnImportData.Enabled = connected
+		btnExportData.Enabled = connected
+		btnExecuteProfiler.Enabled = connected
+	End Sub
+
+	''' <summary>
+	''' The tree's menu: add a column to the selected table, put the selected table on the canvas,
+	''' and drop the selected table, view or column.
+	''' </summary>
+	Private Sub BuildContextMenu()
+		_contextMenu = New ContextMenuStrip()
+		_contextCopyItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _remover.EditTable(TryCast(tree.SelectedNode?.Tag, TableInfo)))
+		_contextPasteItem = New ToolStripMenuItem(StringTable.ReadString(38015), Nothing, Sub() diagram_TableDropped(TryCast(tree.SelectedNode?.Tag, TableInfo), New Point(30, 30)))
+		_contextDeleteItem = New ToolStripMenuItem(StringTable.ReadString(69618), Nothing, AddressOf DeleteSelectedItem)
+		_contextMenu.Items.AddRange(New ToolStripItem() {_contextCopyItem, _contextPasteItem, _contextDeleteItem})
+		tree.ContextMenuStrip = _contextMenu
+	End Sub
+
+	Private Sub OnTreeNodeMouseClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles tree.NodeMouseClick
+		' A right click selects the node first, so the menu acts on the node under the mouse.
+		If e.Button = MouseButtons.Right Then tree.SelectedNode = e.Node
+	End Sub
+
+	Private Shared Function ClampSplitterDistance(ByVal split_ As SplitContainer, ByVal distance_ As Integer) As Integer
+		' The same limits as the tree width: at least Panel1MinSize, and room for Panel2MinSize and
+		' the splitter itself.
+		Dim size_ As Integer = If(split_.Orientation = Orientation.Horizontal, split_.ClientSize.Height, split_.ClientSize.Width)
+		Return Math.Max(split_.Panel1MinSize, Math.Min(distance_, size_ - split_.Panel2MinSize - split_.SplitterWidth))
+	End Function
+
+	Private Sub btnConnect_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConnect.Click
+		Using dialog_ As New ConnectionEditorForm(_connection)
+			If dialog_.ShowDialog(Me) <> DialogResult.OK Then Return
+			_connection = dialog_.ConnectionInfo
+			ConnectionHistory.SaveConnection(_connection)
+		End Using
+		ConnectToDatabase()
+		UpdateStatus()
+		RefreshControlStates()
+		RefreshSql(True)
+	End Sub
+
+	Private Sub OnQuoteOptionToggled(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnQuoteOnlySpaces.CheckedChanged, btnIncludeSchema.CheckedChanged
+		IdentifierQuoter.QuoteOnlyWhenContainsSpaces = btnQuoteOnlySpaces.Checked
+		IdentifierQuoter.IncludeSchemaNames = btnIncludeSchema.Checked
+		RefreshSql()
 	End Sub
 End Class

@@ -81,6 +81,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 
     ''' <summary>
+    ''' The caption of the tree's tables node.
+    ''' </summary>
+    Private Function GetTablesCaption() As String
+        Return Localizer.Translate(StringTable.ReadString(71674), StringTable.ReadString(71674))
+    End Function
+
+    ''' <summary>
     ''' Dibuja el árbol de tablas en el control TreeView
     ''' </summary>
     Private Sub RebuildTree()
@@ -300,7 +307,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         RebuildGridRows()
 
-        SelectTargetTable()
+        RefreshTargetOptions()
 
         RefreshSql(False)
     End Sub

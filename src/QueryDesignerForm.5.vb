@@ -629,7 +629,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Exit Sub
         End If
 
-        Dim targetDialect As DatabaseDialect? = GetTargetDialect()
+        Dim targetDialect As DatabaseDialect? = DialectCatalog.ResolveDialect(_connection)
         If Not targetDialect.HasValue Then
             SharedTaskDialog.MsgOk(GetMissingDialectMessage(), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Me.Text, Me)
             Exit Sub

@@ -309,10 +309,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
         End If
 
         If btnFunctions IsNot Nothing Then
-            Dim dialect = GetCurrentDialect()
+            Dim dialect = DialectCatalog.ResolveDialect(_connection)
             btnFunctions.Enabled = designMode AndAlso dialect.HasValue
             btnFunctions.ToolTipText = If(designMode,
-                If(dialect.HasValue, Localizer.Get("MnuTooltip_Functions", "Open dialog to add functions to the query"), FunctionsUnavailableTooltipText()),
+                If(dialect.HasValue, Localizer.Get("MnuTooltip_Functions", "Open dialog to add functions to the query"), GetMissingDialectMessage()),
                 GetDisabledReason())
         End If
 
@@ -438,5 +438,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Why functions cannot be offered: there is no connection, or its dialect is not known.
+    ''' </summary>
+    Private Function GetMissingDialectMessage() As String
+        Return Localizer.Get("MnuTooltip_FunctionsUnavailable", "Functions need a connection whose database type is known")
+    End Function
 
 End Class

@@ -433,4 +433,43 @@ join.RightColumn = leftColumn))
         RefreshSql()
     End Sub
 
+    ''' <summary>
+    ''' DISTINCT and TOP apply only to SELECT and the target list only to UPDATE and DELETE; every
+    ''' option stays locked while formatting is disabled.
+    ''' </summary>
+    Private Sub UpdateCommandControls()
+        Dim editable = Not IsFormattingDisabled()
+        Dim isSelect = _query.CommandType = QueryCommandType.SelectCommand
+        cboTarget.Enabled = editable AndAlso Not isSelect
+        cboDistinct.Enabled = editable AndAlso isSelect
+        txtTop.Enabled = editable AndAlso isSelect
+        RefreshTargetOptions()
+    End Sub
+
+    ''' <summary>
+    ''' Lists the query's tables as UPDATE and DELETE targets and selects the current target, which
+    ''' is the first table when none is set or the set one is gone.
+    ''' </summary>
+    Private Sub RefreshTargetOptions()
+        _isLoading = True
+        Try
+            cboTarget.Items.Clear()
+            For Each table In _query.Tables
+                cboTarget.Items.Add(table.DisplayName)
+            Next
+            Dim index = _query.Tables.FindIndex(Function(t) _query.TargetTableId.HasValue AndAlso t.Id = _query.TargetTableId.Value)
+            If index < 0 AndAlso _query.Tables.Count > 0 Then index = 0
+            cboTarget.SelectedIndex = index
+            _query.TargetTableId = If(index < 0, CType(Nothing, Guid?), _query.Tables(index).Id)
+        Finally
+            _isLoading = False
+        End Try
+    End Sub
+
+    Private Sub OnTargetChanged(sender As Object, e As EventArgs) Handles cboTarget.SelectedIndexChanged
+        If _isLoading OrElse cboTarget.SelectedIndex < 0 Then Exit Sub
+        _query.TargetTableId = _query.Tables(cboTarget.SelectedIndex).Id
+        RefreshSql()
+    End Sub
+
 End Class

@@ -434,7 +434,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                cboTarget.Items.Clear()
                cboTarget.Enabled = False
                statusLabel.Text = Localizer.GetString("frmQueryModeler.Status.Ready", "Ready")
-               RefreshConnectionState()
+               UpdateStatus()
           Finally
                _isSyncing = False
           End Try

@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ApplyLocalizedText()
         InitializeOptions()
         diagram.SetQuery(_query)
-        editor.SetSchema(_schema, _query, GetDialect())
+        editor.SetSchema(_schema, _query, DialectCatalog.ResolveDialectOrDefault(_connection))
         UpdateStatus()
         _remover = TableDialogController.Create(Me, AddressOf GetConnectionInfo, AddressOf ConnectToDatabase)
         BuildContextMenu()

@@ -29,8 +29,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		' Runs only after both checks pass.
 		Dim affectedRecords As Integer = Await _persistedLayout.ExecuteNonQueryAsync(_connection, command.CommandSql)
 
-        statusLabel.Text = $"Affected Records: {affectedRecords.ToString()}"
-		IxviVik.SharedTaskDialog.MsgOk($"Affected Records: {affectedRecords.ToString()}", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, "Information: Execution Results", Me)
+		ReportAffectedRows(_query.CommandType, affectedRecords)
     End Function
 	
 End Class

@@ -44,6 +44,15 @@ Partial Friend NotInheritable Class SqlEditorControl
         End Set
     End Property
 
+    ''' <summary>
+    ''' The selected text, or all the text when nothing is selected.
+    ''' </summary>
+    Public ReadOnly Property SelectedTextIfAny() As String
+        Get
+            Return If(editor.SelectionLength > 0, editor.SelectedText, editor.Text)
+        End Get
+    End Property
+
     Public Property IsReadOnly() As Boolean
         Get
             Return editor.ReadOnly

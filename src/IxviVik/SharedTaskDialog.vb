@@ -40,7 +40,7 @@ Public NotInheritable Class SharedTaskDialog
 	''' failure HRESULT.
 	''' </summary>
 	<DllImport("comctl32.dll", EntryPoint:="TaskDialogIndirect", ExactSpelling:=True, CharSet:=CharSet.Unicode)>
-	Private Shared Function TaskDialogIndirect(ByRef pTaskConfig As TaskDialogConfig,
+	Private Shared Function NativeTaskDialogIndirect(ByRef pTaskConfig As TaskDialogConfig,
 	ByRef pnButton As Integer,
 	ByRef pnRadioButton As Integer,
 	ByRef pfVerificationFlagChecked As Integer) As Integer
@@ -51,7 +51,49 @@ Public NotInheritable Class SharedTaskDialog
 	End Function
 
 	<DllImport("user32.dll", EntryPoint:="GetActiveWindow", ExactSpelling:=True)>
+	Private Shared Function NativeGetActiveWindow() As IntPtr
+	End Function
+
+	''' <summary>
+	''' Zero, an unowned dialog, where user32 is not there (e.g. under Mono).
+	''' </summary>
 	Private Shared Function GetActiveWindow() As IntPtr
+	Try
+		Return NativeGetActiveWindow()
+	Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+		Return IntPtr.Zero
+	End Try
+	End Function
+
+	''' <summary>
+	''' Stands in for the task dialog where comctl32 is not there (e.g. under Mono): the same title,
+	''' text, icon and buttons go through MessageBox, and its answer is the id of the button, whose
+	''' values equal DialogResult's. A timeout does not close the message box.
+	''' </summary>
+	Private Shared Function TaskDialogIndirect(ByRef pTaskConfig As TaskDialogConfig,
+	ByRef pnButton As Integer,
+	ByRef pnRadioButton As Integer,
+	ByRef pfVerificationFlagChecked As Integer) As Integer
+	Try
+		Return NativeTaskDialogIndirect(pTaskConfig, pnButton, pnRadioButton, pfVerificationFlagChecked)
+	Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+		Dim buttons As MessageBoxButtons = MessageBoxButtons.OK
+		Select Case pTaskConfig.CommonButtons
+			Case TDCBF_OK_BUTTON Or TDCBF_CANCEL_BUTTON : buttons = MessageBoxButtons.OKCancel
+			Case TDCBF_RETRY_BUTTON Or TDCBF_CANCEL_BUTTON : buttons = MessageBoxButtons.RetryCancel
+			Case TDCBF_YES_BUTTON Or TDCBF_NO_BUTTON : buttons = MessageBoxButtons.YesNo
+			Case TDCBF_YES_BUTTON Or TDCBF_NO_BUTTON Or TDCBF_CANCEL_BUTTON : buttons = MessageBoxButtons.YesNoCancel
+		End Select
+		If pTaskConfig.ButtonCount = 3UI Then buttons = MessageBoxButtons.AbortRetryIgnore
+		Dim icon As MessageBoxIcon = MessageBoxIcon.None
+		If pTaskConfig.MainIcon = SystemIcons.Error.Handle Then icon = MessageBoxIcon.Error
+		If pTaskConfig.MainIcon = SystemIcons.Question.Handle Then icon = MessageBoxIcon.Question
+		If pTaskConfig.MainIcon = SystemIcons.Warning.Handle Then icon = MessageBoxIcon.Warning
+		If pTaskConfig.MainIcon = SystemIcons.Information.Handle Then icon = MessageBoxIcon.Information
+		Dim defaultIndex As Integer = If(buttons = MessageBoxButtons.OK, 0, Math.Max(0, Array.IndexOf(TaskDialogButtonsArray(buttons), pTaskConfig.DefaultButton)))
+		pnButton = CInt(MessageBox.Show(Control.FromHandle(pTaskConfig.ParentWindow), pTaskConfig.Content, pTaskConfig.WindowTitle, buttons, icon, CType(defaultIndex * 256, MessageBoxDefaultButton)))
+		Return 0
+	End Try
 	End Function
 
 #End Region ' Native
