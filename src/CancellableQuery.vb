@@ -87,7 +87,7 @@ Friend NotInheritable Class CancellableQuery
             If connection Is Nothing Then Throw New ArgumentNullException(StringTable.ReadString(43500))
             If String.IsNullOrWhiteSpace(sql) Then Throw New ArgumentException(StringTable.ReadString(43509), StringTable.ReadString(343))
 
-            Using conn As DbConnection = DatabaseHelper2.CreateConnection(connection)
+            Using conn As DbConnection = DatabaseHelper.CreateConnection(connection)
                 conn.Open()
                 ' This check comes after Open because a Cancel made while connecting had no
                 ' command to cancel.
@@ -126,7 +126,7 @@ Friend NotInheritable Class CancellableQuery
             If connection Is Nothing Then Throw New ArgumentNullException(StringTable.ReadString(43500))
             If String.IsNullOrWhiteSpace(sql) Then Throw New ArgumentException(StringTable.ReadString(43571), StringTable.ReadString(343))
 
-            Using conn As DbConnection = DatabaseHelper2.CreateConnection(connection)
+            Using conn As DbConnection = DatabaseHelper.CreateConnection(connection)
                 conn.Open()
                 ThrowIfCancelRequested()
                 Using tx As DbTransaction = conn.BeginTransaction()
@@ -161,7 +161,7 @@ Friend NotInheritable Class CancellableQuery
             If connection Is Nothing Then Throw New ArgumentNullException(StringTable.ReadString(43500))
             If String.IsNullOrWhiteSpace(sql) Then Throw New ArgumentException(StringTable.ReadString(43571), StringTable.ReadString(343))
 
-            Using conn As DbConnection = DatabaseHelper2.CreateConnection(connection)
+            Using conn As DbConnection = DatabaseHelper.CreateConnection(connection)
                 conn.Open()
                 ThrowIfCancelRequested()
                 Using cmd As DbCommand = conn.CreateCommand()

@@ -30,7 +30,7 @@ Friend NotInheritable Class DataTableUpdater
             Return 0
         End If
 
-        Using conn As DbConnection = CreateDbConnection(connection.Connection)
+        Using conn As DbConnection = DatabaseHelper.CreateConnection(connection.Connection)
             conn.Open()
 
             Using tran As DbTransaction = conn.BeginTransaction()
@@ -79,7 +79,7 @@ Friend NotInheritable Class DataTableUpdater
             Throw New InvalidOperationException("Only rows that exist in the database can be deleted.")
         End If
 
-        Using conn As DbConnection = CreateDbConnection(connection.Connection)
+        Using conn As DbConnection = DatabaseHelper.CreateConnection(connection.Connection)
             conn.Open()
 
             Using tran As DbTransaction = conn.BeginTransaction()
@@ -240,8 +240,8 @@ Friend NotInheritable Class DataTableUpdater
                                               ByVal value As Object) As String
         Dim columnParam As DbParameter = cmd.CreateParameter()
         ' The returned placeholder is the full parameter name. For example, "@Column2" becomes
-        ' "@Param@Column2".
-        columnParam.ParameterName = "@Param" + paramName
+        ' "@ParamColumn2"; a second "@" inside the name is rejected by PostgreSQL and SQLite.
+        columnParam.ParameterName = "@Param" + paramName.Substring(1)
         columnParam.Value = If(value IsNot Nothing, value, DBNull.Value)
         cmd.Parameters.Add(columnParam)
 

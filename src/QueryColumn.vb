@@ -31,6 +31,13 @@ Friend NotInheritable Class QueryColumn
     Public Property SortOrder As Integer
     Public Property UpdateValue As String
 
+    ''' <summary>True when a non-blank Expression stands in place of a source column.</summary>
+    Public ReadOnly Property IsExpression As Boolean
+        Get
+            Return Not String.IsNullOrWhiteSpace(Expression)
+        End Get
+    End Property
+
     ''' <summary>
     ''' A non-blank Expression replaces the column entirely. With no table, the bare column name is
     ''' used. Otherwise the table's display name comes first, so an alias qualifies the column when

@@ -43,7 +43,7 @@ Friend NotInheritable Class QueryCommandBuilder
         If queryModel.CommandType = QueryCommandType.UpdateCommand Then
             info.CommandSql = GenerateUpdateSql(queryModel, dialect, targetTable, joinedTables, whereClause)
         Else
-            info.CommandSql = GenerateSelectSql(queryModel, dialect, targetTable, joinedTables, whereClause)
+            info.CommandSql = GenerateDeleteSql(queryModel, dialect, targetTable, joinedTables, whereClause)
         End If
 
         ' whereClause is passed by value. Join conditions merged into it inside the PostgreSQL
@@ -209,27 +209,17 @@ Friend NotInheritable Class QueryCommandBuilder
         Return sb.ToString().TrimEnd()
     End Function
 
-    Private Shared Function GenerateSelectSql(queryModel As QueryDefinition, dialect As DatabaseDialect, targetTable As QueryTable, joinDefinitions As List(Of QueryJoin), whereClause As String) As String
+    Private Shared Function GenerateDeleteSql(queryModel As QueryDefinition, dialect As DatabaseDialect, targetTable As QueryTable, joinDefinitions As List(Of QueryJoin), whereClause As String) As String
         Dim sb = New StringBuilder()
 
         Select Case dialect
-            Case DatabaseDialect.SqlServer
-                If queryModel.Joins.Count = 0 Then
-                    sb.AppendLine("SELECT *")
-                    sb.Append("FROM ").AppendLine(GetFromClause(queryModel, targetTable, dialect, False))
-                Else
-                    sb.Append("SELECT * INTO ").Append(FormatIdentifier(GetTableQualifier(queryModel, targetTable), dialect)).AppendLine()
-                    sb.Append("FROM ").AppendLine(GetJoinStatement(queryModel, dialect))
-                End If
-            Case DatabaseDialect.MySql
-                If queryModel.Joins.Count = 0 Then
-                    sb.Append("SELECT * FROM ").AppendLine(GetFromClause(queryModel, targetTable, dialect, False))
-                Else
-                    sb.Append("SELECT * INTO ").Append(FormatIdentifier(GetTableQualifier(queryModel, targetTable), dialect)).AppendLine()
-                    sb.Append("FROM ").AppendLine(GetJoinStatement(queryModel, dialect))
-                End If
+            Case DatabaseDialect.SqlServer, DatabaseDialect.MySql
+                ' The target is named by its qualifier and FROM holds the join chain, so the
+                ' qualified columns in WHERE resolve, with or without joins or an alias.
+                sb.Append("DELETE ").Append(FormatIdentifier(GetTableQualifier(queryModel, targetTable), dialect)).AppendLine()
+                sb.Append("FROM ").AppendLine(GetJoinStatement(queryModel, dialect))
             Case DatabaseDialect.PostgreSql
-                sb.Append("SELECT * FROM ").Append(GetFromClause(queryModel, targetTable, dialect, False))
+                sb.Append("DELETE FROM ").Append(GetFromClause(queryModel, targetTable, dialect, False))
                 If HasTableAlias(queryModel, targetTable) Then
                     sb.Append(" AS ").Append(FormatIdentifier(targetTable.DisplayName, dialect))
                 End If
@@ -237,12 +227,12 @@ Friend NotInheritable Class QueryCommandBuilder
 
                 Dim extraTables = queryModel.Tables.Where(Function(t) t IsNot targetTable).ToList()
                 If extraTables.Count > 0 Then
-                    sb.Append("INSERT INTO ").AppendLine(String.Join(", ", extraTables.Select(Function(t) GetFromClause(queryModel, t, dialect, True))))
+                    sb.Append("USING ").AppendLine(String.Join(", ", extraTables.Select(Function(t) GetFromClause(queryModel, t, dialect, True))))
                 End If
 
                 whereClause = AppendJoinsToWhere(GetJoinClauses(queryModel, dialect), whereClause)
             Case Else
-                sb.Append("SELECT * FROM ").AppendLine(GetFromClause(queryModel, targetTable, dialect, False))
+                sb.Append("DELETE FROM ").AppendLine(GetFromClause(queryModel, targetTable, dialect, False))
         End Select
 
         If Not String.IsNullOrWhiteSpace(whereClause) Then
@@ -301,14 +291,14 @@ Friend NotInheritable Class QueryCommandBuilder
         If queryModel.Joins.Count > 0 AndAlso keyColumns.Count > 0 Then
             Dim keyColumnNames = String.Join(", ", keyColumns.Select(Function(c) FormatIdentifier(GetTableQualifier(queryModel, targetTable), dialect) & "." & FormatIdentifier(c.Name, dialect)))
             Dim countSql = New StringBuilder()
-            countSql.AppendLine("SELECT COUNT(*)")
+            countSql.AppendLine("SELECT COUNT(*) FROM (")
             countSql.AppendLine("    SELECT DISTINCT")
             countSql.Append("        ").AppendLine(keyColumnNames)
             countSql.Append("    FROM ").AppendLine(fromClause.Replace(Environment.NewLine, Environment.NewLine & "    "))
             If Not String.IsNullOrWhiteSpace(joinClause) Then
                 countSql.Append("    WHERE ").AppendLine(joinClause)
             End If
-            countSql.Append(") SELECT COUNT(*) FROM JoinedRecords").Append(FormatIdentifier("joined rows", dialect))
+            countSql.Append(") AS JoinedRecords")
             countExpression = countSql.ToString().TrimEnd()
         Else
             Dim countSql = New StringBuilder()

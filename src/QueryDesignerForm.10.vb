@@ -190,6 +190,24 @@ Partial Friend NotInheritable Class QueryDesignerForm
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The form has no update-check menu to prepare, so there is nothing to do after a load.
+    ''' </summary>
+    Private Sub PrepareUpdateCheckMenu()
+    End Sub
+
+    ''' <summary>
+    ''' The form has no optimization menu to prepare, so there is nothing to do after a load.
+    ''' </summary>
+    Private Sub PrepareOptimizationMenu()
+    End Sub
+
+    ''' <summary>
+    ''' The form keeps no list of recently opened session files, so there is nothing to fill.
+    ''' </summary>
+    Private Sub FillLastFiles()
+    End Sub
+
     Private Sub btnClear_Click(sender As Object, e As EventArgs) Handles btnClear.Click
         If ConfirmDiscardChanges() Then
             ClearQuery()
@@ -314,6 +332,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The profiler works only on a SQL Server connection.
+    ''' </summary>
+    Private Function useProfiler() As Boolean
+        Return _connection IsNot Nothing AndAlso _connection.Dialect = DatabaseDialect.SqlServer
+    End Function
+
     Private Function GetProfilerApplicationArguments() As String
         ' The stored connection string is read with the SQL Server builder, whatever the current
         ' dialect.
@@ -388,7 +413,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' These shortcuts only fire without Ctrl or Shift. F5 opens the SQL designer and F10
         ' refreshes the connection.
         If e.KeyCode = Keys.F5 Then
-            btnSqlDesigner_Click(Me, EventArgs.Empty)
+            OnSaveSessionClick(btnImportSql, EventArgs.Empty)
         ElseIf e.KeyCode = Keys.F10 Then
             _remover.RefreshIfConnected()
         End If

@@ -377,6 +377,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         AssignColumnAliases()
         diagram.LoadQuery( _query )
 
+        cboCommand.SelectedIndex = CInt( _query.CommandType )
         cboDistinct.Checked = _query.Distinct
         txtTop.Text = If(_query.TopCount.HasValue, _query.TopCount.Value.ToString(), String.Empty)
 
@@ -386,6 +387,22 @@ Partial Friend NotInheritable Class QueryDesignerForm
         RefreshSql( True )
         ' Imported content has not been saved yet, so the designer is marked dirty.
         SetDirty( True )
+    End Sub
+
+    ''' <summary>
+    ''' While the query groups, a shown table column that is neither grouped nor aggregated is not
+    ''' valid SQL, so its Group By cell gets an error note. Rows were just rebuilt, so the others
+    ''' carry none.
+    ''' </summary>
+    Private Sub AggiornaNotaGruppiConError( )
+        Dim grouped As Boolean = _query.Columns.Any( Function( c ) c.GroupBy OrElse Not String.IsNullOrWhiteSpace( c.Aggregate ) )
+        For Each row As DataGridViewRow In grid.Rows
+            Dim col As QueryColumn = TryCast( row.Tag, QueryColumn )
+            If grouped AndAlso col IsNot Nothing AndAlso col.Visible AndAlso Not col.GroupBy _
+               AndAlso String.IsNullOrWhiteSpace( col.Aggregate ) AndAlso String.IsNullOrWhiteSpace( col.Expression ) Then
+                row.Cells( StringTable.ReadString( 68244 ) ).ErrorText = Localizer.GetText( "", "Column must be grouped or aggregated." )
+            End If
+        Next
     End Sub
 
     Private Sub ApplyGroupBys( page As SavedQuery, tiDict As Dictionary( Of String, QueryTable

@@ -395,6 +395,14 @@ Partial Friend NotInheritable Class QueryDesignerForm
           RefreshControlStates()
      End Sub
 
+     ''' <summary>
+     ''' Save is offered while there are unsaved changes. A design with no connection is still
+     ''' refused by SaveDocument with its own message.
+     ''' </summary>
+     Private Sub UpdateSaveButtonState()
+          btnSaveSession.Enabled = _isDirty
+     End Sub
+
      Private Sub UpdateTitle()
           Dim action As String = Localizer.GetString("frmQueryModeler.Title.Edit", "Edit query")
           Dim fileName As String = If(String.IsNullOrWhiteSpace(_documentPath),

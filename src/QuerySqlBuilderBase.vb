@@ -94,7 +94,7 @@ Friend MustInherit Class QuerySqlBuilderBase
         Return fromClause
     End Function
 
-    Public Function BuildSql(query As QueryDefinition) As String Implements ISqlBuilder.BuildSql
+    Public Function Generate(query As QueryDefinition) As String Implements ISqlBuilder.BuildSql
         _query = query
 
         If query.Tables.Count = 0 Then

@@ -31,6 +31,24 @@ Friend NotInheritable Class QueryTable
         End Get
     End Property
 
+    ''' <summary>
+    ''' The schema table's name; empty without a schema table.
+    ''' </summary>
+    Public ReadOnly Property TableName() As String
+        Get
+            Return If(SchemaTable Is Nothing, String.Empty, SchemaTable.Name)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The schema table's schema; empty without a schema table.
+    ''' </summary>
+    Public ReadOnly Property SchemaName() As String
+        Get
+            Return If(SchemaTable Is Nothing, String.Empty, SchemaTable.SchemaName)
+        End Get
+    End Property
+
     Public ReadOnly Property QualifiedName() As String
         Get
             ' Without a schema table an empty string is returned, even when an alias is set.

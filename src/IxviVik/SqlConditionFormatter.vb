@@ -108,7 +108,7 @@ Public NotInheritable Class SqlConditionFormatter
             Return String.Empty
         End If
 
-        Dim parts As List(Of String) = SplitList(range)
+        Dim parts As List(Of String) = New List(Of String) From {range, match.Groups(3).Value}
         If parts.Count = 0 Then
             Return String.Empty
         End If
@@ -127,7 +127,7 @@ Public NotInheritable Class SqlConditionFormatter
             Return String.Empty
         End If
 
-        Return expressionSql & " " & prefix & "BETWEEN " & String.Join(", ", CType(formattedParts, IEnumerable(Of String))) & ")"
+        Return expressionSql & " " & prefix & "BETWEEN " & String.Join(" AND ", CType(formattedParts, IEnumerable(Of String)))
     End Function
 
     Private Shared Function SplitList(ByVal value As String) As List(Of String)
