@@ -53,6 +53,8 @@ Public NotInheritable Class SqlConditionFormatter
                 expressionSql, targetSql(index), firstOperator, dataType, targetDialect))
         Next
 
+        ' An OR inside one filter is wrapped, so the AND that joins it to other filters cannot split it.
+        If operators.Contains("OR") Then Return "(" & resultBuilder.ToString() & ")"
         Return resultBuilder.ToString()
     End Function
 
@@ -468,7 +470,7 @@ Public NotInheritable Class SqlConditionFormatter
             "<>", "!=", ">=", "<=", "=", ">", "<"}
 
         For Each item As String In operators
-            If normalized.StartsWith(item, StringComparison.Ordinal) Then
+            If normalized.StartsWith(item, StringComparison.Ordinal) AndAlso (normalized.Length = item.Length OrElse Not IsIdentifierChar(item(item.Length - 1)) OrElse Not IsIdentifierChar(normalized(item.Length))) Then
                 Return True
             End If
         Next
@@ -484,7 +486,7 @@ Public NotInheritable Class SqlConditionFormatter
             "<>", "!=", ">=", "<=", "=", ">", "<"}
 
         For Each item As String In operators
-            If normalized.StartsWith(item, StringComparison.Ordinal) Then
+            If normalized.StartsWith(item, StringComparison.Ordinal) AndAlso (normalized.Length = item.Length OrElse Not IsIdentifierChar(item(item.Length - 1)) OrElse Not IsIdentifierChar(normalized(item.Length))) Then
                 Return item
             End If
         Next
