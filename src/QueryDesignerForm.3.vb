@@ -335,8 +335,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		Using dialog_ As New ConnectionEditorForm(_connection)
 			If dialog_.ShowDialog(Me) <> DialogResult.OK Then Return
 			_connection = dialog_.ConnectionInfo
-			ConnectionHistory.SaveConnection(_connection)
 		End Using
+		' A history that cannot be written is reported, and the connection still goes ahead.
+		Try
+			ConnectionHistory.SaveConnection(_connection)
+		Catch ex As Exception
+			IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Localizer.GetMessage(StringTable.ReadString(69041), StringTable.ReadString(69078)), Me)
+		End Try
 		ConnectToDatabase()
 		UpdateStatus()
 		RefreshControlStates()
