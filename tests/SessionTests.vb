@@ -62,7 +62,7 @@ Public Class SessionTests
     ''' Runs the action while a timer closes each message box it shows (Mono's MessageBox form),
     ''' and returns their texts.
     ''' </summary>
-    Private Shared Function CloseMessages(action As Action) As List(Of String)
+    Friend Shared Function CloseMessages(action As Action) As List(Of String)
         Dim texts As New List(Of String)
         Using timer As New Timer() With {.Interval = 100}
             AddHandler timer.Tick, Sub()
