@@ -1,0 +1,57 @@
+Imports System.Reflection
+
+Public Class DesignerTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+
+    ' A form connected to a schema of two tables with a foreign key from orders.cust_id to cust.id.
+    Private Shared Function NewDesigner() As QueryDesignerForm
+        Dim cust As New TableInfo With {.Name = "cust"}
+        cust.Columns.AddRange({New ColumnInfo With {.Name = "id", .IsPrimaryKey = True}, New ColumnInfo With {.Name = "name"}})
+        Dim orders As New TableInfo With {.Name = "orders"}
+        orders.Columns.AddRange({New ColumnInfo With {.Name = "id", .IsPrimaryKey = True}, New ColumnInfo With {.Name = "cust_id"}, New ColumnInfo With {.Name = "total"}})
+        Dim schema As New DatabaseSchema()
+        schema.Tables.AddRange({cust, orders})
+        schema.Relations.Add(New ForeignKeyRelation With {.ParentTable = "cust", .ParentColumn = "id", .ChildTable = "orders", .ChildColumn = "cust_id"})
+        Dim form As New QueryDesignerForm()
+        GetType(QueryDesignerForm).GetField("_schema", Flags).SetValue(form, schema)
+        GetType(QueryDesignerForm).GetField("_connection", Flags).SetValue(form, New ConnectionInfo With {.Dialect = DatabaseDialect.SQLite, .ConnectionString = "Data Source=:memory:"})
+        Return form
+    End Function
+
+    Private Shared Function QueryOf(form As QueryDesignerForm) As QueryDefinition
+        Return CType(GetType(QueryDesignerForm).GetField("_query", Flags).GetValue(form), QueryDefinition)
+    End Function
+
+    <Fact>
+    Public Sub AutoJoinJoinsTablesByTheirForeignKey()
+        Using form = NewDesigner()
+            Dim schema = CType(GetType(QueryDesignerForm).GetField("_schema", Flags).GetValue(form), DatabaseSchema)
+            form.diagram.AddTable(New QueryTable With {.SchemaTable = schema.Tables(0)})
+            form.diagram.AddTable(New QueryTable With {.SchemaTable = schema.Tables(1)})
+            GetType(QueryDesignerForm).GetMethod("OnAutoJoinClick", Flags).Invoke(form, New Object() {Nothing, EventArgs.Empty})
+            Dim join = Assert.Single(QueryOf(form).Joins)
+            Assert.Equal("cust.id=orders.cust_id", $"{join.LeftTable.TableName}.{join.LeftColumn}={join.RightTable.TableName}.{join.RightColumn}")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportedSelectRebuildsTheDesign()
+        Using form = NewDesigner()
+            Dim page = QueryParser.Parse("SELECT c.name, SUM(o.total) AS t FROM cust c INNER JOIN orders o ON o.cust_id = c.id WHERE o.total > 5 GROUP BY c.name ORDER BY c.name DESC")
+            For Each step_ In {"BindQuery", "LoadIntoDesigner"}
+                GetType(QueryDesignerForm).GetMethod(step_, Flags).Invoke(form, New Object() {page})
+            Next
+            Dim query = QueryOf(form)
+            Assert.Equal({"c", "o"}, query.Tables.Select(Function(t) t.DisplayName))
+            Dim join = Assert.Single(query.Joins)
+            Assert.Equal("o.cust_id=c.id", $"{join.LeftTable.DisplayName}.{join.LeftColumn}={join.RightTable.DisplayName}.{join.RightColumn}")
+            Dim name = query.Columns.Single(Function(c) c.SourceColumn = "name")
+            Assert.True(name.GroupBy)
+            Assert.Equal(SortDirection.Descending, name.Sort)
+            Assert.Contains(query.Columns, Function(c) c.Filter = "> 5")
+            Assert.Contains(query.Columns, Function(c) c.AliasName = "t")
+        End Using
+    End Sub
+
+End Class
