@@ -23,7 +23,7 @@ Friend NotInheritable Class DataTransfer
     ''' Copies every row of sourceTable into targetTable, creating the target with the source's
     ''' columns, primary key and indexes when it cannot be selected from. AccessMode.ReadWrite
     ''' (the wizard's replace) empties the target first; AccessMode.ReadOnly appends. Progress gets
-    ''' the rows done so far and the target table's name.
+    ''' the rows done so far, as a number and as the status text.
     ''' </summary>
     Public Shared Function CopyTable(source As ConnectionInfo, target As ConnectionInfo, sourceTable As String, targetTable As String, mode As AccessMode, progress As Action(Of Integer, String)) As BulkLoadResult
         Dim result As New BulkLoadResult()
