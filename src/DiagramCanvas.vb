@@ -70,6 +70,7 @@ Friend Class DiagramCanvas
         card.Bounds = New Rectangle(table.Position + New Size(AutoScrollPosition), table.CardSize)
         cards(table.Id) = card
         Controls.Add(card)
+        card.BringToFront()
     End Sub
 
     ''' <summary>

@@ -305,9 +305,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' Updates information of the columns
         diagram.RefreshColumns()
 
-        RebuildGridRows()
-
         RefreshTargetOptions()
+
+        RebuildGridRows()
 
         RefreshSql(False)
     End Sub

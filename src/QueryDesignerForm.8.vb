@@ -425,6 +425,7 @@ join.RightColumn = leftColumn))
         cboTarget.Enabled = editable AndAlso Not isSelect
         cboDistinct.Enabled = If(editable, isSelect, False)
         txtTop.Enabled = If(editable, isSelect, False)
+        ColUpdateValue.Visible = _query.CommandType = QueryCommandType.UpdateCommand
 
         ' Target options and grid rows are rebuilt before the SQL, so the SQL is generated from
         ' the updated state.
@@ -469,6 +470,7 @@ join.RightColumn = leftColumn))
     Private Sub OnTargetChanged(sender As Object, e As EventArgs) Handles cboTarget.SelectedIndexChanged
         If _isLoading OrElse cboTarget.SelectedIndex < 0 Then Exit Sub
         _query.TargetTableId = _query.Tables(cboTarget.SelectedIndex).Id
+        RebuildGridRows()
         RefreshSql()
     End Sub
 

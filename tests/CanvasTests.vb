@@ -13,11 +13,13 @@ Public Class CanvasTests
         Using canvas As New DiagramCanvas()
             canvas.LoadQuery(query)
             Dim orders = NewTable("Orders", "Id", "CustomerId")
+            orders.Position += New Size(25, 25)
             canvas.AddTable(orders)
             Assert.Equal(2, query.Tables.Count)
             Assert.Same(orders, query.Tables(1))
             Assert.Equal(2, canvas.Controls.Count)
-            Assert.Contains(canvas.Controls.Cast(Of Control)(), Function(c) c.Bounds = New Rectangle(orders.Position, orders.CardSize))
+            ' The added card overlaps the first and lies in front of it.
+            Assert.Equal(New Rectangle(orders.Position, orders.CardSize), canvas.Controls(0).Bounds)
         End Using
     End Sub
 

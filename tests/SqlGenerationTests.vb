@@ -1,5 +1,6 @@
 Imports System.Data.Common
 Imports System.IO
+Imports System.Reflection
 
 ''' <summary>
 ''' The SQL the designer builds: UPDATE and DELETE run against each server that runs here, the
@@ -7,14 +8,20 @@ Imports System.IO
 ''' </summary>
 Public Class SqlGenerationTests
 
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+
     ''' <summary>SQLite opens the file &lt;name&gt;.db in the temp folder.</summary>
     Private Shared Function Connect(dialect As DatabaseDialect, name As String) As DbConnection
+        Dim connection = DatabaseHelper.CreateConnection(Info(dialect, name))
+        connection.Open()
+        Return connection
+    End Function
+
+    Private Shared Function Info(dialect As DatabaseDialect, name As String) As ConnectionInfo
         Dim connectionString = If(dialect = DatabaseDialect.MySql, "Server=127.0.0.1;Port=3306;Database=qd_test;Uid=qd;Pwd=qd;SslMode=None",
             If(dialect = DatabaseDialect.PostgreSql, "Host=127.0.0.1;Port=5432;Database=qd_test;Username=qd;Password=qd",
             "Data Source=" & Path.Combine(Path.GetTempPath(), name & ".db")))
-        Dim connection = DatabaseHelper.CreateConnection(New ConnectionInfo With {.Dialect = dialect, .ConnectionString = connectionString})
-        connection.Open()
-        Return connection
+        Return New ConnectionInfo With {.Dialect = dialect, .ConnectionString = connectionString}
     End Function
 
     ''' <summary>Runs each statement; returns the ids the last one reads, comma-separated.</summary>
@@ -53,20 +60,40 @@ Public Class SqlGenerationTests
     <InlineData(CInt(DatabaseDialect.SQLite))>
     Public Sub UpdateAndDeleteChangeExactlyTheFilteredRows(dialectValue As Integer)
         Dim dialect = CType(dialectValue, DatabaseDialect)
-        ' Quoting goes through hidden strings, so the names are left bare to let the SQL run.
-        IdentifierQuoter.QuoteOnlyWhenContainsSpaces = True
-        IdentifierQuoter.IncludeSchemaNames = False
         Dim name = "qd_sg_" & Guid.NewGuid().ToString("N").Substring(0, 10)
-        Using connection = Connect(dialect, name)
+        Using connection = Connect(dialect, name), form As New QueryDesignerForm()
+            ' Quoting goes through hidden strings, so the names are left bare to let the SQL run.
+            IdentifierQuoter.QuoteOnlyWhenContainsSpaces = True
+            IdentifierQuoter.IncludeSchemaNames = False
             Run(connection, $"CREATE TABLE {name} (id int PRIMARY KEY, n int, m int)",
                 $"INSERT INTO {name} (id, n, m) VALUES (1, 1, 0), (2, 2, 0), (3, 3, 0), (4, 4, 0), (5, 5, 0), (6, 6, 0)")
             Try
+                ' The UPDATE is designed in the form: the tables go on the canvas, their columns
+                ' into the grid, then UPDATE is chosen and the grid's cells are filled in.
+                GetType(QueryDesignerForm).GetField("_connection", Flags).SetValue(form, Info(dialect, name))
                 Dim table = DesignTable(name, "id", "n", "m")
-                Dim update = Command(QueryCommandType.UpdateCommand, table, dialect,
-                    New QueryColumn With {.Table = table, .SourceColumn = "n", .Filter = "BETWEEN 2 AND 3"},
-                    New QueryColumn With {.Table = table, .SourceColumn = "m", .UpdateValue = "100"})
-                Assert.Equal("2", Run(connection, update.CountSql))
-                Assert.Equal("2,3", Run(connection, update.CommandSql, $"SELECT id FROM {name} WHERE m = 100 ORDER BY id"))
+                Dim other = DesignTable("other", "id")
+                form.diagram.AddTable(table)
+                form.diagram.AddTable(other)
+                For Each pick In {(table, 1), (table, 2), (other, 0)}
+                    GetType(QueryDesignerForm).GetMethod("AddColumnToQuery", Flags).Invoke(form, New Object() {pick.Item1, pick.Item1.SchemaTable.Columns(pick.Item2)})
+                Next
+                form.cboCommand.SelectedIndex = 1
+                Assert.True(form.ColUpdateValue.Visible)
+                ' Only the target's Value cells take input, also after the target changes or goes.
+                Dim readOnlyCells = Function() String.Join(",", form.grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(form.ColUpdateValue.Index).ReadOnly))
+                Assert.Equal("False,False,True", readOnlyCells())
+                form.cboTarget.SelectedIndex = 1
+                Assert.Equal("True,True,False", readOnlyCells())
+                form.diagram.RemoveTable(other)
+                Assert.Equal("False,False", readOnlyCells())
+                form.grid.Rows(0).Cells(form.ColFilter.Index).Value = "BETWEEN 2 AND 3"
+                form.grid.Rows(1).Cells(form.ColUpdateValue.Index).Value = "100"
+                Dim update = form.editor.EditorText
+                Assert.Contains("m = 100", update)
+                Assert.Equal("2,3", Run(connection, update, $"SELECT id FROM {name} WHERE m = 100 ORDER BY id"))
+                form.cboCommand.SelectedIndex = 2
+                Assert.False(form.ColUpdateValue.Visible)
 
                 Dim delete = Command(QueryCommandType.DeleteCommand, table, dialect,
                     New QueryColumn With {.Table = table, .SourceColumn = "n", .Filter = "IN (1, 6)"})
