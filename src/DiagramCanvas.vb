@@ -277,6 +277,7 @@ Friend Class DiagramCanvas
 
         Private Sub Title_MouseDown(sender As Object, e As MouseEventArgs) Handles Title.MouseDown
             grip = e.Location
+            BringToFront()
         End Sub
 
         Private Sub Title_MouseMove(sender As Object, e As MouseEventArgs) Handles Title.MouseMove
