@@ -806,8 +806,11 @@ Partial Friend NotInheritable Class ConnectionEditorForm
         End If
 
         ' The current DSN is captured before the items are cleared, so the same name can be
-        ' reselected after the reload.
-        Me.pendingOdbcSelectionName = Me.GetSelectedDsnName()
+        ' reselected after the reload. With nothing selected yet, a name parsed from the
+        ' connection string is kept.
+        If Me.cboOdbcDsn.SelectedIndex >= 0 Then
+            Me.pendingOdbcSelectionName = Me.GetSelectedDsnName()
+        End If
         Me.cboOdbcDsn.Enabled = False
         Me.cboOdbcDsn.Items.Clear()
         Me.lblOdbcLoading.Text = "Loading ODBC " & If(IntPtr.Size = 8, "64 bits", "32 bits") & "..."
@@ -1017,7 +1020,13 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             Return
         End If
 
-        Me.ConnectionInfo = Me.CreateConnectionInfo()
+        Try
+            Me.ConnectionInfo = Me.CreateConnectionInfo()
+        Catch ex As ArgumentException
+            ' A connection string the builder cannot parse is reported, and the dialog stays open.
+            IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Localizer.Translate("Analyze connection string", "Wrong connection string"), Me)
+            Return
+        End Try
         Me.DialogResult = DialogResult.OK
         Me.Close()
     End Sub

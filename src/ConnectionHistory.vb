@@ -10,14 +10,15 @@ Friend NotInheritable Class ConnectionHistory
     Private Sub New()
     End Sub
 
-    Public Shared Function LoadHistory() As List(Of ConnectionInfo)
+    Public Shared Function LoadHistory(Optional throwOnError As Boolean = False) As List(Of ConnectionInfo)
         Dim items As New List(Of ConnectionInfo)()
         If Not File.Exists(RecentFile) Then
             Return items
         End If
 
-        ' Any read or parse failure is swallowed, so a damaged file yields whatever entries were
-        ' read before the failure, possibly none.
+        ' A read or parse failure is swallowed, so a damaged file yields whatever entries were
+        ' read before the failure, possibly none; a caller that writes the list back asks for the
+        ' failure instead, so it does not overwrite the entries it could not read.
         Try
             Dim doc = XDocument.Load(RecentFile)
             Dim root = doc.Root
@@ -43,7 +44,7 @@ Friend NotInheritable Class ConnectionHistory
                     End If
                 End If
             Next
-        Catch
+        Catch When Not throwOnError
         End Try
 
         Return items.OrderByDescending(Function(entry) entry.LastUsed).ToList()
@@ -60,9 +61,9 @@ Friend NotInheritable Class ConnectionHistory
             Return
         End If
 
-        Dim items = LoadHistory()
+        Dim items = LoadHistory(True)
         ' One entry is kept per dialect and connection string, compared ignoring case.
-        Dim existing = items.FirstOrDefault(Function(entry) entry.Dialect = session.Dialect AndAlso String.Equals(entry.ConnectionString, session.ConnectionString, StringComparison.OrdinalIgnoreCase))
+        Dim existing = items.FirstOrDefault(Function(entry) entry.Dialect = session.Dialect AndAlso String.Equals(entry.ConnectionString, session.ConnectionString.Trim(), StringComparison.OrdinalIgnoreCase))
         If existing Is Nothing Then
             existing = New ConnectionInfo With {.Id = Guid.NewGuid()}
             items.Add(existing)
@@ -89,7 +90,7 @@ Friend NotInheritable Class ConnectionHistory
             Return
         End If
 
-        Dim items = LoadHistory()
+        Dim items = LoadHistory(True)
         ' Removes every entry with the same id, and also every entry with the same dialect and
         ' connection string.
         items.RemoveAll(Function(entry) entry.Id = session.Id OrElse (entry.Dialect = session.Dialect AndAlso String.Equals(entry.ConnectionString, session.ConnectionString, StringComparison.OrdinalIgnoreCase)))

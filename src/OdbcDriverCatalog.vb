@@ -57,7 +57,7 @@ Friend NotInheritable Class OdbcDriverCatalog
                 Using subKey As RegistryKey = baseKey.OpenSubKey("Software\ODBC\ODBCINST.INI\" & profile.Name, False)
                     If subKey IsNot Nothing Then
                         profile.Driver = Convert.ToString(subKey.GetValue("Driver", String.Empty))
-                        profile.Database = GetFirstValue(subKey, "DefaultDir", "Startup", "Password")
+                        profile.Database = GetFirstValue(subKey, "DefaultDir", "Startup")
                     End If
                 End Using
 
@@ -101,7 +101,9 @@ Friend NotInheritable Class OdbcDriverCatalog
         drivers As Dictionary(Of String, ConnectionProfile))
         Try
             Using baseKey = RegistryKey.OpenBaseKey(hive, view)
-                Using installKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBCINST.INI", False)
+                ' Each installed driver is a value name under ODBC Drivers; its details are in
+                ' the ODBCINST.INI subkey of the same name.
+                Using installKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBCINST.INI\ODBC Drivers", False)
                     If installKey Is Nothing Then
                         Return
                     End If

@@ -83,33 +83,34 @@ Friend NotInheritable Class OdbcSchemaReader
                         TD = ReadString(R, "DATA_TYPE")
                     End If
 
-                    ' The length comes from CHAR_OCTET_LENGTH, then COLUMN_SIZE, then
+                    ' The length comes from COLUMN_SIZE, in characters, then CHAR_OCTET_LENGTH, then
                     ' ParseTopCount on the type text.
-                    Dim Ln As Integer? = ReadNullableInt(R, "CHAR_OCTET_LENGTH")
+                    Dim Ln As Integer? = ReadNullableInt(R, "COLUMN_SIZE")
                     If Ln Is Nothing Then
-                        Ln = ReadNullableInt(R, "COLUMN_SIZE")
+                        Ln = ReadNullableInt(R, "CHAR_OCTET_LENGTH")
                     End If
                     If Ln Is Nothing Then
                         Ln = ParseTopCount(TD)
                     End If
-                    ' A missing or null NULLABLE counts as nullable; a missing ORDINAL_POSITION
-                    ' gives 0.
+                    ' NULLABLE is 0 for a column that takes no nulls; a missing or null NULLABLE
+                    ' counts as nullable, and a missing ORDINAL_POSITION gives 0.
                     TT.Columns.Add(New ColumnInfo With {
                         .Name = ReadString(R, "COLUMN_NAME"),
                         .DataType = TD,
                         .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.Odbc, TD),
                         .CharacterMaximumLength = Ln,
-                        .IsNullable = Not String.Equals(ReadString(R, "NULLABLE"), "NO", StringComparison.OrdinalIgnoreCase),
+                        .IsNullable = Not String.Equals(ReadString(R, "NULLABLE"), "0", StringComparison.Ordinal),
                         .Ordinal = ReadInt(R, "ORDINAL_POSITION")
                     })
                 End If
             Next
 
-            ' If the IndexColumns collection fails, keys stay unmarked and the tables are still
-            ' returned. Every indexed column is marked as a primary key.
+            ' If the Indexes collection fails, keys stay unmarked and the tables are still
+            ' returned. Every indexed column is marked as indexed, and a column of a unique index
+            ' as a key.
             Try
 
-                Dim SC2 = C.GetSchema("IndexColumns")
+                Dim SC2 = C.GetSchema("Indexes")
                 For Each R As DataRow In SC2.Rows
                     Dim TN As String = ReadString(R, "TABLE_NAME")
                     Dim CN As String = ReadString(R, "COLUMN_NAME")
@@ -117,7 +118,7 @@ Friend NotInheritable Class OdbcSchemaReader
                     If TT IsNot Nothing Then
                         Dim CT = TT.Columns.Find(Function(tx) String.Equals(tx.Name, CN, StringComparison.OrdinalIgnoreCase))
                         If CT IsNot Nothing Then
-                            CT.IsPrimaryKey = True
+                            CT.IsPrimaryKey = CT.IsPrimaryKey OrElse ReadInt(R, "NON_UNIQUE") = 0
                             CT.IsIndexed = True
                         End If
                     End If

@@ -269,7 +269,7 @@ Inherits SchemaReaderBase
         End Try
     End Function
 
-    ' Detect AutoNumber columns (Integer type with flag bit 0x10)
+    ' Detect AutoNumber columns (Integer type with column flags 90)
     Private Shared Function IsAutoNumber(row As DataRow) As Boolean
         If row Is Nothing Then Return False
 
@@ -279,9 +279,10 @@ Inherits SchemaReaderBase
             If Integer.TryParse(Convert.ToString(row(StringTable.ReadString(7340))), typeCode) AndAlso
                typeCode = 3 AndAlso
                row.Table.Columns.Contains(StringTable.ReadString(7623)) AndAlso Not row.IsNull(StringTable.ReadString(7623)) Then
-                ' Flags 0x90 has bit 0x10 set, so it counts as AutoNumber. A flag value that
-                ' cannot be converted throws here, unlike in IsMemoField.
-                Return ((Convert.ToInt64(row(StringTable.ReadString(7623))) And &H10L) <> 0L)
+                ' Bit 0x10 only marks a fixed length, which every integer column has; an AutoNumber
+                ' column has flags 90 (0x5A). A flag value that cannot be converted throws here,
+                ' unlike in IsMemoField.
+                Return (Convert.ToInt64(row(StringTable.ReadString(7623))) = 90L)
             End If
         End If
 

@@ -17,4 +17,38 @@ Public Class ConnectionTests
         IO.File.Delete(file)
     End Sub
 
+    ' The ODBC list shows the drivers installed in the registry, and the DSN of the connection
+    ' the dialog opens with is selected once the list has loaded.
+    <Fact>
+    Public Sub OdbcListShowsInstalledDriversAndSelectsTheConnectionsOne()
+        Using drivers = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\ODBC\ODBCINST.INI\ODBC Drivers")
+            drivers.SetValue("QD Test A", "Installed")
+            drivers.SetValue("QD Test B", "Installed")
+            Try
+                Using dialog As New ConnectionEditorForm(New ConnectionInfo With {.Dialect = DatabaseDialect.Odbc, .ConnectionString = "DSN=QD Test B"})
+                    dialog.Show()
+                    Dim until = DateTime.Now.AddSeconds(20)
+                    While dialog.cboOdbcDsn.Items.Count = 0 AndAlso DateTime.Now < until
+                        Application.DoEvents()
+                    End While
+                    Assert.Contains("QD Test A", dialog.cboOdbcDsn.Items.Cast(Of ConnectionProfile)().Select(Function(p) p.Name))
+                    Assert.Equal("QD Test B", CType(dialog.cboOdbcDsn.SelectedItem, ConnectionProfile).Name)
+                End Using
+            Finally
+                drivers.DeleteValue("QD Test A")
+                drivers.DeleteValue("QD Test B")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OkWithAnUnreadableConnectionStringReportsItAndStaysOpen()
+        Using dialog As New ConnectionEditorForm()
+            dialog.txtConnection.Text = "Server"
+            Dim shown = SessionTests.CloseMessages(Sub() GetType(ConnectionEditorForm).GetMethod("btnOk_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dialog, New Object() {Nothing, EventArgs.Empty}))
+            Assert.Single(shown)
+            Assert.Equal(DialogResult.None, dialog.DialogResult)
+        End Using
+    End Sub
+
 End Class
