@@ -394,11 +394,9 @@ Friend NotInheritable Class QueryCommandBuilder
         If Not HasBooleanOperator(trimmed) Then
             Return trimmed
         End If
-        ' Text that already starts with "(" and ends with ")" is returned unchanged.
-        If Not trimmed.StartsWith("(") OrElse Not trimmed.EndsWith(")") Then
-            Return String.Concat("(", trimmed, ")")
-        End If
-        Return trimmed
+        ' Text that already starts with "(" and ends with ")" is wrapped too, as "(a) OR (b)" is
+        ' not one parenthesised part.
+        Return String.Concat("(", trimmed, ")")
     End Function
 
     Private Shared Function HasBooleanOperator(condition As String) As Boolean

@@ -242,11 +242,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Function
 
     Private Function FindSchemaTable( schemaName As String, tableName As String ) As TableInfo
-        ' Table names are compared case-sensitively here, unlike the case-insensitive alias and
-        ' column lookups.
+        ' Table and schema names are compared ignoring case, like the alias and column lookups.
         Dim candidates As List( Of TableInfo ) = _schema.Tables.
             Where(
-                Function( curr ) curr IsNot Nothing AndAlso curr.Name IsNot Nothing AndAlso curr.Name.Equals( tableName )
+                Function( curr ) curr IsNot Nothing AndAlso curr.Name IsNot Nothing AndAlso curr.Name.Equals( tableName, StringComparison.OrdinalIgnoreCase )
                 ).ToList()
 
         ' With a schema given, both schema and name must match. Without one, a unique name match
@@ -254,7 +253,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' none has one.
         If Not String.IsNullOrWhiteSpace( schemaName ) Then
             Return candidates.Find(
-                Function( curr ) curr.SchemaName IsNot Nothing AndAlso curr.SchemaName.Equals( schemaName )
+                Function( curr ) curr.SchemaName IsNot Nothing AndAlso curr.SchemaName.Equals( schemaName, StringComparison.OrdinalIgnoreCase )
                 )
         ElseIf candidates.Count = 1 Then
             Return candidates( 0 )
@@ -294,9 +293,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
             }
             _query.Tables.Add( ti _
                              )
-            ' Here the alias key is overwritten by a later entry, while the bare table name is
+            ' As in BindQuery, the first table keeps a duplicate alias, and the bare table name is
             ' added only if that key is still free.
-            tiDict( If(String.IsNullOrWhiteSpace( te.AliasName ), te.TableName, te.AliasName ) ) = ti
+            Dim lookupName As String = If(String.IsNullOrWhiteSpace( te.AliasName ), te.TableName, te.AliasName )
+            If Not tiDict.ContainsKey( lookupName ) Then
+                tiDict( lookupName ) = ti
+            End If
             If Not tiDict.ContainsKey( te.TableName ) Then
                 tiDict( te.TableName ) = ti
             End If

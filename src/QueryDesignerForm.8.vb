@@ -173,8 +173,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
         For Each relation In relations
             Dim currentRelation = relation
 
-            Dim sourceTables = _query.Tables.Where(Function(target) String.Equals(target.SchemaName, currentRelation.TargetSchema, StringComparison.OrdinalIgnoreCase) AndAlso
-            String.Equals(target.TableName, currentRelation.TargetTable, StringComparison.OrdinalIgnoreCase)).ToList()
+            Dim sourceTables = _query.Tables.Where(Function(target) String.Equals(target.SchemaName, currentRelation.SourceSchema, StringComparison.OrdinalIgnoreCase) AndAlso
+            String.Equals(target.TableName, currentRelation.SourceTable, StringComparison.OrdinalIgnoreCase)).ToList()
 
             For Each sourceTable In sourceTables
                 If Not HasColumn(sourceTable, currentRelation.SourceColumn) Then Continue For

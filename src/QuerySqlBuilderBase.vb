@@ -239,7 +239,8 @@ Friend MustInherit Class QuerySqlBuilderBase
 
     ''' <summary>
     ''' Wrapping the condition keeps its OR from splitting the whole ON clause. Without it, "a = b
-    ''' AND x OR y" would match any row where y holds.
+    ''' AND x OR y" would match any row where y holds. A condition such as "(x) OR (y)" starts and
+    ''' ends with a parenthesis and is still wrapped.
     ''' </summary>
     Private Shared Function NormalizeOnCondition(value As String) As String
         Dim normalized = (If(value, String.Empty)).Trim()
@@ -248,9 +249,7 @@ Friend MustInherit Class QuerySqlBuilderBase
         End If
 
         If ContainsTopLevelOrKeyword(normalized) Then
-            If Not normalized.StartsWith("(") OrElse Not normalized.EndsWith(")") Then
-                Return $"({normalized})"
-            End If
+            Return $"({normalized})"
         End If
 
         Return normalized

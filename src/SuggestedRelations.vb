@@ -2,6 +2,8 @@ Imports System.IO
 Imports IxviVik
 
 Friend NotInheritable Class RelationInfo
+    Public Property SourceSchema As String = String.Empty
+    Public Property SourceTable As String = String.Empty
     Public Property TargetSchema As String = String.Empty
     Public Property TargetTable As String = String.Empty
     Public Property SourceColumn As String = String.Empty
@@ -11,9 +13,10 @@ End Class
 
 ''' <summary>
 ''' Joins the user wants the auto join to suggest, kept as a text file beside the program's other
-''' settings. One relation a line: schema;table;sourceColumn;targetColumn[;joinType], where the
-''' join type is a QueryJoinType name or number (inner when left out). Lines with fewer than four
-''' fields are skipped.
+''' settings. One relation a line:
+''' sourceSchema;sourceTable;sourceColumn;targetSchema;targetTable;targetColumn[;joinType], where
+''' the join type is a QueryJoinType name or number (inner when left out). Lines with fewer than
+''' six fields are skipped.
 ''' </summary>
 Friend Module SuggestedRelations
 
@@ -30,10 +33,10 @@ Friend Module SuggestedRelations
         Dim relations As New List(Of RelationInfo)()
         For Each line In If(definitions, String.Empty).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
             Dim parts = line.Split(";"c).Select(Function(part) part.Trim()).ToArray()
-            If parts.Length < 4 Then Continue For
+            If parts.Length < 6 Then Continue For
             Dim joinType As QueryJoinType = QueryJoinType.InnerJoin
-            If parts.Length > 4 Then [Enum].TryParse(parts(4), True, joinType)
-            relations.Add(New RelationInfo With {.TargetSchema = parts(0), .TargetTable = parts(1), .SourceColumn = parts(2), .TargetColumn = parts(3), .JoinType = joinType})
+            If parts.Length > 6 Then [Enum].TryParse(parts(6), True, joinType)
+            relations.Add(New RelationInfo With {.SourceSchema = parts(0), .SourceTable = parts(1), .SourceColumn = parts(2), .TargetSchema = parts(3), .TargetTable = parts(4), .TargetColumn = parts(5), .JoinType = joinType})
         Next
         Return relations
     End Function

@@ -2,6 +2,9 @@ Partial Friend NotInheritable Class TableSelectionForm
     Inherits System.Windows.Forms.Form
 
     Private allTables As List(Of TableInfo)
+    ' Checks are remembered by QualifiedName, ignoring case, so a table the search hides keeps its
+    ' check.
+    Private ReadOnly checkedNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New()
         InitializeComponent()
@@ -19,7 +22,7 @@ Partial Friend NotInheritable Class TableSelectionForm
 
     Public ReadOnly Property CheckedTables As List(Of TableInfo)
         Get
-            Return list.CheckedItems.Cast(Of TableInfo)().ToList()
+            Return allTables.Where(Function(t) checkedNames.Contains(t.QualifiedName)).ToList()
         End Get
     End Property
 
@@ -33,11 +36,6 @@ Partial Friend NotInheritable Class TableSelectionForm
     End Sub
 
     Private Sub txtSearch_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtSearch.TextChanged
-        ' Checks are remembered by QualifiedName, ignoring case, because Clear drops them with the
-        ' items.
-        Dim checked = list.CheckedItems.Cast(Of TableInfo)()
-        Dim checkedNames = New HashSet(Of String)(checked.[Select](Function(t) t.QualifiedName),
-                                                  StringComparer.OrdinalIgnoreCase)
         list.Items.Clear()
 
         ' A blank search shows all tables; otherwise the trimmed text is a case-insensitive
@@ -48,5 +46,14 @@ Partial Friend NotInheritable Class TableSelectionForm
 
             Dim index As Integer = list.Items.Add(table, checkedNames.Contains(table.QualifiedName))
         Next
+    End Sub
+
+    Private Sub list_ItemCheck(ByVal sender As Object, ByVal e As ItemCheckEventArgs) Handles list.ItemCheck
+        Dim name As String = CType(list.Items(e.Index), TableInfo).QualifiedName
+        If e.NewValue = CheckState.Checked Then
+            checkedNames.Add(name)
+        Else
+            checkedNames.Remove(name)
+        End If
     End Sub
 End Class

@@ -67,11 +67,11 @@ Public Class CanvasTests
 
     <Fact>
     Public Sub ParseReadsOneRelationALine()
-        Dim relations = SuggestedRelations.Parse("dbo;Employees;ManagerId;Id;LeftJoin" & Environment.NewLine & Environment.NewLine & "too;few;fields" & Microsoft.VisualBasic.ControlChars.Lf & " ;Nodes ; ParentId ; Id ").ToList()
+        Dim relations = SuggestedRelations.Parse("dbo;Orders;EmployeeId;dbo;Employees;Id;LeftJoin" & Environment.NewLine & Environment.NewLine & "too;few;fields;a;b" & Microsoft.VisualBasic.ControlChars.Lf & " ;Nodes ; ParentId ; ;Nodes; Id ").ToList()
         Assert.Equal(2, relations.Count)
-        Assert.Equal({"dbo", "Employees", "ManagerId", "Id"}, {relations(0).TargetSchema, relations(0).TargetTable, relations(0).SourceColumn, relations(0).TargetColumn})
+        Assert.Equal({"dbo", "Orders", "EmployeeId", "dbo", "Employees", "Id"}, {relations(0).SourceSchema, relations(0).SourceTable, relations(0).SourceColumn, relations(0).TargetSchema, relations(0).TargetTable, relations(0).TargetColumn})
         Assert.Equal(QueryJoinType.LeftJoin, relations(0).JoinType)
-        Assert.Equal({"", "Nodes", "ParentId", "Id"}, {relations(1).TargetSchema, relations(1).TargetTable, relations(1).SourceColumn, relations(1).TargetColumn})
+        Assert.Equal({"", "Nodes", "ParentId", "", "Nodes", "Id"}, {relations(1).SourceSchema, relations(1).SourceTable, relations(1).SourceColumn, relations(1).TargetSchema, relations(1).TargetTable, relations(1).TargetColumn})
         Assert.Equal(QueryJoinType.InnerJoin, relations(1).JoinType)
     End Sub
 

@@ -35,10 +35,38 @@ Public Class DesignerTests
         End Using
     End Sub
 
+    ' A suggested relation joins its source table's column to its target table's column.
+    <Fact>
+    Public Sub SuggestedRelationJoinsItsSourceTableToItsTarget()
+        Using form = NewDesigner()
+            Dim schema = CType(GetType(QueryDesignerForm).GetField("_schema", Flags).GetValue(form), DatabaseSchema)
+            form.diagram.AddTable(New QueryTable With {.SchemaTable = schema.Tables(0)})
+            form.diagram.AddTable(New QueryTable With {.SchemaTable = schema.Tables(1)})
+            Assert.Equal(1, GetType(QueryDesignerForm).GetMethod("AddSuggestedJoins", Flags).Invoke(form, New Object() {";orders;cust_id;;cust;id;LeftJoin"}))
+            Dim join = Assert.Single(QueryOf(form).Joins)
+            Assert.Equal("orders.cust_id=cust.id LeftJoin", $"{join.LeftTable.TableName}.{join.LeftColumn}={join.RightTable.TableName}.{join.RightColumn} {join.JoinType}")
+        End Using
+    End Sub
+
+    ' A table checked in the Add tables dialog stays checked while the search hides it.
+    <Fact>
+    Public Sub AddTablesDialogKeepsACheckTheSearchHides()
+        Using form = NewDesigner()
+            Dim schema = CType(GetType(QueryDesignerForm).GetField("_schema", Flags).GetValue(form), DatabaseSchema)
+            Using dialog As New TableSelectionForm(schema, QueryOf(form).Tables)
+                dialog.list.SetItemChecked(0, True)
+                dialog.txtSearch.Text = "ord"
+                Assert.Equal({"cust"}, dialog.CheckedTables.Select(Function(t) t.Name))
+                dialog.txtSearch.Text = ""
+                Assert.True(dialog.list.GetItemChecked(0))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportedSelectRebuildsTheDesign()
         Using form = NewDesigner()
-            Dim page = QueryParser.Parse("SELECT c.name, SUM(o.total) AS t FROM cust c INNER JOIN orders o ON o.cust_id = c.id WHERE o.total > 5 GROUP BY c.name ORDER BY c.name DESC")
+            Dim page = QueryParser.Parse("SELECT c.name, SUM(o.total) AS t FROM Cust c INNER JOIN ORDERS o ON o.cust_id = c.id WHERE o.total > 5 GROUP BY c.name ORDER BY c.name DESC")
             For Each step_ In {"BindQuery", "LoadIntoDesigner"}
                 GetType(QueryDesignerForm).GetMethod(step_, Flags).Invoke(form, New Object() {page})
             Next

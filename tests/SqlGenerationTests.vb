@@ -125,11 +125,13 @@ Public Class SqlGenerationTests
                 Dim parent = DesignTable(parentName, "id", "flag"), child = DesignTable(childName, "id", "pid")
                 Dim query As New QueryDefinition With {.CommandType = QueryCommandType.DeleteCommand, .TargetTableId = child.Id}
                 query.Tables.AddRange({parent, child})
-                query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "pid", .RightTable = parent, .RightColumn = "id"})
+                ' The join's extra condition is an OR of two parts, which must not split the ON clause.
+                query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "pid", .RightTable = parent, .RightColumn = "id",
+                    .AdditionalCondition = $"({childName}.id = 1) OR ({childName}.id = 3)"})
                 query.Columns.Add(New QueryColumn With {.Table = parent, .SourceColumn = "flag", .Filter = "1"})
                 Dim delete = QueryCommandBuilder.BuildCommand(query, dialect)
-                Assert.Equal("2", Run(connection, delete.CountSql))
-                Assert.Equal("3,4", Run(connection, delete.CommandSql, $"SELECT id FROM {childName} ORDER BY id"))
+                Assert.Equal("1", Run(connection, delete.CountSql))
+                Assert.Equal("2,3,4", Run(connection, delete.CommandSql, $"SELECT id FROM {childName} ORDER BY id"))
                 Assert.Equal("1,2", Run(connection, $"SELECT id FROM {parentName} ORDER BY id"))
             Finally
                 Run(connection, $"DROP TABLE {childName}", $"DROP TABLE {parentName}")
@@ -150,7 +152,8 @@ Public Class SqlGenerationTests
         customers.AliasName = "c"
         Dim query As New QueryDefinition With {.Distinct = True, .TopCount = 3}
         query.Tables.AddRange({orders, customers})
-        query.Joins.Add(New QueryJoin With {.LeftTable = orders, .LeftColumn = "cid", .RightTable = customers, .RightColumn = "id", .JoinType = QueryJoinType.LeftJoin})
+        query.Joins.Add(New QueryJoin With {.LeftTable = orders, .LeftColumn = "cid", .RightTable = customers, .RightColumn = "id", .JoinType = QueryJoinType.LeftJoin,
+            .AdditionalCondition = "(c.id = 1) OR (c.id = 2)"})
         query.Columns.Add(New QueryColumn With {.Table = orders, .SourceColumn = "id"})
         Dim sql = SelectSqlGenerators.ForDialect(dialect).Generate(query)
         Dim q = Function(s As String) DatabaseHelper.QuoteIdentifier(dialect, s)
@@ -159,6 +162,7 @@ Public Class SqlGenerationTests
         Assert.Contains($"{q("orders")}.{q("id")}", sql)
         Assert.Contains("LEFT JOIN", sql)
         Assert.Contains($"{q("customers")} AS {q("c")} ON {q("orders")}.{q("cid")}", sql)
+        Assert.Contains("AND ((c.id = 1) OR (c.id = 2))", sql)
     End Sub
 
     <Fact>
@@ -172,6 +176,8 @@ Public Class SqlGenerationTests
             Assert.Equal(pair.Value, SqlConditionFormatter.BuildCondition("x", pair.Key, "int", DatabaseDialect.PostgreSql))
         Next
         Assert.Equal("x LIKE 'ab%'", SqlConditionFormatter.BuildCondition("x", "LIKE 'ab%'", "varchar", DatabaseDialect.PostgreSql))
+        ' A comma inside a quoted value of an IN list does not split the value.
+        Assert.Equal("x IN ('a, b', 'c')", SqlConditionFormatter.BuildCondition("x", "IN ('a, b', c)", "varchar", DatabaseDialect.PostgreSql))
         ' A value that merely starts with an operator word is a value, not the operator.
         Assert.Equal("x = 'India'", SqlConditionFormatter.BuildCondition("x", "India", "varchar", DatabaseDialect.PostgreSql))
     End Sub

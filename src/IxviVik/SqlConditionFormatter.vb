@@ -236,7 +236,7 @@ Public NotInheritable Class SqlConditionFormatter
 
         If keyword = "IN" OrElse keyword = "NOT IN" Then
             If suffix.Length >= 2 AndAlso suffix(0) = "("c AndAlso suffix(suffix.Length - 1) = ")"c Then
-                Dim items As String() = suffix.Substring(1, suffix.Length - 2).Split(","c)
+                Dim items As List(Of String) = SplitList(suffix.Substring(1, suffix.Length - 2))
                 Dim formattedItems As List(Of String) = New List(Of String)()
                 For Each item As String In items
                     formattedItems.Add(FormatLiteralforType(item, dataType, targetDialect))
@@ -256,7 +256,7 @@ Public NotInheritable Class SqlConditionFormatter
         End If
 
         If keyword = "LIKE" OrElse keyword = "NOT LIKE" Then
-            Return suffix
+            Return FormatLiteralforType(suffix, dataType, targetDialect)
         End If
 
         Return FormatLiteralforType(suffix, dataType, targetDialect)
