@@ -355,6 +355,7 @@ Friend NotInheritable Class QueryCommandBuilder
                 End If
                 If nextTable IsNot Nothing Then
                     builder.Append(Environment.NewLine).Append(GetDialectJoinText(joinType)).Append(" "c).Append(GetFromClause(queryModel, nextTable, dialect, True)).Append(" ON ").Append(BuildJoinCondition(queryModel, join, dialect))
+                    builder.Append(GetOtherJoinConditions(queryModel, dialect, remainingJoins, join, nextTable, joinedTables))
                     joinedTables.Add(nextTable.Id)
                     remainingJoins.RemoveAt(i)
                     madeProgress = True
@@ -369,6 +370,17 @@ Friend NotInheritable Class QueryCommandBuilder
         Next
 
         Return builder.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The other joins between a table being placed and the tables placed before it, such as the
+    ''' second column of a two-column key, join the same ON clause. They stay in the list, where
+    ''' both their tables are then placed, so they are written once.
+    ''' </summary>
+    Private Shared Function GetOtherJoinConditions(queryModel As QueryDefinition, dialect As DatabaseDialect, joins As List(Of QueryJoin), placing As QueryJoin, table As QueryTable, placed As HashSet(Of Guid)) As String
+        Return String.Concat(joins.Where(Function(j) j IsNot placing AndAlso
+            ((j.LeftTable.Id = table.Id AndAlso placed.Contains(j.RightTable.Id)) OrElse (j.RightTable.Id = table.Id AndAlso placed.Contains(j.LeftTable.Id)))).
+            Select(Function(j) " AND " & BuildJoinCondition(queryModel, j, dialect)))
     End Function
 
     Private Shared Function GetJoinClauses(queryModel As QueryDefinition, dialect As DatabaseDialect) As String
@@ -420,8 +432,9 @@ Friend NotInheritable Class QueryCommandBuilder
         If String.IsNullOrWhiteSpace(whereClause) Then
             Return joinClauses
         End If
-        ' Join conditions come first, and the whole result is wrapped in parentheses.
-        Return "(" & joinClauses & " AND " & whereClause & ")"
+        ' Join conditions come first, and the whole result is wrapped in parentheses. The filters
+        ' are wrapped too, so an OR among them cannot bypass the join conditions.
+        Return "(" & joinClauses & " AND (" & whereClause & "))"
     End Function
 
     Private Shared Function GetDialectJoinText(joinType As QueryJoinType) As String

@@ -58,23 +58,32 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Sub RemoveTableReferences(removedTable As TableInfo, removedColumn As ColumnInfo)
 
         ' Find all tables from this same table and remove them
-        Dim tableIds As HashSet(Of Guid) = New HashSet(Of Guid)((From item In _query.Tables Where item.SchemaTable Is removedTable).[Select](Of Guid)(Function(t) t.Id))
-        ' Every query table made from this schema table is matched by reference, so each aliased
-        ' copy is removed. If none match, the diagram and SQL are not refreshed.
+        Dim tableIds As HashSet(Of Guid) = New HashSet(Of Guid)((From item In _query.Tables Where String.Equals(item.SchemaName, removedTable.SchemaName, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(item.TableName, removedTable.Name, StringComparison.OrdinalIgnoreCase)).[Select](Of Guid)(Function(t) t.Id))
+        ' Every query table made from this schema table is matched by schema and name, since a
+        ' schema reload gives new objects, so each aliased copy is removed. If none match, the
+        ' diagram and SQL are not refreshed.
         If tableIds.Count > 0 Then
-            ' Joins and columns that point at the removed table ids go first, so no join or column
-            ' is left referring to a table that is gone.
-            _query.Joins.RemoveAll(Function(j) tableIds.Contains(j.LeftTable.Id) OrElse tableIds.Contains(j.RightTable.Id))
-            _query.Columns.RemoveAll(Function(c) tableIds.Contains(c.Table.Id))
-            _query.Tables.RemoveAll(Function(t) tableIds.Contains(t.Id))
-            ' The target is cleared if it pointed at a removed table.
-            If _query.TargetTableId IsNot Nothing Then
-                If tableIds.Contains(_query.TargetTableId.Value) Then
-                    _query.TargetTableId = Nothing
+            If removedColumn IsNot Nothing Then
+                ' A dropped column takes only the joins and columns that use it; the table stays.
+                _query.Joins.RemoveAll(Function(j) (tableIds.Contains(j.LeftTable.Id) AndAlso String.Equals(j.LeftColumn, removedColumn.Name, StringComparison.OrdinalIgnoreCase)) OrElse (tableIds.Contains(j.RightTable.Id) AndAlso String.Equals(j.RightColumn, removedColumn.Name, StringComparison.OrdinalIgnoreCase)))
+                _query.Columns.RemoveAll(Function(c) c.Table IsNot Nothing AndAlso tableIds.Contains(c.Table.Id) AndAlso String.Equals(c.SourceColumn, removedColumn.Name, StringComparison.OrdinalIgnoreCase))
+            Else
+                ' Joins and columns that point at the removed table ids go first, so no join or
+                ' column is left referring to a table that is gone. Expression columns have no
+                ' table.
+                _query.Joins.RemoveAll(Function(j) tableIds.Contains(j.LeftTable.Id) OrElse tableIds.Contains(j.RightTable.Id))
+                _query.Columns.RemoveAll(Function(c) c.Table IsNot Nothing AndAlso tableIds.Contains(c.Table.Id))
+                _query.Tables.RemoveAll(Function(t) tableIds.Contains(t.Id))
+                ' The target is cleared if it pointed at a removed table.
+                If _query.TargetTableId IsNot Nothing Then
+                    If tableIds.Contains(_query.TargetTableId.Value) Then
+                        _query.TargetTableId = Nothing
+                    End If
                 End If
             End If
             diagram.LoadQuery(_query)
-            RefreshSql(False)
+            ' The target list and the grid rows follow the design, as after any other change.
+            RefreshQueryState()
         End If
 
     End Sub

@@ -158,6 +158,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
             If String.IsNullOrWhiteSpace( ec.Expression _
                                           ) Then
                 Dim schemaTable As TableInfo = FindTableForColumn( ec.Qualifier, ec.ColumnName, tableLookup )
+                ' Two copies of one table make an unqualified column ambiguous, as the load finds.
+                If schemaTable IsNot Nothing AndAlso String.IsNullOrWhiteSpace( ec.Qualifier ) AndAlso page.Tables.Where( Function( t ) FindSchemaTable( t.SchemaName, t.TableName ) Is schemaTable ).Count() > 1 Then
+                    schemaTable = Nothing
+                End If
                 If schemaTable Is Nothing Then
                     ' A blank qualifier here means no table, or more than one, has the column, so
                     ' the error reports only the column name.

@@ -66,7 +66,7 @@ Friend MustInherit Class QuerySqlBuilderBase
             For i As Integer = remainingJoins.Count - 1 To 0 Step -1
                 Dim join = remainingJoins(i)
                 If seen.Contains(join.LeftTable.Id) AndAlso Not seen.Contains(join.RightTable.Id) Then
-                    fromClause &= Environment.NewLine & GetJoinKeyword(join.JoinType) & StringTable.ReadString(31068) & $"{FormatTable(join.RightTable)} ON {GetJoinCondition(join)}"
+                    fromClause &= Environment.NewLine & GetJoinKeyword(join.JoinType) & StringTable.ReadString(31068) & $"{FormatTable(join.RightTable)} ON {GetJoinCondition(join)}{GetOtherJoinConditions(remainingJoins, join, join.RightTable, seen)}"
                     seen.Add(join.RightTable.Id)
                     remainingJoins.RemoveAt(i)
                     progressMade = True
@@ -77,7 +77,7 @@ Friend MustInherit Class QuerySqlBuilderBase
                 ' the sides swapped. LEFT becomes RIGHT, and RIGHT becomes LEFT, so the same rows
                 ' are kept. INNER stays unchanged.
                 If seen.Contains(join.RightTable.Id) AndAlso Not seen.Contains(join.LeftTable.Id) Then
-                    fromClause &= Environment.NewLine & GetJoinKeyword(InvertJoinType(join.JoinType)) & StringTable.ReadString(31068) & $"{FormatTable(join.LeftTable)} ON {GetJoinCondition(join)}"
+                    fromClause &= Environment.NewLine & GetJoinKeyword(InvertJoinType(join.JoinType)) & StringTable.ReadString(31068) & $"{FormatTable(join.LeftTable)} ON {GetJoinCondition(join)}{GetOtherJoinConditions(remainingJoins, join, join.LeftTable, seen)}"
                     seen.Add(join.LeftTable.Id)
                     remainingJoins.RemoveAt(i)
                     progressMade = True
@@ -92,6 +92,17 @@ Friend MustInherit Class QuerySqlBuilderBase
         Next
 
         Return fromClause
+    End Function
+
+    ''' <summary>
+    ''' The other joins between a table being placed and the tables placed before it, such as the
+    ''' second column of a two-column key, join the same ON clause. They stay in the list, where
+    ''' both their tables are then placed, so they are written once.
+    ''' </summary>
+    Private Function GetOtherJoinConditions(joins As List(Of QueryJoin), placing As QueryJoin, table As QueryTable, placed As HashSet(Of Guid)) As String
+        Return String.Concat(joins.Where(Function(j) j IsNot placing AndAlso
+            ((j.LeftTable.Id = table.Id AndAlso placed.Contains(j.RightTable.Id)) OrElse (j.RightTable.Id = table.Id AndAlso placed.Contains(j.LeftTable.Id)))).
+            Select(Function(j) " AND " & GetJoinCondition(j)))
     End Function
 
     Public Function Generate(query As QueryDefinition) As String Implements ISqlBuilder.BuildSql

@@ -26,6 +26,9 @@ Public Class ConnectionTests
             drivers.SetValue("QD Test B", "Installed")
             Try
                 Using dialog As New ConnectionEditorForm(New ConnectionInfo With {.Dialect = DatabaseDialect.Odbc, .ConnectionString = "DSN=QD Test B"})
+                    ' The list loads on a worker, whose completion is posted back to the dialog's
+                    ' thread, the one this test pumps.
+                    Threading.SynchronizationContext.SetSynchronizationContext(New DialogContext With {.Dialog = dialog})
                     dialog.Show()
                     Dim until = DateTime.Now.AddSeconds(20)
                     While dialog.cboOdbcDsn.Items.Count = 0 AndAlso DateTime.Now < until
@@ -40,6 +43,14 @@ Public Class ConnectionTests
             End Try
         End Using
     End Sub
+
+    Private NotInheritable Class DialogContext
+        Inherits Threading.SynchronizationContext
+        Public Dialog As Form
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            Dialog.BeginInvoke(d, state)
+        End Sub
+    End Class
 
     <Fact>
     Public Sub OkWithAnUnreadableConnectionStringReportsItAndStaysOpen()

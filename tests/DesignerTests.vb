@@ -63,6 +63,29 @@ Public Class DesignerTests
         End Using
     End Sub
 
+    ' After a drop from the tree: a dropped column leaves its table, a dropped table goes even when
+    ' the schema was read again since it was placed, and the target list follows.
+    <Fact>
+    Public Sub DroppedColumnOrTableLeavesTheDesign()
+        Using form = NewDesigner()
+            Dim schema = CType(GetType(QueryDesignerForm).GetField("_schema", Flags).GetValue(form), DatabaseSchema)
+            Dim cust As New QueryTable With {.SchemaTable = schema.Tables(0)}, orders As New QueryTable With {.SchemaTable = schema.Tables(1)}
+            form.diagram.AddTable(cust)
+            form.diagram.AddTable(orders)
+            Dim query = QueryOf(form)
+            query.Joins.Add(New QueryJoin With {.LeftTable = orders, .LeftColumn = "cust_id", .RightTable = cust, .RightColumn = "id"})
+            query.Columns.AddRange({New QueryColumn With {.Table = orders, .SourceColumn = "cust_id"}, New QueryColumn With {.Table = orders, .SourceColumn = "total"}, New QueryColumn With {.Expression = "COUNT(*)"}})
+            Dim remove = GetType(QueryDesignerForm).GetMethod("RemoveTableReferences", Flags)
+            remove.Invoke(form, New Object() {schema.Tables(1), schema.Tables(1).Columns(1)})
+            Assert.Equal({cust, orders}, query.Tables)
+            Assert.Empty(query.Joins)
+            Assert.Equal({"total", ""}, query.Columns.Select(Function(c) c.SourceColumn))
+            remove.Invoke(form, New Object() {New TableInfo With {.Name = "orders"}, Nothing})
+            Assert.Equal({cust}, query.Tables)
+            Assert.Equal(1, form.cboTarget.Items.Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportedSelectRebuildsTheDesign()
         Using form = NewDesigner()
@@ -79,6 +102,10 @@ Public Class DesignerTests
             Assert.Equal(SortDirection.Descending, name.Sort)
             Assert.Contains(query.Columns, Function(c) c.Filter = "> 5")
             Assert.Contains(query.Columns, Function(c) c.AliasName = "t")
+            ' A column that two copies of one table have is ambiguous without its qualifier.
+            Dim ambiguous = QueryParser.Parse("SELECT o.id, total FROM orders o INNER JOIN orders p ON p.id = o.cust_id")
+            Dim bind = Assert.Throws(Of Reflection.TargetInvocationException)(Sub() GetType(QueryDesignerForm).GetMethod("BindQuery", Flags).Invoke(form, New Object() {ambiguous}))
+            Assert.IsType(Of InvalidOperationException)(bind.InnerException)
         End Using
     End Sub
 

@@ -139,6 +139,38 @@ Public Class SqlGenerationTests
         End Using
     End Sub
 
+    ' A two-column join keeps both columns, and an Or filter does not bypass the join.
+    <Theory>
+    <InlineData(CInt(DatabaseDialect.MySql))>
+    <InlineData(CInt(DatabaseDialect.PostgreSql))>
+    Public Sub JoinedDeleteKeepsEveryJoinColumnAndJoinsTheOrFilterToo(dialectValue As Integer)
+        Dim dialect = CType(dialectValue, DatabaseDialect)
+        IdentifierQuoter.QuoteOnlyWhenContainsSpaces = True
+        IdentifierQuoter.IncludeSchemaNames = False
+        Dim suffix = Guid.NewGuid().ToString("N").Substring(0, 10)
+        Dim parentName = "qd_sgp_" & suffix, childName = "qd_sgc_" & suffix
+        Using connection = Connect(dialect, parentName)
+            Run(connection, $"CREATE TABLE {parentName} (id int PRIMARY KEY, k int, flag int)",
+                $"CREATE TABLE {childName} (id int PRIMARY KEY, pid int, k int)",
+                $"INSERT INTO {parentName} (id, k, flag) VALUES (1, 1, 1), (2, 2, 0)",
+                $"INSERT INTO {childName} (id, pid, k) VALUES (1, 1, 1), (2, 1, 2), (3, 2, 2), (4, 2, 1)")
+            Try
+                Dim parent = DesignTable(parentName, "id", "k", "flag"), child = DesignTable(childName, "id", "pid", "k")
+                Dim query As New QueryDefinition With {.CommandType = QueryCommandType.DeleteCommand, .TargetTableId = child.Id}
+                query.Tables.AddRange({parent, child})
+                query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "pid", .RightTable = parent, .RightColumn = "id"})
+                query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "k", .RightTable = parent, .RightColumn = "k"})
+                query.Columns.Add(New QueryColumn With {.Table = parent, .SourceColumn = "flag", .Filter = "1"})
+                query.Columns.Add(New QueryColumn With {.Table = child, .SourceColumn = "id", .OrFilter = "4"})
+                Dim delete = QueryCommandBuilder.BuildCommand(query, dialect)
+                Assert.Equal("1", Run(connection, delete.CountSql))
+                Assert.Equal("2,3,4", Run(connection, delete.CommandSql, $"SELECT id FROM {childName} ORDER BY id"))
+            Finally
+                Run(connection, $"DROP TABLE {childName}", $"DROP TABLE {parentName}")
+            End Try
+        End Using
+    End Sub
+
     <Theory>
     <InlineData(CInt(DatabaseDialect.SqlServer), True)>
     <InlineData(CInt(DatabaseDialect.MicrosoftAccess), True)>
@@ -154,6 +186,7 @@ Public Class SqlGenerationTests
         query.Tables.AddRange({orders, customers})
         query.Joins.Add(New QueryJoin With {.LeftTable = orders, .LeftColumn = "cid", .RightTable = customers, .RightColumn = "id", .JoinType = QueryJoinType.LeftJoin,
             .AdditionalCondition = "(c.id = 1) OR (c.id = 2)"})
+        query.Joins.Insert(0, New QueryJoin With {.LeftTable = orders, .LeftColumn = "id", .RightTable = customers, .RightColumn = "id", .JoinType = QueryJoinType.LeftJoin})
         query.Columns.Add(New QueryColumn With {.Table = orders, .SourceColumn = "id"})
         Dim sql = SelectSqlGenerators.ForDialect(dialect).Generate(query)
         Dim q = Function(s As String) DatabaseHelper.QuoteIdentifier(dialect, s)
@@ -162,7 +195,7 @@ Public Class SqlGenerationTests
         Assert.Contains($"{q("orders")}.{q("id")}", sql)
         Assert.Contains("LEFT JOIN", sql)
         Assert.Contains($"{q("customers")} AS {q("c")} ON {q("orders")}.{q("cid")}", sql)
-        Assert.Contains("AND ((c.id = 1) OR (c.id = 2))", sql)
+        Assert.Contains("AND ((c.id = 1) OR (c.id = 2)) AND " & q("orders") & "." & q("id") & StringTable.ReadString(2187) & q("c") & "." & q("id"), sql)
     End Sub
 
     <Fact>
