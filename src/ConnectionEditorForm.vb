@@ -295,7 +295,9 @@ Partial Friend NotInheritable Class ConnectionEditorForm
                 Case IxviVik.DatabaseDialect.SQLite
                     Me.txtHost.Text = "C:\data\TalmeLia.sqlite"
                 Case IxviVik.DatabaseDialect.Odbc
-                    ' ODBC has no defaults. The list of data sources is requested instead.
+                    ' ODBC has no defaults, and no DSN is asked for. The list of data sources is
+                    ' requested instead.
+                    Me.pendingOdbcSelectionName = String.Empty
                     Me.RequestOdbcDsnLoad()
             End Select
         Finally
@@ -422,9 +424,10 @@ Partial Friend NotInheritable Class ConnectionEditorForm
                     SetValue(builder, "Password", Me.txtPassword.Text)
                 End If
             Case IxviVik.DatabaseDialect.Odbc
-                ' Nothing is selected before the DSN list loads, so the name is empty and SetValue
-                ' leaves DSN out.
-                SetValue(builder, "DSN", Me.GetSelectedDsnName())
+                ' With nothing selected, before the DSN list loads or when the list lacks it, the
+                ' DSN parsed from the connection string is kept; with neither, SetValue leaves DSN
+                ' out.
+                SetValue(builder, "DSN", If(Me.cboOdbcDsn.SelectedIndex >= 0, Me.GetSelectedDsnName(), Me.pendingOdbcSelectionName))
 
                 If Me.txtDatabase.Text.Trim().Length > 0 Then
                     SetValue(builder, "Database", Me.txtDatabase.Text.Trim())
@@ -480,7 +483,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             Case IxviVik.DatabaseDialect.MicrosoftAccess
                 keys = New String() {"TrustServerCertificate", "Threads", "Integrated Security", "Trusted_Connection", "Database Name", "SafeTransactions", "Data Link Properties", "MaxBufferSize", "MaxScanRows", "PageTimeout", "UserCommitSync", "FIL", "Job Owner", "FailIfMissing", "CurrentCatalog", "Host", "Server", "Port", "Initial Catalog", "Database", "Uid", "Pwd", "Username", "SslMode", "Driver", "Foreign Keys", "Version", "DriverId"}
             Case IxviVik.DatabaseDialect.MySql
-                keys = New String() {"Provider", "Jet OLEDB:Database Password", "Jet OLEDB:System database", "Network Library", "TrustServerCertificate", "Integrated Security", "Trusted_Connection", "Database Name", "Initial Catalog", "Foreign Keys", "Version", "DriverId"}
+                keys = New String() {"Provider", "Jet OLEDB:Database Password", "Jet OLEDB:System database", "Network Library", "TrustServerCertificate", "Integrated Security", "Trusted_Connection", "Database Name", "Foreign Keys", "Version", "DriverId"}
             Case IxviVik.DatabaseDialect.PostgreSql
                 keys = New String() {"Provider", "Jet OLEDB:Database Password", "Jet OLEDB:System database", "Network Library", "TrustServerCertificate", "Integrated Security", "Trusted_Connection", "Database Name", "Initial Catalog", "Uid", "Foreign Keys", "Version", "DriverId"}
             Case IxviVik.DatabaseDialect.SQLite
@@ -869,9 +872,10 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             Me.SelectDsnByName(Me.pendingOdbcSelectionName)
         End If
 
-        ' If no DSN name matched, the first DSN is selected so the ODBC string is never built from
-        ' an empty selection when sources exist.
-        If Me.cboOdbcDsn.SelectedIndex < 0 Then
+        ' If no DSN name was asked for, the first DSN is selected so the ODBC string is never built
+        ' from an empty selection when sources exist. A DSN that is asked for and not listed is
+        ' kept as it is.
+        If Me.cboOdbcDsn.SelectedIndex < 0 AndAlso Me.pendingOdbcSelectionName.Length = 0 Then
             If Me.cboOdbcDsn.Items.Count > 0 Then
                 Me.cboOdbcDsn.SelectedIndex = 0
             End If
@@ -945,10 +949,9 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             ' the driver of the DSN.
             Me.txtSystemDatabase.Text = If(profile IsNot Nothing, profile.Driver, String.Empty)
 
-            If profile IsNot Nothing Then
+            ' A DSN's own database replaces the field; with none, the field keeps its value.
+            If profile IsNot Nothing AndAlso Not String.IsNullOrEmpty(profile.Database) Then
                 Me.txtDatabase.Text = profile.Database
-            Else
-                Me.txtDatabase.Text = String.Empty
             End If
         Finally
             Me.suppressParameterCaptureChanged = False
@@ -1007,7 +1010,13 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             Return
         End If
 
-        ConnectionHistory.RemoveConnection(selected)
+        ' A history that cannot be read or written is reported, and nothing is removed.
+        Try
+            ConnectionHistory.RemoveConnection(selected)
+        Catch ex As Exception
+            IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me.Text, Me)
+            Return
+        End Try
         Me.savedConnections.RemoveAll(Function(c) c.Id = selected.Id)
         ' Passing Nothing reselects the most recent remaining connection, or "new connection" when
         ' the list is empty.

@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class CopyWizard
             _sourceConnection = dlg.ConnectionInfo
             ' The chosen connection is saved to history before the tables load, so it is kept even
             ' if loading then fails.
-            ConnectionHistory.SaveConnection(_sourceConnection)
+            SaveToHistory(_sourceConnection)
 
             UpdateConnectionLabels()
             ' A new source rebuilds the list, so all earlier ticks are lost.
@@ -171,12 +171,23 @@ Partial Friend NotInheritable Class CopyWizard
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A history that cannot be read or written is reported, and the wizard goes on.
+    ''' </summary>
+    Private Sub SaveToHistory(connection As ConnectionInfo)
+        Try
+            ConnectionHistory.SaveConnection(connection)
+        Catch ex As Exception
+            SharedTaskDialog.MsgOk(ex.Message, SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Text, Me)
+        End Try
+    End Sub
+
     Private Sub BrowseTarget_Click(sender As Object, e As EventArgs)
 
         Using dlg = New ConnectionEditorForm(_targetConnection)
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
             _targetConnection = dlg.ConnectionInfo
-            ConnectionHistory.SaveConnection(_targetConnection)
+            SaveToHistory(_targetConnection)
             ' Changing the target does not reload the list, so ticked tables are kept.
             UpdateConnectionLabels()
         End Using

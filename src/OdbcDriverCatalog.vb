@@ -54,7 +54,7 @@ Friend NotInheritable Class OdbcDriverCatalog
 
         Try
             Using baseKey = RegistryKey.OpenBaseKey(hive, view)
-                Using subKey As RegistryKey = baseKey.OpenSubKey("Software\ODBC\ODBCINST.INI\" & profile.Name, False)
+                Using subKey As RegistryKey = baseKey.OpenSubKey("Software\ODBC\ODBC.INI\" & profile.Name, False)
                     If subKey IsNot Nothing Then
                         profile.Driver = Convert.ToString(subKey.GetValue("Driver", String.Empty))
                         profile.Database = GetFirstValue(subKey, "DefaultDir", "Startup")
@@ -101,9 +101,9 @@ Friend NotInheritable Class OdbcDriverCatalog
         drivers As Dictionary(Of String, ConnectionProfile))
         Try
             Using baseKey = RegistryKey.OpenBaseKey(hive, view)
-                ' Each installed driver is a value name under ODBC Drivers; its details are in
-                ' the ODBCINST.INI subkey of the same name.
-                Using installKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBCINST.INI\ODBC Drivers", False)
+                ' Each data source is a value name under ODBC Data Sources; its details are in the
+                ' ODBC.INI subkey of the same name.
+                Using installKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBC.INI\ODBC Data Sources", False)
                     If installKey Is Nothing Then
                         Return
                     End If

@@ -17,15 +17,18 @@ Public Class ConnectionTests
         IO.File.Delete(file)
     End Sub
 
-    ' The ODBC list shows the drivers installed in the registry, and the DSN of the connection
-    ' the dialog opens with is selected once the list has loaded.
-    <Fact>
-    Public Sub OdbcListShowsInstalledDriversAndSelectsTheConnectionsOne()
-        Using drivers = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\ODBC\ODBCINST.INI\ODBC Drivers")
-            drivers.SetValue("QD Test A", "Installed")
-            drivers.SetValue("QD Test B", "Installed")
+    ' The ODBC list shows the data sources in the registry. The DSN of the connection the dialog
+    ' opens with is selected once the list has loaded, and one the list lacks is kept, with the
+    ' connection's database.
+    <Theory>
+    <InlineData("QD Test B", "QD Test B")>
+    <InlineData("QD Test C", Nothing)>
+    Public Sub OdbcListShowsDataSourcesAndKeepsTheConnectionsOne(dsn As String, selected As String)
+        Using sources = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\ODBC\ODBC.INI\ODBC Data Sources")
+            sources.SetValue("QD Test A", "PostgreSQL Unicode")
+            sources.SetValue("QD Test B", "PostgreSQL Unicode")
             Try
-                Using dialog As New ConnectionEditorForm(New ConnectionInfo With {.Dialect = DatabaseDialect.Odbc, .ConnectionString = "DSN=QD Test B"})
+                Using dialog As New ConnectionEditorForm(New ConnectionInfo With {.Dialect = DatabaseDialect.Odbc, .ConnectionString = $"DSN={dsn};Database=erp"})
                     ' The list loads on a worker, whose completion is posted back to the dialog's
                     ' thread, the one this test pumps.
                     Threading.SynchronizationContext.SetSynchronizationContext(New DialogContext With {.Dialog = dialog})
@@ -35,11 +38,13 @@ Public Class ConnectionTests
                         Application.DoEvents()
                     End While
                     Assert.Contains("QD Test A", dialog.cboOdbcDsn.Items.Cast(Of ConnectionProfile)().Select(Function(p) p.Name))
-                    Assert.Equal("QD Test B", CType(dialog.cboOdbcDsn.SelectedItem, ConnectionProfile).Name)
+                    Assert.Equal(selected, TryCast(dialog.cboOdbcDsn.SelectedItem, ConnectionProfile)?.Name)
+                    Assert.Contains($"DSN=""{dsn}""", dialog.txtConnection.Text)
+                    Assert.Contains("Database=erp", dialog.txtConnection.Text)
                 End Using
             Finally
-                drivers.DeleteValue("QD Test A")
-                drivers.DeleteValue("QD Test B")
+                sources.DeleteValue("QD Test A")
+                sources.DeleteValue("QD Test B")
             End Try
         End Using
     End Sub
