@@ -13,8 +13,8 @@ Friend NotInheritable Class OdbcDriverCatalog
 
     Public Shared Function LoadSortedDrivers() As List(Of ConnectionProfile)
         Dim drivers As New Dictionary(Of String, ConnectionProfile)(StringComparer.OrdinalIgnoreCase)
-        ' The registry view follows the process bitness, so only drivers visible to this process's
-        ' architecture are listed, and each profile is tagged with that architecture.
+        ' The registry view follows the process bitness, so only data sources visible to this
+        ' process's architecture are listed, and each profile is tagged with that architecture.
         Dim view As RegistryView = If(IntPtr.Size = 8, RegistryView.Registry64, RegistryView.Registry32)
         Dim architecture As String = If(IntPtr.Size = 8, "x64", "x86")
 
@@ -61,8 +61,7 @@ Friend NotInheritable Class OdbcDriverCatalog
                     End If
                 End Using
 
-                ' Falls back to the name's value under ODBC.Files when ODBCINST.INI gave no driver
-                ' file.
+                ' Falls back to the name's value under ODBC.Files when ODBC.INI gave no driver file.
                 If String.IsNullOrWhiteSpace(profile.Driver) Then
                     Using subKey As RegistryKey = baseKey.OpenSubKey("Software\ODBC\ODBC.Files\", False)
                         If subKey IsNot Nothing Then
