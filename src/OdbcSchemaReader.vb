@@ -37,7 +37,8 @@ Friend NotInheritable Class OdbcSchemaReader
 
             Dim ST = C.GetSchema("Tables")
 
-            For Each R As DataRow In ST.Rows
+            ' The Tables collection holds tables only; views come from the Views collection.
+            For Each R As DataRow In ST.Rows.Cast(Of DataRow)().Concat(C.GetSchema("Views").Rows.Cast(Of DataRow)())
                 Dim TableType As String = ReadString(R, "TABLE_TYPE")
                 ' This is a substring test, so any type containing TABLE or VIEW is kept; rows
                 ' with an empty type are skipped.
@@ -105,26 +106,24 @@ Friend NotInheritable Class OdbcSchemaReader
                 End If
             Next
 
-            ' If the Indexes collection fails, keys stay unmarked and the tables are still
-            ' returned. Every indexed column is marked as indexed, and a column of a unique index
-            ' as a key.
-            Try
+            ' The Indexes collection needs a table name, so it is read a table at a time. If it
+            ' fails, that table's keys stay unmarked and the tables are still returned. Every
+            ' indexed column is marked as indexed, and a column of a unique index as a key.
+            For Each TT In Schema.Tables
+                Try
 
-                Dim SC2 = C.GetSchema("Indexes")
-                For Each R As DataRow In SC2.Rows
-                    Dim TN As String = ReadString(R, "TABLE_NAME")
-                    Dim CN As String = ReadString(R, "COLUMN_NAME")
-                    Dim TT = Schema.Tables.Find(Function(tx) String.Equals(tx.Name, TN, StringComparison.OrdinalIgnoreCase))
-                    If TT IsNot Nothing Then
+                    Dim SC2 = C.GetSchema("Indexes", New String() {Nothing, If(TT.SchemaName.Length = 0, Nothing, TT.SchemaName), TT.Name})
+                    For Each R As DataRow In SC2.Rows
+                        Dim CN As String = ReadString(R, "COLUMN_NAME")
                         Dim CT = TT.Columns.Find(Function(tx) String.Equals(tx.Name, CN, StringComparison.OrdinalIgnoreCase))
                         If CT IsNot Nothing Then
                             CT.IsPrimaryKey = CT.IsPrimaryKey OrElse ReadInt(R, "NON_UNIQUE") = 0
                             CT.IsIndexed = True
                         End If
-                    End If
-                Next
-            Catch
-            End Try
+                    Next
+                Catch
+                End Try
+            Next
 
         End Using
         Return Schema
