@@ -116,13 +116,13 @@ Public Class SqlGenerationTests
         IdentifierQuoter.IncludeSchemaNames = False
         Dim suffix = Guid.NewGuid().ToString("N").Substring(0, 10)
         Dim parentName = "qd_sgp_" & suffix, childName = "qd_sgc_" & suffix
+        Dim fillChild = $"INSERT INTO {childName} (id, pid, k) VALUES (1, 1, 1), (2, 1, 2), (3, 2, 2), (4, 2, 1)"
         Using connection = Connect(dialect, parentName)
-            Run(connection, $"CREATE TABLE {parentName} (id int PRIMARY KEY, flag int)",
-                $"CREATE TABLE {childName} (id int PRIMARY KEY, pid int)",
-                $"INSERT INTO {parentName} (id, flag) VALUES (1, 1), (2, 0)",
-                $"INSERT INTO {childName} (id, pid) VALUES (1, 1), (2, 1), (3, 2), (4, 2)")
+            Run(connection, $"CREATE TABLE {parentName} (id int PRIMARY KEY, k int, flag int)",
+                $"CREATE TABLE {childName} (id int PRIMARY KEY, pid int, k int)",
+                $"INSERT INTO {parentName} (id, k, flag) VALUES (1, 1, 1), (2, 2, 0)", fillChild)
             Try
-                Dim parent = DesignTable(parentName, "id", "flag"), child = DesignTable(childName, "id", "pid")
+                Dim parent = DesignTable(parentName, "id", "k", "flag"), child = DesignTable(childName, "id", "pid", "k")
                 Dim query As New QueryDefinition With {.CommandType = QueryCommandType.DeleteCommand, .TargetTableId = child.Id}
                 query.Tables.AddRange({parent, child})
                 ' The join's extra condition is an OR of two parts, which must not split the ON clause.
@@ -133,36 +133,13 @@ Public Class SqlGenerationTests
                 Assert.Equal("1", Run(connection, delete.CountSql))
                 Assert.Equal("2,3,4", Run(connection, delete.CommandSql, $"SELECT id FROM {childName} ORDER BY id"))
                 Assert.Equal("1,2", Run(connection, $"SELECT id FROM {parentName} ORDER BY id"))
-            Finally
-                Run(connection, $"DROP TABLE {childName}", $"DROP TABLE {parentName}")
-            End Try
-        End Using
-    End Sub
 
-    ' A two-column join keeps both columns, and an Or filter does not bypass the join.
-    <Theory>
-    <InlineData(CInt(DatabaseDialect.MySql))>
-    <InlineData(CInt(DatabaseDialect.PostgreSql))>
-    Public Sub JoinedDeleteKeepsEveryJoinColumnAndJoinsTheOrFilterToo(dialectValue As Integer)
-        Dim dialect = CType(dialectValue, DatabaseDialect)
-        IdentifierQuoter.QuoteOnlyWhenContainsSpaces = True
-        IdentifierQuoter.IncludeSchemaNames = False
-        Dim suffix = Guid.NewGuid().ToString("N").Substring(0, 10)
-        Dim parentName = "qd_sgp_" & suffix, childName = "qd_sgc_" & suffix
-        Using connection = Connect(dialect, parentName)
-            Run(connection, $"CREATE TABLE {parentName} (id int PRIMARY KEY, k int, flag int)",
-                $"CREATE TABLE {childName} (id int PRIMARY KEY, pid int, k int)",
-                $"INSERT INTO {parentName} (id, k, flag) VALUES (1, 1, 1), (2, 2, 0)",
-                $"INSERT INTO {childName} (id, pid, k) VALUES (1, 1, 1), (2, 1, 2), (3, 2, 2), (4, 2, 1)")
-            Try
-                Dim parent = DesignTable(parentName, "id", "k", "flag"), child = DesignTable(childName, "id", "pid", "k")
-                Dim query As New QueryDefinition With {.CommandType = QueryCommandType.DeleteCommand, .TargetTableId = child.Id}
-                query.Tables.AddRange({parent, child})
-                query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "pid", .RightTable = parent, .RightColumn = "id"})
+                ' A two-column join keeps both columns, and an Or filter does not bypass the join.
+                Run(connection, $"DELETE FROM {childName}", fillChild)
+                query.Joins(0).AdditionalCondition = Nothing
                 query.Joins.Add(New QueryJoin With {.LeftTable = child, .LeftColumn = "k", .RightTable = parent, .RightColumn = "k"})
-                query.Columns.Add(New QueryColumn With {.Table = parent, .SourceColumn = "flag", .Filter = "1"})
                 query.Columns.Add(New QueryColumn With {.Table = child, .SourceColumn = "id", .OrFilter = "4"})
-                Dim delete = QueryCommandBuilder.BuildCommand(query, dialect)
+                delete = QueryCommandBuilder.BuildCommand(query, dialect)
                 Assert.Equal("1", Run(connection, delete.CountSql))
                 Assert.Equal("2,3,4", Run(connection, delete.CommandSql, $"SELECT id FROM {childName} ORDER BY id"))
             Finally
