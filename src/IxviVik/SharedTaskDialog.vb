@@ -139,7 +139,7 @@ Public NotInheritable Class SharedTaskDialog
 	End Sub
 
 	Public Shared Sub MsgOk(ByVal Msg As String,ByVal DisplayIcon As MsgButtonsIconEnum,ByVal sTitle As String)
-	MsgOk(Msg,DisplayIcon,sTitle,DirectCast(Nothing,IWin32Window))
+	MsgOk(Msg,DisplayIcon,sTitle,Nothing)
 	End Sub
 
 	''' <summary>
@@ -788,7 +788,7 @@ Public NotInheritable Class SharedTaskDialog
 				' first tick at or past the limit, so closing can lag by up to one tick.
 				If wParam.ToUInt64() >= _timeoutMs Then
 					_timedOut = True
-					Dim result As IntPtr = SendMessage(hwnd, TDM_CLICK_BUTTON, New IntPtr(_buttonId), IntPtr.Zero)
+					SendMessage(hwnd, TDM_CLICK_BUTTON, New IntPtr(_buttonId), IntPtr.Zero)
 				End If
 			End If
 			' Returning 0 leaves the tick count running. Returning S_FALSE would reset it to zero.
