@@ -206,11 +206,11 @@ Public NotInheritable Class SharedTaskDialog
 
 	Try
 
-	Dim iIndex, iButton As Integer
+	Dim iButton, iRadioButton As Integer
 	Dim uResult As Integer
 
 	uResult =
-	TaskDialogIndirect(tdc, iIndex, iButton, Nothing) ' bring up window, wait here until it is closed
+	TaskDialogIndirect(tdc, iButton, iRadioButton, Nothing) ' bring up window, wait here until it is closed
 	' Only failure HRESULTs are negative. Success codes fall through.
 	If uResult < 0 Then Marshal.ThrowExceptionForHR(uResult)
 	Finally
@@ -298,11 +298,11 @@ Public NotInheritable Class SharedTaskDialog
 
 	Try
 
-	Dim iIndex, iButton As Integer
+	Dim iButton, iRadioButton As Integer
 	Dim uResult As Integer
 
 	uResult =
-	TaskDialogIndirect(tdc, iIndex, iButton, Nothing) ' bring up window, wait here until it is closed
+	TaskDialogIndirect(tdc, iButton, iRadioButton, Nothing) ' bring up window, wait here until it is closed
 	If uResult < 0 Then Marshal.ThrowExceptionForHR(uResult)
 	Finally
 	' Native code holds only a function pointer made from oDc. If the delegate were collected
@@ -649,7 +649,7 @@ Public NotInheritable Class SharedTaskDialog
 
 	Try
 
-	Dim iIndex, iButton As Integer
+	Dim iButton, iRadioButton As Integer
 	Dim uResult As Integer
 	' set up resulting button
 
@@ -690,21 +690,21 @@ Public NotInheritable Class SharedTaskDialog
 	End If
 
 	uResult =
-	TaskDialogIndirect(tdc, iIndex, iButton, Nothing) ' bring up window, wait here until it is closed
+	TaskDialogIndirect(tdc, iButton, iRadioButton, Nothing) ' bring up window, wait here until it is closed
 	If uResult < 0 Then Marshal.ThrowExceptionForHR(uResult)
 
 	If oCb IsNot Nothing Then
 		' On timeout, DefaultButton is returned exactly as the caller gave it, without reading
-		' iIndex.
+		' iButton.
 		If oCb.IsTimedOut Then
 		Return DefaultButton
 		End If
 	End If
 
 	' Guards against an id that TDR does not define, such as 0 when no button id was written.
-	If Not [Enum].IsDefined(GetType(TDR),iIndex) Then Return DefaultButton
+	If Not [Enum].IsDefined(GetType(TDR),iButton) Then Return DefaultButton
 
-	Return CType(System.Enum.ToObject(GetType(TDR),iIndex),TDR)
+	Return CType(System.Enum.ToObject(GetType(TDR),iButton),TDR)
 
 	Finally
 	GC.KeepAlive(oDc) ' make sure that oDc doesn't go away too soon
