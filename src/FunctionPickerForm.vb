@@ -81,8 +81,8 @@ Partial Friend NotInheritable Class FunctionPickerForm
             ' The columns set in the designer are replaced here with three columns.
             ' PopulateList adds exactly two sub-items per row to match them.
             lstFunctions.Columns.Clear()
-            Dim headerFunction = lstFunctions.Columns.Add(Localizer.GetText(StringTable.ReadString(37523), "Function"), 140, HorizontalAlignment.Left)
-            Dim headerSyntax = lstFunctions.Columns.Add(Localizer.GetText(StringTable.ReadString(13507), "Syntax"), 300, HorizontalAlignment.Left)
+            lstFunctions.Columns.Add(Localizer.GetText(StringTable.ReadString(37523), "Function"), 140, HorizontalAlignment.Left)
+            lstFunctions.Columns.Add(Localizer.GetText(StringTable.ReadString(13507), "Syntax"), 300, HorizontalAlignment.Left)
             lstFunctions.Columns.Add(Localizer.GetText(StringTable.ReadString(37540), "Category"), 120, HorizontalAlignment.Left)
 
         Finally
@@ -103,16 +103,12 @@ Partial Friend NotInheritable Class FunctionPickerForm
 
             For Each fn In _functions
                 If MatchesFilter(fn, filter) Then
-                    Dim nameValue As String = SafeString(fn.Name)
-                    Dim syntaxValue As String = GetSyntax(fn)
-                    Dim categoryValue As String = FormatCategory(fn)
-
-                    Dim item = New ListViewItem(nameValue)
-                    Dim subSyntax = item.SubItems.Add(syntaxValue)
-                    Dim subCategory = item.SubItems.Add(categoryValue)
+                    Dim item = New ListViewItem(SafeString(fn.Name))
+                    item.SubItems.Add(GetSyntax(fn))
+                    item.SubItems.Add(FormatCategory(fn))
                     item.Tag = fn
 
-                    Dim added = lstFunctions.Items.Add(item)
+                    lstFunctions.Items.Add(item)
                 End If
             Next
 

@@ -396,8 +396,7 @@ Friend NotInheritable Class QueryCommandBuilder
     End Function
 
     Private Shared Function EnsureParenthesized(condition As String) As String
-        Dim value = String.Concat(condition)
-        Dim trimmed = value.Trim()
+        Dim trimmed = String.Concat(condition).Trim()
         If trimmed.Length = 0 Then
             Return String.Empty
         End If

@@ -44,7 +44,7 @@ Partial Friend NotInheritable Class TableSelectionForm
                 Where(Function(z) String.IsNullOrWhiteSpace(txtSearch.Text) OrElse
                                     z.QualifiedName.IndexOf(txtSearch.Text.Trim(), StringComparison.OrdinalIgnoreCase) >= 0)
 
-            Dim index As Integer = list.Items.Add(table, checkedNames.Contains(table.QualifiedName))
+            list.Items.Add(table, checkedNames.Contains(table.QualifiedName))
         Next
     End Sub
 
