@@ -129,7 +129,7 @@ Public NotInheritable Class SqlConditionFormatter
             Return String.Empty
         End If
 
-        Return expressionSql & " " & prefix & "BETWEEN " & String.Join(" AND ", CType(formattedParts, IEnumerable(Of String)))
+        Return expressionSql & " " & prefix & "BETWEEN " & String.Join(" AND ", formattedParts)
     End Function
 
     Private Shared Function SplitList(ByVal value As String) As List(Of String)
@@ -242,7 +242,7 @@ Public NotInheritable Class SqlConditionFormatter
                     formattedItems.Add(FormatLiteralforType(item, dataType, targetDialect))
                 Next
 
-                Return "(" & String.Join(", ", CType(formattedItems, IEnumerable(Of String))) & ")"
+                Return "(" & String.Join(", ", formattedItems) & ")"
             End If
         End If
 
