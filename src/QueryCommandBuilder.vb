@@ -38,12 +38,12 @@ Friend NotInheritable Class QueryCommandBuilder
         ' never get schema prefixes and cannot pass validation with joins, so bare column
         ' names are enough.
         Dim whereClause = BuildWhereClause(queryModel, dialect, dialect <> DatabaseDialect.MicrosoftAccess AndAlso Not (dialect = DatabaseDialect.SQLite))
-        Dim joinedTables = GetJoins(queryModel, targetTable)
+        Dim targetJoins = GetJoins(queryModel, targetTable)
 
         If queryModel.CommandType = QueryCommandType.UpdateCommand Then
-            info.CommandSql = GenerateUpdateSql(queryModel, dialect, targetTable, joinedTables, whereClause)
+            info.CommandSql = GenerateUpdateSql(queryModel, dialect, targetTable, targetJoins, whereClause)
         Else
-            info.CommandSql = GenerateDeleteSql(queryModel, dialect, targetTable, joinedTables, whereClause)
+            info.CommandSql = GenerateDeleteSql(queryModel, dialect, targetTable, targetJoins, whereClause)
         End If
 
         ' whereClause is passed by value. Join conditions merged into it inside the PostgreSQL
@@ -152,7 +152,7 @@ Friend NotInheritable Class QueryCommandBuilder
     ''' Returns False for a missing model. Returns True only when some column has a non-blank
     ''' Filter or OrFilter.
     ''' </summary>
-    Public Shared Function HasColumns(queryModel As QueryDefinition) As Boolean
+    Public Shared Function HasFilters(queryModel As QueryDefinition) As Boolean
         If queryModel Is Nothing Then
             Return False
         End If
@@ -249,10 +249,10 @@ Friend NotInheritable Class QueryCommandBuilder
 
         For Each column In queryModel.Columns
             If Not String.IsNullOrWhiteSpace(column.Filter) Then
-                andConditions.Add(SqlConditionFormatter.BuildCondition(ReplaceSourcePlaceholder(queryModel, column, dialect, useQualified), column.Filter, GetColumnDataType(column), dialect))
+                andConditions.Add(SqlConditionFormatter.BuildCondition(GetColumnReference(queryModel, column, dialect, useQualified), column.Filter, GetColumnDataType(column), dialect))
             End If
             If Not String.IsNullOrWhiteSpace(column.OrFilter) Then
-                orConditions.Add(SqlConditionFormatter.BuildCondition(ReplaceSourcePlaceholder(queryModel, column, dialect, useQualified), column.OrFilter, GetColumnDataType(column), dialect))
+                orConditions.Add(SqlConditionFormatter.BuildCondition(GetColumnReference(queryModel, column, dialect, useQualified), column.OrFilter, GetColumnDataType(column), dialect))
             End If
         Next
 
@@ -272,13 +272,13 @@ Friend NotInheritable Class QueryCommandBuilder
     Private Shared Function GenerateCountSql(queryModel As QueryDefinition, dialect As DatabaseDialect, targetTable As QueryTable, whereClause As String) As String
         Dim countExpression As String
         Dim fromClause As String
-        Dim joinClause = whereClause
+        Dim countWhereClause = whereClause
 
         ' With joins, PostgreSQL counts over a comma-separated table list with the join
         ' conditions in WHERE. This matches the UPDATE form above.
         If dialect = DatabaseDialect.PostgreSql AndAlso queryModel.Joins.Count > 0 Then
             fromClause = String.Join(", ", queryModel.Tables.Select(Function(t) GetFromClause(queryModel, t, dialect, True)))
-            joinClause = AppendJoinsToWhere(GetJoinClauses(queryModel, dialect), joinClause)
+            countWhereClause = AppendJoinsToWhere(GetJoinClauses(queryModel, dialect), countWhereClause)
         Else
             If queryModel.Joins.Count > 0 Then
                 fromClause = GetJoinStatement(queryModel, dialect)
@@ -295,8 +295,8 @@ Friend NotInheritable Class QueryCommandBuilder
             countSql.AppendLine("    SELECT DISTINCT")
             countSql.Append("        ").AppendLine(keyColumnNames)
             countSql.Append("    FROM ").AppendLine(fromClause.Replace(Environment.NewLine, Environment.NewLine & "    "))
-            If Not String.IsNullOrWhiteSpace(joinClause) Then
-                countSql.Append("    WHERE ").AppendLine(joinClause)
+            If Not String.IsNullOrWhiteSpace(countWhereClause) Then
+                countSql.Append("    WHERE ").AppendLine(countWhereClause)
             End If
             countSql.Append(") AS JoinedRecords")
             countExpression = countSql.ToString().TrimEnd()
@@ -304,8 +304,8 @@ Friend NotInheritable Class QueryCommandBuilder
             Dim countSql = New StringBuilder()
             countSql.AppendLine("SELECT COUNT(*)")
             countSql.Append("FROM ").AppendLine(fromClause)
-            If Not String.IsNullOrWhiteSpace(joinClause) Then
-                countSql.Append("WHERE ").AppendLine(joinClause)
+            If Not String.IsNullOrWhiteSpace(countWhereClause) Then
+                countSql.Append("WHERE ").AppendLine(countWhereClause)
             End If
             countExpression = countSql.ToString().TrimEnd()
         End If
@@ -313,7 +313,7 @@ Friend NotInheritable Class QueryCommandBuilder
         Return countExpression
     End Function
 
-    Private Shared Function ReplaceSourcePlaceholder(queryModel As QueryDefinition, column As QueryColumn, dialect As DatabaseDialect, useQualified As Boolean) As String
+    Private Shared Function GetColumnReference(queryModel As QueryDefinition, column As QueryColumn, dialect As DatabaseDialect, useQualified As Boolean) As String
         ' A non-blank Expression replaces the column reference verbatim, whether or not it is
         ' qualified.
         If Not String.IsNullOrWhiteSpace(column.Expression) Then
@@ -402,7 +402,7 @@ Friend NotInheritable Class QueryCommandBuilder
         End If
         ' Only text containing OR is wrapped. An AND-only condition keeps its meaning when
         ' joined by AND to the equality test.
-        If Not HasBooleanOperator(trimmed) Then
+        If Not HasOrOperator(trimmed) Then
             Return trimmed
         End If
         ' Text that already starts with "(" and ends with ")" is wrapped too, as "(a) OR (b)" is
@@ -410,7 +410,7 @@ Friend NotInheritable Class QueryCommandBuilder
         Return String.Concat("(", trimmed, ")")
     End Function
 
-    Private Shared Function HasBooleanOperator(condition As String) As Boolean
+    Private Shared Function HasOrOperator(condition As String) As Boolean
         Dim normalized = String.Concat(condition).Trim()
         ' The spaces around OR keep words such as ORDER or COLOR from matching. The test
         ' ignores case.

@@ -259,7 +259,7 @@ Friend MustInherit Class QuerySqlBuilderBase
             Return String.Empty
         End If
 
-        If ContainsTopLevelOrKeyword(normalized) Then
+        If ContainsOrKeyword(normalized) Then
             Return $"({normalized})"
         End If
 
@@ -270,7 +270,7 @@ Friend MustInherit Class QuerySqlBuilderBase
     ''' This is a case-insensitive text match for OR as a space-bounded word or at either end. It
     ''' does not check parenthesis nesting.
     ''' </summary>
-    Private Shared Function ContainsTopLevelOrKeyword(value As String) As Boolean
+    Private Shared Function ContainsOrKeyword(value As String) As Boolean
         Dim trimmed = If(value, String.Empty).Trim()
         Return trimmed.IndexOf(" OR ", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                trimmed.StartsWith("OR ", StringComparison.OrdinalIgnoreCase) OrElse

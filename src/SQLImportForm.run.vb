@@ -14,7 +14,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		Dim command = QueryCommandBuilder.BuildCommand(_query, _connection.Dialect)
 		' AndAlso shows this prompt only for a command without columns; any answer other than Yes
 		' stops here.
-		If Not QueryCommandBuilder.HasColumns(_query) AndAlso IxviVik.SharedTaskDialog.MsgYesNo("Execute SQL?", IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, "Question: Asking User", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
+		If Not QueryCommandBuilder.HasFilters(_query) AndAlso IxviVik.SharedTaskDialog.MsgYesNo("Execute SQL?", IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, "Question: Asking User", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
 			statusLabel.Text = "Cancelled by User"
 			Exit Function
 		End If
