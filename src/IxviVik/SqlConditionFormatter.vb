@@ -75,7 +75,7 @@ Public NotInheritable Class SqlConditionFormatter
             Return splitBetween
         End If
 
-        Dim explicit As String = TryDecodeExplicitProviderCondition(expressionSql, current, dataType, targetDialect)
+        Dim explicit As String = TryExpandOrList(expressionSql, current, dataType, targetDialect)
         If explicit.Length > 0 Then
             Return explicit
         End If
@@ -86,8 +86,8 @@ Public NotInheritable Class SqlConditionFormatter
             Return expressionSql & " " & op & If(operand.Length > 0, " " & ReplaceStringLiteralsIfMissing(op, operand, dataType, targetDialect), String.Empty)
         End If
 
-        If LooksLikeProviderExpression(current) OrElse LooksLikeFinalValue(current) Then
-            Return expressionSql & " " & inferredPrefix & " " & FormatLiteralforType(current, dataType, targetDialect)
+        If LooksLikeLiteral(current) OrElse LooksLikeFinalValue(current) Then
+            Return expressionSql & " " & inferredPrefix & " " & FormatLiteralForType(current, dataType, targetDialect)
         End If
 
         Return current
@@ -122,7 +122,7 @@ Public NotInheritable Class SqlConditionFormatter
                 Continue For
             End If
 
-            formattedParts.Add(FormatLiteralforType(operand, dataType, targetDialect))
+            formattedParts.Add(FormatLiteralForType(operand, dataType, targetDialect))
         Next
 
         If formattedParts.Count = 0 Then
@@ -166,7 +166,7 @@ Public NotInheritable Class SqlConditionFormatter
         Return result
     End Function
 
-    Private Shared Function TryDecodeExplicitProviderCondition( _
+    Private Shared Function TryExpandOrList( _
         ByVal expressionSql As String, _
         ByVal targetSql As String, _
         ByVal dataType As String, _
@@ -210,7 +210,7 @@ Public NotInheritable Class SqlConditionFormatter
                 literal = literal.Substring(1).Trim()
             End If
 
-            If Not LooksLikeProviderExpression(literal) AndAlso Not LooksLikeFinalValue(literal) Then
+            If Not LooksLikeLiteral(literal) AndAlso Not LooksLikeFinalValue(literal) Then
                 Return String.Empty
             End If
 
@@ -218,7 +218,7 @@ Public NotInheritable Class SqlConditionFormatter
                 builder.Append(" OR ")
             End If
 
-            builder.Append(expressionSql).Append(" ").Append(keyword).Append(" ").Append(FormatLiteralforType(literal, dataType, targetDialect))
+            builder.Append(expressionSql).Append(" ").Append(keyword).Append(" ").Append(FormatLiteralForType(literal, dataType, targetDialect))
         Next
 
         builder.Append(")")
@@ -239,7 +239,7 @@ Public NotInheritable Class SqlConditionFormatter
                 Dim items As List(Of String) = SplitList(suffix.Substring(1, suffix.Length - 2))
                 Dim formattedItems As List(Of String) = New List(Of String)()
                 For Each item As String In items
-                    formattedItems.Add(FormatLiteralforType(item, dataType, targetDialect))
+                    formattedItems.Add(FormatLiteralForType(item, dataType, targetDialect))
                 Next
 
                 Return "(" & String.Join(", ", formattedItems) & ")"
@@ -251,18 +251,18 @@ Public NotInheritable Class SqlConditionFormatter
             If andIndex > 0 Then
                 Dim left As String = suffix.Substring(0, andIndex).Trim()
                 Dim right As String = suffix.Substring(andIndex + 5).Trim()
-                Return FormatLiteralforType(left, dataType, targetDialect) & " AND " & FormatLiteralforType(right, dataType, targetDialect)
+                Return FormatLiteralForType(left, dataType, targetDialect) & " AND " & FormatLiteralForType(right, dataType, targetDialect)
             End If
         End If
 
         If keyword = "LIKE" OrElse keyword = "NOT LIKE" Then
-            Return FormatLiteralforType(suffix, dataType, targetDialect)
+            Return FormatLiteralForType(suffix, dataType, targetDialect)
         End If
 
-        Return FormatLiteralforType(suffix, dataType, targetDialect)
+        Return FormatLiteralForType(suffix, dataType, targetDialect)
     End Function
 
-    Private Shared Function FormatLiteralforType( _
+    Private Shared Function FormatLiteralForType( _
         ByVal value As String, _
         ByVal dataType As String, _
         ByVal targetDialect As DatabaseDialect) As String
@@ -298,7 +298,7 @@ Public NotInheritable Class SqlConditionFormatter
             Return trimmed
         End If
 
-        If LooksLikeValue(trimmed) Then
+        If LooksLikeExpression(trimmed) Then
             Return trimmed
         End If
 
@@ -456,7 +456,7 @@ Public NotInheritable Class SqlConditionFormatter
         Return Char.IsLetter(trimmed(0))
     End Function
 
-    Private Shared Function LooksLikeValue(ByVal targetSql As String) As Boolean
+    Private Shared Function LooksLikeExpression(ByVal targetSql As String) As Boolean
         Return targetSql.IndexOf(" OR ", StringComparison.Ordinal) >= 0 OrElse _
                targetSql.IndexOf("(", StringComparison.Ordinal) >= 0 OrElse _
                targetSql.IndexOf(")", StringComparison.Ordinal) >= 0
@@ -494,7 +494,7 @@ Public NotInheritable Class SqlConditionFormatter
         Return String.Empty
     End Function
 
-    Private Shared Function LooksLikeProviderExpression(ByVal value As String) As Boolean
+    Private Shared Function LooksLikeLiteral(ByVal value As String) As Boolean
         Dim trimmed As String = value.Trim()
         If trimmed.Length = 0 Then
             Return False
