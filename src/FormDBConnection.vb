@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Try
             ' Set before the await so the status shows while the command runs.
             Me.statusLabel.Text = Localizer.Translate(StringTable.ReadString(78973), StringTable.ReadString(79014))
-            Dim affectedRows As Long = Await Me._persistedLayout.ExecuteNonQueryAsync(Me._connection, queryText)
+            Dim affectedRows As Long = Await Me._runningQuery.ExecuteNonQueryAsync(Me._connection, queryText)
             Return Me.ReportAffectedRows(commandType, affectedRows)
 
         Catch ex As OperationCanceledException

@@ -184,7 +184,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     '/// <summary>
     '/// Executes the current SQL against the selected connection.
     '/// </summary>
-    Private Sub OnExecuteClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnValidate.Click
+    Private Sub OnValidateClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnValidate.Click
         If _connection Is Nothing Then Return
         ' Pending grid edits are committed first so that the regenerated SQL and the model reflect
         ' them.

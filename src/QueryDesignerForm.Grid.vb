@@ -168,8 +168,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ) Handles grid.MouseDown
         ' Reset before any early exit, so a click that starts no drag leaves no stale state.
         _dragRowIndex = -1
-        _dragColumnIndex = -1
-        _dragging = False
+        _dropTargetIndex = -1
+        _dropAfterTarget = False
 
         If IsFormattingDisabled() Then
             Exit Sub
@@ -287,12 +287,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         ' Repaint only when the target row or the before/after side changes, so plain mouse
         ' movement over the same half-row causes no redraw.
-        If targetCollectionIndex <> _dragColumnIndex OrElse insertAfter <> _dragging Then
+        If targetCollectionIndex <> _dropTargetIndex OrElse insertAfter <> _dropAfterTarget Then
 
             Dim oldLineRect As Rectangle = _dragRectangle
 
-            _dragColumnIndex = targetCollectionIndex
-            _dragging = insertAfter
+            _dropTargetIndex = targetCollectionIndex
+            _dropAfterTarget = insertAfter
             _dragRectangle = GetDropIndicatorRect()
 
             InvalidateRect(oldLineRect)
@@ -330,12 +330,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Dim newIndex As Integer
 
             ' A negative target means no indicator was set, so the column goes to the end.
-            If _dragColumnIndex < 0 Then
+            If _dropTargetIndex < 0 Then
                 newIndex = _query.Columns.Count
-            ElseIf _dragging Then
-                newIndex = _dragColumnIndex + 1
+            ElseIf _dropAfterTarget Then
+                newIndex = _dropTargetIndex + 1
             Else
-                newIndex = _dragColumnIndex
+                newIndex = _dropTargetIndex
             End If
 
             Dim viewColumn As QueryColumn = _query.Columns(oldIndex)
@@ -394,15 +394,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     Private Function GetDropIndicatorRect() As Rectangle
-        If _dragColumnIndex < 0 OrElse _dragColumnIndex >= grid.Rows.Count Then
+        If _dropTargetIndex < 0 OrElse _dropTargetIndex >= grid.Rows.Count Then
             Return Rectangle.Empty
         End If
 
-        If grid.Rows(_dragColumnIndex).IsNewRow Then
+        If grid.Rows(_dropTargetIndex).IsNewRow Then
             Return Rectangle.Empty
         End If
 
-        Dim rowRect As Rectangle = grid.GetRowDisplayRectangle(_dragColumnIndex, False)
+        Dim rowRect As Rectangle = grid.GetRowDisplayRectangle(_dropTargetIndex, False)
 
         ' Rows scrolled out of view have an empty display rectangle and get no indicator.
         If rowRect.Width <= 0 OrElse rowRect.Height <= 0 Then
@@ -411,7 +411,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Dim lineY As Integer
 
-        If _dragging Then
+        If _dropAfterTarget Then
             lineY = rowRect.Bottom - 1
         Else
             lineY = rowRect.Top
@@ -453,8 +453,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Sub ClearDragState()
         Dim oldLineRect As Rectangle = _dragRectangle
 
-        _dragColumnIndex = -1
-        _dragging = False
+        _dropTargetIndex = -1
+        _dropAfterTarget = False
         _dragRectangle = Rectangle.Empty
 
         InvalidateRect(oldLineRect)

@@ -425,10 +425,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     Private Shared Function AreSqlEqual(left As String, right As String) As Boolean
         ' Ordinal: case or inner whitespace changes count as edits and force a reparse.
-        Return String.Equals(NormalizeSql2(left), NormalizeSql2(right), StringComparison.Ordinal)
+        Return String.Equals(NormalizeLineEndings(left), NormalizeLineEndings(right), StringComparison.Ordinal)
     End Function
 
-    Private Shared Function NormalizeSql2(sql As String) As String
+    Private Shared Function NormalizeLineEndings(sql As String) As String
         If sql Is Nothing Then
             Return String.Empty
         End If

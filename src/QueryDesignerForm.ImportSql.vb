@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     '  EVENTI — DB
     ' ══════════════════════════════════════════════════════════════════════════
 
-    Private Sub OnSaveSessionClick( sender As Object, e As EventArgs ) Handles btnImportSql.Click
+    Private Sub OnImportSqlClick( sender As Object, e As EventArgs ) Handles btnImportSql.Click
 
         ' Schema lookups during import need a connected schema; without one, only a message is
         ' shown.
@@ -195,7 +195,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Function FindTableForColumn( qualifier As String, colName As String, lookup As Dictionary( Of String, TableInfo
                         ) ) As TableInfo
         ' A qualifier, when present, takes priority over searching by column name.
-        Dim te As TableInfo = FindTableByName2( qualifier, lookup )
+        Dim te As TableInfo = FindSchemaTableByQualifier( qualifier, lookup )
         If te IsNot Nothing Then Return te
 
         If String.IsNullOrWhiteSpace( qualifier ) AndAlso Not String.IsNullOrWhiteSpace( colName ) Then
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Return Nothing
     End Function
 
-    Private Function FindTableByName2( qualifier As String, lookup As Dictionary( Of String, TableInfo
+    Private Function FindSchemaTableByQualifier( qualifier As String, lookup As Dictionary( Of String, TableInfo
                         ) ) As TableInfo
         ' A blank qualifier never matches; the caller then falls back to searching by column name.
         If String.IsNullOrWhiteSpace( qualifier ) Then Return Nothing
@@ -388,7 +388,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         txtTop.Text = If(_query.TopCount.HasValue, _query.TopCount.Value.ToString(), String.Empty)
 
         RebuildGridRows()
-        AggiornaNotaGruppiConError()
+        MarkUngroupedColumns()
 
         RefreshSql( True )
         ' Imported content has not been saved yet, so the designer is marked dirty.
@@ -400,7 +400,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' valid SQL, so its Group By cell gets an error note. Rows were just rebuilt, so the others
     ''' carry none.
     ''' </summary>
-    Private Sub AggiornaNotaGruppiConError( )
+    Private Sub MarkUngroupedColumns( )
         Dim grouped As Boolean = _query.Columns.Any( Function( c ) c.GroupBy OrElse Not String.IsNullOrWhiteSpace( c.Aggregate ) )
         For Each row As DataGridViewRow In grid.Rows
             Dim col As QueryColumn = TryCast( row.Tag, QueryColumn )

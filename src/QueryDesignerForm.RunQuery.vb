@@ -20,14 +20,14 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		End If
 		' Each run replaces the previous CancellableQuery before confirmation, even when the user
 		' then cancels.
-		_persistedLayout = New CancellableQuery()
+		_runningQuery = New CancellableQuery()
 		Dim confirmed As Boolean = Await CheckCountAsync(command, _query.CommandType)
 		If Not confirmed Then
 			statusLabel.Text = "Cancelled by User"
 			Exit Function
 		End If
 		' Runs only after both checks pass.
-		Dim affectedRecords As Integer = Await _persistedLayout.ExecuteNonQueryAsync(_connection, command.CommandSql)
+		Dim affectedRecords As Integer = Await _runningQuery.ExecuteNonQueryAsync(_connection, command.CommandSql)
 
 		ReportAffectedRows(_query.CommandType, affectedRecords)
     End Function

@@ -28,12 +28,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
             ChangeExecutionStateUI(True)
             statusLabel.Text = Localizer.Translate(StringTable.ReadString(78182), StringTable.ReadString(78201))
             If Not btnFormatSql.Checked Then
-                Await PreviewTableAsync(editor.SelectedTextIfAny, Nothing)
+                Await RunSqlTextAsync(editor.SelectedTextIfAny, Nothing)
             ElseIf _query.CommandType = QueryCommandType.SelectCommand Then
                 ' Kept in a field so the running query can be cancelled while it is awaited, and
                 ' so the Catch below can tell a cancel from a real error.
-                _persistedLayout = New CancellableQuery()
-                Dim dt = Await _persistedLayout.GetDataTableAsync(_connection, editor.SelectedTextIfAny)
+                _runningQuery = New CancellableQuery()
+                Dim dt = Await _runningQuery.GetDataTableAsync(_connection, editor.SelectedTextIfAny)
                 ' A Nothing table only sets the failure status; no dialog is shown.
                 If dt Is Nothing Then
                     statusLabel.Text = Localizer.Translate(StringTable.ReadString(78348), StringTable.ReadString(78377))
@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 End Using
             Else
                 ' With the formatter on, a non-select command goes through
-                ' RunQueryAsync instead of PreviewTableAsync.
+                ' RunQueryAsync instead of RunSqlTextAsync.
                 Await RunQueryAsync()
             End If
 
@@ -56,7 +56,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Catch ex As Exception
             ' A cancel can surface as a provider exception rather than OperationCanceledException,
             ' so the cancel flag is checked before reporting an error.
-            If _persistedLayout IsNot Nothing AndAlso _persistedLayout.IsCancelRequested Then
+            If _runningQuery IsNot Nothing AndAlso _runningQuery.IsCancelRequested Then
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78258), StringTable.ReadString(78295))
             Else
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78348), StringTable.ReadString(78377))
@@ -65,14 +65,14 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Finally
             ' Cleared so a later run's Catch cannot see this query's cancel flag.
-            _persistedLayout = Nothing
+            _runningQuery = Nothing
             ChangeExecutionStateUI(False)
         End Try
     End Sub
 
     ''' <summary>Cancels the running query; the run's Catch then reports the cancel.</summary>
     Private Sub btnCancelQuery_Click(sender As Object, e As EventArgs) Handles btnCancelQuery.Click
-        If _persistedLayout IsNot Nothing Then _persistedLayout.Cancel()
+        If _runningQuery IsNot Nothing Then _runningQuery.Cancel()
     End Sub
 
     ''' <summary>While a run is going on, Execute is disabled, Cancel enabled and the wait cursor shown; the reverse afterwards.</summary>
@@ -83,11 +83,11 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     ''' <summary>Runs the given sql command. A select command shows its result set in the results window, any other command is executed after confirmation and its affected rows count is reported.</summary>
-    Private Async Function PreviewTableAsync(tableName As String, table As QueryDefinition) As Task
+    Private Async Function RunSqlTextAsync(tableName As String, table As QueryDefinition) As Task
         ' This replaces any query the caller stored; the caller's Finally clears it.
-        _persistedLayout = New CancellableQuery()
+        _runningQuery = New CancellableQuery()
         If IsSqlSelectCommand(tableName) Then
-            Dim dt = Await _persistedLayout.GetDataTableAsync(_connection, tableName)
+            Dim dt = Await _runningQuery.GetDataTableAsync(_connection, tableName)
             If dt Is Nothing Then
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78348), StringTable.ReadString(78377))
                 Return
@@ -106,7 +106,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78664), StringTable.ReadString(78701))
                 Return
             End If
-            affectedRows = Await _persistedLayout.ExecuteNonQueryAsync(_connection, tableName)
+            affectedRows = Await _runningQuery.ExecuteNonQueryAsync(_connection, tableName)
             ReportAffectedRows(QueryCommandType.Unknown, affectedRows)
         End If
     End Function
@@ -153,7 +153,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     ''' <summary>Counts the rows the command will touch through the running CancellableQuery, so Cancel stops the count too, and asks with that count; True on Yes.</summary>
     Private Async Function ConfirmRowCountAsync(countSql As String, commandType As QueryCommandType) As Task(Of Boolean)
-        Dim count = Await _persistedLayout.ExecuteScalarInt64Async(_connection, countSql)
+        Dim count = Await _runningQuery.ExecuteScalarInt64Async(_connection, countSql)
         Return SharedTaskDialog.MsgYesNo(String.Format(Localizer.Translate("RunSql.ConfirmRowCount", "{0} rows will be affected. Execute SQL?"), count.ToString(StringTable.ReadString(63094))), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, Localizer.Translate("RunSql.ConfirmTitle", "Question: Asking User"), SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) = SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes
     End Function
 

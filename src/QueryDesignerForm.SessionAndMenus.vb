@@ -294,15 +294,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     Private Sub btnRefreshTree_Click(sender As Object, e As EventArgs) Handles btnRefreshTree.Click
-        _remover.RefreshIfConnected()
+        _tableDialogs.RefreshIfConnected()
     End Sub
 
     Private Sub btnCreateDatabase_Click(sender As Object, e As EventArgs) Handles btnCreateDatabase.Click
-        _remover.ShowDatabaseInfo()
+        _tableDialogs.ShowDatabaseInfo()
     End Sub
 
     Private Sub btnExecuteProfiler_Click(sender As Object, e As EventArgs) Handles btnExecuteProfiler.Click
-        If Not (useProfiler()) Then
+        If Not (CanUseProfiler()) Then
             SharedTaskDialog.MsgOk(Localizer.Translate(StringTable.ReadString(77293), StringTable.ReadString(77344)), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Localizer.Translate(StringTable.ReadString(69381), StringTable.ReadString(69412)), Me)
             Return
         End If
@@ -335,7 +335,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' <summary>
     ''' The profiler works only on a SQL Server connection.
     ''' </summary>
-    Private Function useProfiler() As Boolean
+    Private Function CanUseProfiler() As Boolean
         Return _connection IsNot Nothing AndAlso _connection.Dialect = DatabaseDialect.SqlServer
     End Function
 
@@ -397,15 +397,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 
     Private Sub btnCreateTable_Click(sender As Object, e As EventArgs) Handles btnCreateTable.Click
-        _remover.EditConnection()
+        _tableDialogs.EditConnection()
     End Sub
 
     Private Sub btnCreateIndex_Click(sender As Object, e As EventArgs) Handles btnCreateIndex.Click
-        _remover.EditSchema()
+        _tableDialogs.EditSchema()
     End Sub
 
     Private Sub btnCreateView_Click(sender As Object, e As EventArgs) Handles btnCreateView.Click
-        _remover.EditDatabaseSettings()
+        _tableDialogs.EditDatabaseSettings()
     End Sub
 
     Private Sub QueryDesignerForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
@@ -413,9 +413,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' These shortcuts only fire without Ctrl or Shift. F5 opens the SQL designer and F10
         ' refreshes the connection.
         If e.KeyCode = Keys.F5 Then
-            OnSaveSessionClick(btnImportSql, EventArgs.Empty)
+            OnImportSqlClick(btnImportSql, EventArgs.Empty)
         ElseIf e.KeyCode = Keys.F10 Then
-            _remover.RefreshIfConnected()
+            _tableDialogs.RefreshIfConnected()
         End If
     End Sub
 

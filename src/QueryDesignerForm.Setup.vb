@@ -57,11 +57,11 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		btnCreateTable.Text = Localizer.GetMessage(StringTable.ReadString(52925), StringTable.ReadString(52948))
 		btnCreateView.Text = Localizer.GetMessage(StringTable.ReadString(58607), StringTable.ReadString(58628))
 		btnCreateIndex.Text = Localizer.GetMessage(StringTable.ReadString(53266), StringTable.ReadString(53289))
-		If (_contextCopyItem IsNot Nothing) Then
-			_contextCopyItem.Text = Localizer.GetMessage(StringTable.ReadString(53617), StringTable.ReadString(53636))
+		If (_contextEditTableItem IsNot Nothing) Then
+			_contextEditTableItem.Text = Localizer.GetMessage(StringTable.ReadString(53617), StringTable.ReadString(53636))
 		End If
-		If (_contextPasteItem IsNot Nothing) Then
-			_contextPasteItem.Text = Localizer.GetMessage(StringTable.ReadString(39005), StringTable.ReadString(38015))
+		If (_contextAddToDiagramItem IsNot Nothing) Then
+			_contextAddToDiagramItem.Text = Localizer.GetMessage(StringTable.ReadString(39005), StringTable.ReadString(38015))
 		End If
 		If (_contextDeleteItem IsNot Nothing) Then
 			_contextDeleteItem.Text = Localizer.GetMessage(StringTable.ReadString(69603), StringTable.ReadString(69618))
@@ -169,17 +169,17 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			OrElse String.Equals(normalized_, StringTable.ReadString(70976), StringComparison.OrdinalIgnoreCase)
 	End Function
 
-	Private Sub OnFormLoad(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+	Private Sub OnFormShown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
 		btnQuoteOnlySpaces.Checked = IxviVik.UiSettingsStore.LoadQuoteOnlyWhenContainsSpaces()
 		IdentifierQuoter.QuoteOnlyWhenContainsSpaces = btnQuoteOnlySpaces.Checked
 		btnIncludeSchema.Checked = IxviVik.UiSettingsStore.LoadIncludeSchemaNames()
 		IdentifierQuoter.IncludeSchemaNames = btnIncludeSchema.Checked
-		' _sessionDirty works as a once-only guard here: the quote options above are reloaded on
+		' _layoutRestored works as a once-only guard here: the quote options above are reloaded on
 		' every call, but the layout below is restored only on the first.
-		If _sessionDirty Then
+		If _layoutRestored Then
 			Return
 		End If
-		_sessionDirty = True
+		_layoutRestored = True
 
 		Dim mainWidth_ As Integer = splitOuter.ClientSize.Width
 		' With no width yet the designer layout stays; since the flag is already set, this is not
@@ -245,8 +245,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			e.Cancel = True
 			Return
 		End If
-		If _persistedLayout IsNot Nothing Then
-			_persistedLayout.Cancel()
+		If _runningQuery IsNot Nothing Then
+			_runningQuery.Cancel()
 		End If
 		' The culture is saved with the layout, so the language is kept between sessions.
 		IxviVik.UiSettingsStore.SaveLayout(
@@ -312,10 +312,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	''' </summary>
 	Private Sub BuildContextMenu()
 		_contextMenu = New ContextMenuStrip()
-		_contextCopyItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _remover.EditTable(TryCast(tree.SelectedNode?.Tag, TableInfo)))
-		_contextPasteItem = New ToolStripMenuItem(StringTable.ReadString(38015), Nothing, Sub() diagram_TableDropped(TryCast(tree.SelectedNode?.Tag, TableInfo), New Point(30, 30)))
+		_contextEditTableItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _tableDialogs.EditTable(TryCast(tree.SelectedNode?.Tag, TableInfo)))
+		_contextAddToDiagramItem = New ToolStripMenuItem(StringTable.ReadString(38015), Nothing, Sub() diagram_TableDropped(TryCast(tree.SelectedNode?.Tag, TableInfo), New Point(30, 30)))
 		_contextDeleteItem = New ToolStripMenuItem(StringTable.ReadString(69618), Nothing, AddressOf DeleteSelectedItem)
-		_contextMenu.Items.AddRange(New ToolStripItem() {_contextCopyItem, _contextPasteItem, _contextDeleteItem})
+		_contextMenu.Items.AddRange(New ToolStripItem() {_contextEditTableItem, _contextAddToDiagramItem, _contextDeleteItem})
 		tree.ContextMenuStrip = _contextMenu
 	End Sub
 

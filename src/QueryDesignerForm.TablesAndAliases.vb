@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         If selectedNode Is Nothing Then Return
 
-        If _remover Is Nothing Then Return
+        If _tableDialogs Is Nothing Then Return
 
         Dim table As TableInfo = TryCast(selectedNode.Tag, TableInfo)
         Dim column As ColumnInfo = TryCast(selectedNode.Tag, ColumnInfo)
@@ -38,9 +38,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
             If IxviVik.SharedTaskDialog.MsgYesNo(Question, IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes, Localizer.Translate(StringTable.ReadString(42743), StringTable.ReadString(42758)), IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) = IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
                 Dim Ok As Boolean
                 If column IsNot Nothing Then
-                    Ok = _remover.TryCreateTable(table, column)
+                    Ok = _tableDialogs.TryCreateTable(table, column)
                 Else
-                    Ok = _remover.TryCreateTable(table)
+                    Ok = _tableDialogs.TryCreateTable(table)
                 End If
                 ' References are dropped only when the remover reports success.
                 If Ok Then

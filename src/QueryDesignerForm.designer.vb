@@ -92,19 +92,19 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private _schema As DatabaseSchema
     Private _isLoading As Boolean
     Private _dragRowIndex As Integer = -1
-    Private _dragColumnIndex As Integer = -1
-    Private _dragging As Boolean
+    Private _dropTargetIndex As Integer = -1
+    Private _dropAfterTarget As Boolean
     Private _dragStartPoint As System.Drawing.Point
     Private _dragRectangle As System.Drawing.Rectangle = System.Drawing.Rectangle.Empty
-    Private _persistedLayout As CancellableQuery
-    Private _sessionDirty As Boolean
+    Private _runningQuery As CancellableQuery
+    Private _layoutRestored As Boolean
     Private _isSyncing As Boolean
     Private _documentPath As String = String.Empty
     Private _isDirty As Boolean
-    Private _remover As TableDialogController = Nothing
+    Private _tableDialogs As TableDialogController = Nothing
     Private _contextMenu As System.Windows.Forms.ContextMenuStrip = Nothing
-    Private _contextCopyItem As System.Windows.Forms.ToolStripMenuItem = Nothing
-    Private _contextPasteItem As System.Windows.Forms.ToolStripMenuItem = Nothing
+    Private _contextEditTableItem As System.Windows.Forms.ToolStripMenuItem = Nothing
+    Private _contextAddToDiagramItem As System.Windows.Forms.ToolStripMenuItem = Nothing
     Private _contextDeleteItem As System.Windows.Forms.ToolStripMenuItem = Nothing
 
     Public Sub New()
@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         diagram.SetQuery(_query)
         editor.SetSchema(_schema, _query, DialectCatalog.ResolveDialectOrDefault(_connection))
         UpdateStatus()
-        _remover = TableDialogController.Create(Me, AddressOf GetConnectionInfo, AddressOf ConnectToDatabase)
+        _tableDialogs = TableDialogController.Create(Me, AddressOf GetConnectionInfo, AddressOf ConnectToDatabase)
         BuildContextMenu()
     End Sub
 End Class

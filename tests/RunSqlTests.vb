@@ -29,7 +29,7 @@ Public Class RunSqlTests
             Assert.False(form.btnExecute.Enabled)
             Assert.True(form.btnCancelQuery.Enabled)
             Dim query As New CancellableQuery()
-            GetType(QueryDesignerForm).GetField("_persistedLayout", flags).SetValue(form, query)
+            GetType(QueryDesignerForm).GetField("_runningQuery", flags).SetValue(form, query)
             form.btnCancelQuery.PerformClick()
             Assert.True(query.IsCancelRequested)
             setRunning.Invoke(form, New Object() {False})
