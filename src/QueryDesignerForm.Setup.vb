@@ -21,16 +21,16 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	''' Does nothing when the grid or the column is missing; the current header text is the
 	''' fallback.
 	''' </summary>
-	Private Sub SetColumnHeader(ByVal key_ As String, ByVal resource_ As String)
+	Private Sub SetColumnHeader(ByVal columnName As String, ByVal resourceKey As String)
 		If (grid Is Nothing) Then
 			Return
 		End If
-		If (grid.Columns.Contains(key_)) Then
-			Dim col_ As DataGridViewColumn = grid.Columns(key_)
-			If (col_ Is Nothing) Then
+		If (grid.Columns.Contains(columnName)) Then
+			Dim column As DataGridViewColumn = grid.Columns(columnName)
+			If (column Is Nothing) Then
 				Return
 			End If
-			col_.HeaderText = Localizer.GetMessage(resource_, col_.HeaderText)
+			column.HeaderText = Localizer.GetMessage(resourceKey, column.HeaderText)
 		End If
 	End Sub
 	''' <summary>
@@ -39,8 +39,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	''' near the end so relabeling leaves the chosen command unchanged.
 	''' </summary>
 	Private Sub ApplyLocalizedText()
-		Dim i_ As Int32
-		i_ = cboCommand.SelectedIndex
+		Dim commandIndex As Int32
+		commandIndex = cboCommand.SelectedIndex
 		Me.Text = Localizer.GetMessage(StringTable.ReadString(69133), Me.Text)
 		If (tree.Nodes.ContainsKey(StringTable.ReadString(69152))) Then
 			tree.Nodes(StringTable.ReadString(69152)).Text = Localizer.GetMessage(StringTable.ReadString(69163), StringTable.ReadString(69152))
@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		' Setting SelectedIndex raises cboLanguage.SelectedIndexChanged, but OnLanguageChanged
 		' then sees the culture already matches and returns, so this cannot recurse.
 		cboLanguage.SelectedIndex = If(String.Equals(Localizer.CultureName, StringTable.ReadString(13570), StringComparison.OrdinalIgnoreCase), 1, 0)
-		cboCommand.SelectedIndex = i_
+		cboCommand.SelectedIndex = commandIndex
 		UpdateTitle()
 		UpdateCommandControls()
 		RefreshControlStates()
@@ -146,27 +146,27 @@ Partial Friend NotInheritable Class QueryDesignerForm
 			Return
 		End If
 
-		Dim targetLanguage_ As String = If(cboLanguage.SelectedIndex = 1, StringTable.ReadString(13570), StringTable.ReadString(59150))
+		Dim targetLanguage As String = If(cboLanguage.SelectedIndex = 1, StringTable.ReadString(13570), StringTable.ReadString(59150))
 		' Returning when the culture already matches stops the reapply loop started by
 		' ApplyLocalizedText setting SelectedIndex.
-		If String.Equals(Localizer.CultureName, targetLanguage_, StringComparison.OrdinalIgnoreCase) Then
+		If String.Equals(Localizer.CultureName, targetLanguage, StringComparison.OrdinalIgnoreCase) Then
 			Return
 		End If
 		' The editor text is tested before the culture switch; only text that matches is
 		' regenerated afterwards, and any other SQL in the editor is kept as is.
-		Dim hadSqlFromTextSelecta_ As Boolean = MatchesLanguageFlag(editor.EditorText)
-		Localizer.SetCulture(targetLanguage_)
+		Dim matchedLanguageFlag As Boolean = MatchesLanguageFlag(editor.EditorText)
+		Localizer.SetCulture(targetLanguage)
 		ApplyLocalizedText()
-		If hadSqlFromTextSelecta_ Then
+		If matchedLanguageFlag Then
 			RefreshSql(True)
 		End If
 	End Sub
-	Private Shared Function MatchesLanguageFlag(ByVal text_ As String) As Boolean
+	Private Shared Function MatchesLanguageFlag(ByVal text As String) As Boolean
 		' Nothing counts as empty; the text is trimmed and compared case-insensitively against two
 		' fixed values.
-		Dim normalized_ As String = If(text_, String.Empty).Trim()
-		Return String.Equals(normalized_, StringTable.ReadString(70909), StringComparison.OrdinalIgnoreCase) _
-			OrElse String.Equals(normalized_, StringTable.ReadString(70976), StringComparison.OrdinalIgnoreCase)
+		Dim normalized As String = If(text, String.Empty).Trim()
+		Return String.Equals(normalized, StringTable.ReadString(70909), StringComparison.OrdinalIgnoreCase) _
+			OrElse String.Equals(normalized, StringTable.ReadString(70976), StringComparison.OrdinalIgnoreCase)
 	End Function
 
 	Private Sub OnFormShown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
@@ -181,37 +181,37 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		End If
 		_layoutRestored = True
 
-		Dim mainWidth_ As Integer = splitOuter.ClientSize.Width
+		Dim mainWidth As Integer = splitOuter.ClientSize.Width
 		' With no width yet the designer layout stays; since the flag is already set, this is not
 		' retried.
-		If mainWidth_ <= 0 Then
+		If mainWidth <= 0 Then
 			Return
 		End If
 
-		Dim savedTreeWidth_ As Int32? = IxviVik.UiSettingsStore.LoadTreePanelWidth()
+		Dim savedTreeWidth As Int32? = IxviVik.UiSettingsStore.LoadTreePanelWidth()
 		' Without a saved width the tree takes 20%, e.g. 1000 px gives 200.
-		Dim targetTreeWidth_ As Integer = If(savedTreeWidth_.HasValue, savedTreeWidth_.Value, CInt(mainWidth_ * 0.2))
+		Dim targetTreeWidth As Integer = If(savedTreeWidth.HasValue, savedTreeWidth.Value, CInt(mainWidth * 0.2))
 		' Keeps Panel2MinSize and the splitter itself on the right, e.g. 1000 - 25 - 4 = 971; the
 		' outer Max keeps the value at least Panel1MinSize when the window is narrow.
-		Dim maxTreeWidth_ As Integer = Math.Max(splitOuter.Panel1MinSize, mainWidth_ - splitOuter.Panel2MinSize - splitOuter.SplitterWidth)
+		Dim maxTreeWidth As Integer = Math.Max(splitOuter.Panel1MinSize, mainWidth - splitOuter.Panel2MinSize - splitOuter.SplitterWidth)
 		' A saved width from a larger window is clamped so SplitContainer accepts it instead of
 		' throwing.
-		splitOuter.SplitterDistance = Math.Max(splitOuter.Panel1MinSize, Math.Min(targetTreeWidth_, maxTreeWidth_))
+		splitOuter.SplitterDistance = Math.Max(splitOuter.Panel1MinSize, Math.Min(targetTreeWidth, maxTreeWidth))
 
-		Dim mainHeight_ As Integer = splitMain.ClientSize.Height
-		If mainHeight_ > 0 Then
-			Dim savedMainSplit_ As Int32? = IxviVik.UiSettingsStore.LoadMainSplitterDistance()
+		Dim mainHeight As Integer = splitMain.ClientSize.Height
+		If mainHeight > 0 Then
+			Dim savedMainSplit As Int32? = IxviVik.UiSettingsStore.LoadMainSplitterDistance()
 			' Default is one third of the height, e.g. 600 px gives 200.
-			Dim targetMainSplit_ As Integer = If(savedMainSplit_.HasValue, savedMainSplit_.Value, CInt(mainHeight_ / 3.0))
-			splitMain.SplitterDistance = ClampSplitterDistance(splitMain, targetMainSplit_)
+			Dim targetMainSplit As Integer = If(savedMainSplit.HasValue, savedMainSplit.Value, CInt(mainHeight / 3.0))
+			splitMain.SplitterDistance = ClampSplitterDistance(splitMain, targetMainSplit)
 		End If
 
-		Dim lowerHeight_ As Integer = splitLower.ClientSize.Height
-		If lowerHeight_ > 0 Then
-			Dim savedLowerSplit_ As Int32? = IxviVik.UiSettingsStore.LoadLowerSplitterDistance()
+		Dim lowerHeight As Integer = splitLower.ClientSize.Height
+		If lowerHeight > 0 Then
+			Dim savedLowerSplit As Int32? = IxviVik.UiSettingsStore.LoadLowerSplitterDistance()
 			' Default is half of the lower area, e.g. 400 px gives 200.
-			Dim targetLowerSplit_ As Integer = If(savedLowerSplit_.HasValue, savedLowerSplit_.Value, CInt(lowerHeight_ / 2.0))
-			splitLower.SplitterDistance = ClampSplitterDistance(splitLower, targetLowerSplit_)
+			Dim targetLowerSplit As Integer = If(savedLowerSplit.HasValue, savedLowerSplit.Value, CInt(lowerHeight / 2.0))
+			splitLower.SplitterDistance = ClampSplitterDistance(splitLower, targetLowerSplit)
 		End If
 		LicenseManager.CheckLicense(False)
 	End Sub
@@ -324,17 +324,17 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		If e.Button = MouseButtons.Right Then tree.SelectedNode = e.Node
 	End Sub
 
-	Private Shared Function ClampSplitterDistance(ByVal split_ As SplitContainer, ByVal distance_ As Integer) As Integer
+	Private Shared Function ClampSplitterDistance(ByVal split As SplitContainer, ByVal distance As Integer) As Integer
 		' The same limits as the tree width: at least Panel1MinSize, and room for Panel2MinSize and
 		' the splitter itself.
-		Dim size_ As Integer = If(split_.Orientation = Orientation.Horizontal, split_.ClientSize.Height, split_.ClientSize.Width)
-		Return Math.Max(split_.Panel1MinSize, Math.Min(distance_, size_ - split_.Panel2MinSize - split_.SplitterWidth))
+		Dim size As Integer = If(split.Orientation = Orientation.Horizontal, split.ClientSize.Height, split.ClientSize.Width)
+		Return Math.Max(split.Panel1MinSize, Math.Min(distance, size - split.Panel2MinSize - split.SplitterWidth))
 	End Function
 
 	Private Sub btnConnect_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConnect.Click
-		Using dialog_ As New ConnectionEditorForm(_connection)
-			If dialog_.ShowDialog(Me) <> DialogResult.OK Then Return
-			_connection = dialog_.ConnectionInfo
+		Using dialog As New ConnectionEditorForm(_connection)
+			If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+			_connection = dialog.ConnectionInfo
 		End Using
 		' A history that cannot be written is reported, and the connection still goes ahead.
 		Try
