@@ -613,9 +613,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' Distinct and top are both reread on either change. Text that is not a positive integer,
         ' including 0 or empty, clears the top count.
         _query.Distinct = cboDistinct.Checked
-        Dim select1 As Integer
-        If Integer.TryParse(txtTop.Text, select1) AndAlso select1 > 0 Then
-            _query.TopCount = select1
+        Dim topCount As Integer
+        If Integer.TryParse(txtTop.Text, topCount) AndAlso topCount > 0 Then
+            _query.TopCount = topCount
         Else
             _query.TopCount = Nothing
         End If

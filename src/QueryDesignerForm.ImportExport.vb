@@ -12,12 +12,12 @@ Friend NotInheritable Partial Class QueryDesignerForm
 
         ' Import passes SwitchState.Off to the wizard and export passes SwitchState.On. A form
         ' shown with ShowDialog is not disposed when it closes, so Using releases it.
-        Using q As New CopyWizard(_connection, SwitchState.Off)
-            Dim v = q.ShowDialog(Me)
+        Using wizard As New CopyWizard(_connection, SwitchState.Off)
+            Dim v = wizard.ShowDialog(Me)
 
             ' Success comes from CopyCompleted, not the dialog result. The reconnect therefore
             ' runs only when a copy actually finished, whichever way the dialog closed.
-            If q.CopyCompleted Then
+            If wizard.CopyCompleted Then
                 ' Reconnecting refreshes the connection so that imported tables and data show up.
                 ConnectToDatabase()
             End If
@@ -32,13 +32,13 @@ Friend NotInheritable Partial Class QueryDesignerForm
             Return
         End If
         ' Export opens the wizard in the opposite direction from import.
-        Dim c As New CopyWizard(_connection, SwitchState.On)
+        Dim wizard As New CopyWizard(_connection, SwitchState.On)
 
         Try
-            Dim v = c.ShowDialog(Me)
+            Dim v = wizard.ShowDialog(Me)
         Finally
-            If c IsNot Nothing Then
-                c.Dispose()
+            If wizard IsNot Nothing Then
+                wizard.Dispose()
             End If
         End Try
 

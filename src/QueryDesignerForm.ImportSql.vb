@@ -414,15 +414,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Sub ApplyGroupBys( page As SavedQuery, tiDict As Dictionary( Of String, QueryTable
                         ) )
         For Each gby As GroupByEntry In page.GroupBys
-            Dim gridRow As QueryColumn
+            Dim column As QueryColumn
             If Not String.IsNullOrWhiteSpace( gby.Expression _
                                               ) Then
-                gridRow = GetOrAddColumn( gby.Expression, False )
+                column = GetOrAddColumn( gby.Expression, False )
             Else
-                gridRow = ResolveColumn( gby.Qualifier, gby.ColumnName, tiDict, True )
+                column = ResolveColumn( gby.Qualifier, gby.ColumnName, tiDict, True )
             End If
             ' A GROUP BY entry that resolves to no column is skipped without an error.
-            If gridRow IsNot Nothing Then gridRow.GroupBy = True
+            If column IsNot Nothing Then column.GroupBy = True
         Next
     End Sub
 

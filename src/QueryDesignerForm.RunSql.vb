@@ -83,30 +83,30 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     ''' <summary>Runs the given sql command. A select command shows its result set in the results window, any other command is executed after confirmation and its affected rows count is reported.</summary>
-    Private Async Function RunSqlTextAsync(tableName As String, table As QueryDefinition) As Task
+    Private Async Function RunSqlTextAsync(sql As String, query As QueryDefinition) As Task
         ' This replaces any query the caller stored; the caller's Finally clears it.
         _runningQuery = New CancellableQuery()
-        If IsSqlSelectCommand(tableName) Then
-            Dim dt = Await _runningQuery.GetDataTableAsync(_connection, tableName)
+        If IsSqlSelectCommand(sql) Then
+            Dim dt = Await _runningQuery.GetDataTableAsync(_connection, sql)
             If dt Is Nothing Then
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78348), StringTable.ReadString(78377))
                 Return
             End If
             statusLabel.Text = String.Format(Localizer.Translate(StringTable.ReadString(78907), StringTable.ReadString(78932)), dt.Rows.Count.ToString(StringTable.ReadString(63094)))
             ' The caller passes Nothing, so the definition is looked up from the SQL text.
-            If table Is Nothing Then table = GetQueryDefinition(tableName)
-            Dim model = PreviewBuilder.Build(_connection, table, dt, tableName)
+            If query Is Nothing Then query = GetQueryDefinition(sql)
+            Dim model = PreviewBuilder.Build(_connection, query, dt, sql)
             Using frm As New ResultsForm(dt, model)
                 frm.ShowDialog(Me)
             End Using
         Else
             Dim affectedRows As Integer
             ' If the user declines, nothing is executed and only the status is set.
-            If Not Await ConfirmCommandAsync(tableName) Then
+            If Not Await ConfirmCommandAsync(sql) Then
                 statusLabel.Text = Localizer.Translate(StringTable.ReadString(78664), StringTable.ReadString(78701))
                 Return
             End If
-            affectedRows = Await _runningQuery.ExecuteNonQueryAsync(_connection, tableName)
+            affectedRows = Await _runningQuery.ExecuteNonQueryAsync(_connection, sql)
             ReportAffectedRows(QueryCommandType.Unknown, affectedRows)
         End If
     End Function
@@ -137,13 +137,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Function
 
     ''' <summary>Checks whether the query may be executed, using the query's count sql when it has one.</summary>
-    Private Async Function CheckCountAsync(options As AnalysisQuery, commandType As QueryCommandType) As Task(Of Boolean)
+    Private Async Function CheckCountAsync(command As AnalysisQuery, commandType As QueryCommandType) As Task(Of Boolean)
         ' Without count SQL there is no database round trip, only the plain confirmation for the
         ' command type.
-        If options Is Nothing OrElse String.IsNullOrWhiteSpace(options.CountSql) Then
+        If command Is Nothing OrElse String.IsNullOrWhiteSpace(command.CountSql) Then
             Return ConfirmExecution(commandType)
         End If
-        Return Await ConfirmRowCountAsync(options.CountSql, commandType)
+        Return Await ConfirmRowCountAsync(command.CountSql, commandType)
     End Function
 
     ''' <summary>Asks whether the command may run; True on Yes.</summary>

@@ -30,26 +30,26 @@ Partial Friend NotInheritable Class QueryDesignerForm
             End If
 
             ' Conexión
-            Dim cr As New ConnectionInfo With {
+            Dim connection As New ConnectionInfo With {
                 .Dialect = CType(design.Dialect, DatabaseDialect),
                 .ConnectionString = SessionStore.DecodeBase64(design.ConnectionString),
                 .DisplayName = design.ConnectionDisplayName
             }
 
             ' Forzar re-construir connection y provider aun si es el mismo dialeto y cs
-            Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(cr.Dialect)
+            Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(connection.Dialect)
             ' The schema is read before ClearQuery, so a session whose database cannot be read
             ' leaves the current design in place.
-            Dim cn As DatabaseSchema = prov.GetEntry(cr.ConnectionString)
+            Dim schema As DatabaseSchema = prov.GetEntry(connection.ConnectionString)
 
-            If String.IsNullOrWhiteSpace(cr.DisplayName) Then cr.DisplayName = prov.GetValue(cr.ConnectionString)
+            If String.IsNullOrWhiteSpace(connection.DisplayName) Then connection.DisplayName = prov.GetValue(connection.ConnectionString)
 
             ' Cleared only after the new schema was obtained; from here on the form holds the new
             ' connection and schema.
             ClearQuery()
 
-            _schema = cn
-            _connection = cr
+            _schema = schema
+            _connection = connection
 
             ' Reconstruir QueryDesign
             Dim sourcesById As New Dictionary(Of String, QueryTable)(StringComparer.OrdinalIgnoreCase)
@@ -421,23 +421,23 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     Private Sub btnHelp_Click(sender As Object, e As EventArgs) Handles btnHelp.Click
 
-        Dim exeName As String
-        Dim folderName As String
+        Dim helpFolder As String
+        Dim helpFile As String
 
-        exeName = If(Debugger.IsAttached = True, StringTable.ReadString(77908), My.Application.Info.DirectoryPath)
+        helpFolder = If(Debugger.IsAttached = True, StringTable.ReadString(77908), My.Application.Info.DirectoryPath)
 
-        folderName = Path.Combine(exeName, StringTable.ReadString(78023))
+        helpFile = Path.Combine(helpFolder, StringTable.ReadString(78023))
         ' The first language entry selects a different help file.
         If cboLanguage.SelectedIndex = 0 Then
-            folderName = Path.Combine(exeName, StringTable.ReadString(78070))
+            helpFile = Path.Combine(helpFolder, StringTable.ReadString(78070))
         End If
 
-        If Not File.Exists(folderName) Then
-            Dim Response As MsgBoxResult = MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & folderName), MsgBoxStyle.Exclamation)
+        If Not File.Exists(helpFile) Then
+            Dim Response As MsgBoxResult = MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & helpFile), MsgBoxStyle.Exclamation)
 
         Else
             ' Shell execute opens the help file with the program associated with its type.
-            Dim procInfo As New ProcessStartInfo(folderName) With {.UseShellExecute = True}
+            Dim procInfo As New ProcessStartInfo(helpFile) With {.UseShellExecute = True}
             Dim proc As Process = Process.Start(procInfo)
         End If
 

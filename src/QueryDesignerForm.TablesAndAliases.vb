@@ -277,19 +277,19 @@ Partial Friend NotInheritable Class QueryDesignerForm
                     End If
                     ' Only letters and digits of the table name are kept. "dbo.Order Lines"
                     ' becomes "dboOrderLines".
-                    Dim NTrimmed As String = New String(TableName.Where(Function(c) Char.IsLetterOrDigit(c)).ToArray())
-                    If String.IsNullOrWhiteSpace(NTrimmed) Then NTrimmed = StringTable.ReadString(72256)
+                    Dim trimmedTableName As String = New String(TableName.Where(Function(c) Char.IsLetterOrDigit(c)).ToArray())
+                    If String.IsNullOrWhiteSpace(trimmedTableName) Then trimmedTableName = StringTable.ReadString(72256)
 
-                    Dim TablePlusColumn As String = ColumnViewModel.SourceColumn & StringTable.ReadString(12590) & NTrimmed
+                    Dim TablePlusColumn As String = ColumnViewModel.SourceColumn & StringTable.ReadString(12590) & trimmedTableName
                     Dim FinalAlias As String = TablePlusColumn
 
-                    Dim ImproAux As Integer = 2
+                    Dim suffix As Integer = 2
                     ' Manual aliases are reserved first, so a generated alias never takes one.
                     ' Suffixes start at 2: if both Id+sep+A and Id+sep+A+sep+2 are taken, the
                     ' result is Id+sep+A+sep+3.
                     While usedAliases.Contains(FinalAlias)
-                        FinalAlias = TablePlusColumn & StringTable.ReadString(12590) & ImproAux.ToString()
-                        ImproAux += 1
+                        FinalAlias = TablePlusColumn & StringTable.ReadString(12590) & suffix.ToString()
+                        suffix += 1
                     End While
                     ColumnViewModel.AliasName = FinalAlias
                     ColumnViewModel.AliasIsAutomatic = True
@@ -334,10 +334,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 If Table.SchemaTable IsNot Nothing Then
                     Dim schemaTableName As String = Table.SchemaTable.Name
                     Dim TableCount As Integer = 0
-                    For Each Table2 In _query.Tables
-                        If Table2 IsNot Nothing Then
-                            If Table2.SchemaTable IsNot Nothing Then
-                                If String.Equals(Table2.SchemaTable.Name, schemaTableName, StringComparison.OrdinalIgnoreCase) Then
+                    For Each otherTable In _query.Tables
+                        If otherTable IsNot Nothing Then
+                            If otherTable.SchemaTable IsNot Nothing Then
+                                If String.Equals(otherTable.SchemaTable.Name, schemaTableName, StringComparison.OrdinalIgnoreCase) Then
                                     TableCount += 1
                                 End If
                             End If
