@@ -13,7 +13,7 @@ Friend NotInheritable Partial Class QueryDesignerForm
         ' Import passes SwitchState.Off to the wizard and export passes SwitchState.On. A form
         ' shown with ShowDialog is not disposed when it closes, so Using releases it.
         Using wizard As New CopyWizard(_connection, SwitchState.Off)
-            Dim v = wizard.ShowDialog(Me)
+            wizard.ShowDialog(Me)
 
             ' Success comes from CopyCompleted, not the dialog result. The reconnect therefore
             ' runs only when a copy actually finished, whichever way the dialog closed.
@@ -35,7 +35,7 @@ Friend NotInheritable Partial Class QueryDesignerForm
         Dim wizard As New CopyWizard(_connection, SwitchState.On)
 
         Try
-            Dim v = wizard.ShowDialog(Me)
+            wizard.ShowDialog(Me)
         Finally
             If wizard IsNot Nothing Then
                 wizard.Dispose()

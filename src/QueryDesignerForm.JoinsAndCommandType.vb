@@ -171,25 +171,23 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Dim relations = SuggestedRelations.Parse(definitions)
 
         For Each relation In relations
-            Dim currentRelation = relation
-
-            Dim sourceTables = _query.Tables.Where(Function(target) String.Equals(target.SchemaName, currentRelation.SourceSchema, StringComparison.OrdinalIgnoreCase) AndAlso
-            String.Equals(target.TableName, currentRelation.SourceTable, StringComparison.OrdinalIgnoreCase)).ToList()
+            Dim sourceTables = _query.Tables.Where(Function(target) String.Equals(target.SchemaName, relation.SourceSchema, StringComparison.OrdinalIgnoreCase) AndAlso
+            String.Equals(target.TableName, relation.SourceTable, StringComparison.OrdinalIgnoreCase)).ToList()
 
             For Each sourceTable In sourceTables
-                If Not HasColumn(sourceTable, currentRelation.SourceColumn) Then Continue For
+                If Not HasColumn(sourceTable, relation.SourceColumn) Then Continue For
 
                 Dim targetTable = FindOrCreateJoinTable(sourceTable, relation)
                 ' A relation from a table to the same table instance is never joined.
                 If targetTable Is Nothing OrElse sourceTable Is targetTable Then Continue For
-                If Not HasColumn(targetTable, currentRelation.TargetColumn) Then Continue For
-                If JoinExists(sourceTable, currentRelation.SourceColumn, targetTable,
-                                                     currentRelation.TargetColumn) Then Continue For
+                If Not HasColumn(targetTable, relation.TargetColumn) Then Continue For
+                If JoinExists(sourceTable, relation.SourceColumn, targetTable,
+                                                     relation.TargetColumn) Then Continue For
 
                 Dim merged = False
 
-                If TryMergeJoinCondition(sourceTable, currentRelation.SourceColumn, targetTable,
-                                                     currentRelation.TargetColumn, currentRelation.JoinType, merged) Then
+                If TryMergeJoinCondition(sourceTable, relation.SourceColumn, targetTable,
+                                                     relation.TargetColumn, relation.JoinType, merged) Then
                     If merged Then
                         count += 1
                     End If
@@ -199,10 +197,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
                 _query.Joins.Add(New QueryJoin() With {
                 .LeftTable = sourceTable,
-                .LeftColumn = currentRelation.SourceColumn,
+                .LeftColumn = relation.SourceColumn,
                 .RightTable = targetTable,
-                .RightColumn = currentRelation.TargetColumn,
-                .JoinType = currentRelation.JoinType
+                .RightColumn = relation.TargetColumn,
+                .JoinType = relation.JoinType
             })
                 count += 1
             Next
@@ -231,9 +229,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
 
         For Each candidate In candidates
-            Dim candidateTable = candidate
-            If Not _query.Joins.Any(Function(join) join.RightTable Is candidateTable) Then
-                Return candidateTable
+            If Not _query.Joins.Any(Function(join) join.RightTable Is candidate) Then
+                Return candidate
             End If
         Next
 

@@ -21,8 +21,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 		' Each run replaces the previous CancellableQuery before confirmation, even when the user
 		' then cancels.
 		_runningQuery = New CancellableQuery()
-		Dim confirmed As Boolean = Await CheckCountAsync(command, _query.CommandType)
-		If Not confirmed Then
+		If Not Await CheckCountAsync(command, _query.CommandType) Then
 			statusLabel.Text = "Cancelled by User"
 			Exit Function
 		End If

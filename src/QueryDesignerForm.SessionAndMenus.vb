@@ -181,9 +181,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             FillLastFiles()
         Catch ex As Exception
             ' Only the message text is shown.
-            Dim strError As String = ex.Message
-
-            SharedTaskDialog.MsgOk(strError, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(77133), StringTable.ReadString(77176)), Me)
+            SharedTaskDialog.MsgOk(ex.Message, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(77133), StringTable.ReadString(77176)), Me)
         Finally
             Cursor = Cursors.Default
             _isSyncing = False
@@ -223,7 +221,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Dim table As TableInfo = If(node Is Nothing, Nothing, TryCast(node.Tag, TableInfo))
         If table IsNot Nothing Then
             If EnsureFormatAllowed(False) Then
-                Dim effect As DragDropEffects = tree.DoDragDrop(table, DragDropEffects.Copy)
+                tree.DoDragDrop(table, DragDropEffects.Copy)
             End If
         End If
     End Sub
@@ -273,7 +271,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     Private Sub btnSaveSession_Click(sender As Object, e As EventArgs) Handles btnSaveSession.Click
 
-        Dim Result As Boolean = SaveDocument(False)
+        SaveDocument(False)
 
     End Sub
 
@@ -326,7 +324,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 .UseShellExecute = False,
                 .Arguments = GetProfilerApplicationArguments()
             }
-            Dim proc As Process = Process.Start(procInfo)
+            Process.Start(procInfo)
         Catch ex As Exception
             SharedTaskDialog.MsgOk(String.Format(CultureInfo.CurrentCulture, Localizer.Translate(StringTable.ReadString(77711), StringTable.ReadString(77750)), ex.Message), SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(69381), StringTable.ReadString(69412)), Me)
         End Try
@@ -433,12 +431,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
         End If
 
         If Not File.Exists(helpFile) Then
-            Dim Response As MsgBoxResult = MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & helpFile), MsgBoxStyle.Exclamation)
+            MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & helpFile), MsgBoxStyle.Exclamation)
 
         Else
             ' Shell execute opens the help file with the program associated with its type.
             Dim procInfo As New ProcessStartInfo(helpFile) With {.UseShellExecute = True}
-            Dim proc As Process = Process.Start(procInfo)
+            Process.Start(procInfo)
         End If
 
     End Sub

@@ -67,10 +67,9 @@ Public Class BufferedDataGridView
                     Dim rect As Rectangle = GetColumnDisplayRectangle(col.Index, False)
                     ' A zero width means the column is not on screen.
                     If rect.Width > 0 Then
-                        Dim right As Integer = rect.Right
                         ' A press within 5 pixels of either edge counts, e.g. X 98 to 108 for an
                         ' edge at 103.
-                        If Math.Abs(p.X - right) <= 5 Then
+                        If Math.Abs(p.X - rect.Right) <= 5 Then
                             Return True
                         ElseIf Math.Abs(p.X - rect.Left) <= 5 Then
                             Return True
