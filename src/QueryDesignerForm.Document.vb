@@ -9,11 +9,6 @@ Imports IxviVik
 Partial Friend NotInheritable Class QueryDesignerForm
     Inherits Form
 
-    '==================================================
-    '/// <summary>
-    '/// Flag to prevent cascade during SQL sync.
-    '/// </summary>
-
      ''' <summary>
      ''' Strips leading comments and any number of trailing semicolons, including whitespace between
      ''' them: "-- x" + newline + "SELECT 1 ; ;" becomes "SELECT 1".

@@ -3,10 +3,6 @@ Imports IxviVik
 Partial Friend NotInheritable Class QueryDesignerForm
     Inherits System.Windows.Forms.Form
 
-#Region "Private Variables"
-
-#End Region
-
 #Region "Change State Methods"
 
     ''' <summary>

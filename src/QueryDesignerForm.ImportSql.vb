@@ -4,10 +4,6 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Inherits Form
 
     ' ══════════════════════════════════════════════════════════════════════════
-    '  Campi privati
-    ' ══════════════════════════════════════════════════════════════════════════
-
-    ' ══════════════════════════════════════════════════════════════════════════
     '  EVENTI — DB
     ' ══════════════════════════════════════════════════════════════════════════
 
@@ -283,7 +279,6 @@ Partial Friend NotInheritable Class QueryDesignerForm
         _query.Distinct = page.Distinct
         _query.TopCount = page.TopCount
 
-        ' ── Passo 1: crea le tabelle della query ──────────────────────────────
         Dim tableIndex As Integer = 0
         For Each te As TableEntry In page.Tables
             Dim ti As QueryTable
@@ -309,7 +304,6 @@ Partial Friend NotInheritable Class QueryDesignerForm
             tableIndex += 1
         Next
 
-        ' ── Passo 2: crea le join con oggetti diretti ─────────────────────────
         For Each js As JoinEntry In page.Joins
             Dim leftTi As QueryTable = Nothing
             Dim rightTi As QueryTable = Nothing
@@ -333,7 +327,6 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 )
         Next
 
-        ' ── Passo 3: crea le colonne della query ──────────────────────────────
         For Each ec As ColumnEntry In page.Columns
             Dim col As New QueryColumn() With {
                 .AliasName = ec.AliasName,
