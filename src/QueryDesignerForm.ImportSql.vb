@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Using dlg As New SqlAnalyzeDialog( GetEditorSql( ) )
             If dlg.ShowDialog( Me ) = DialogResult.OK Then
-                Dim page As SavedQuery
+                Dim page As ParsedQuery
                 Try
                     ' Parse and validate against the schema before touching _query, so a bad
                     ' import leaves the current design unchanged.
@@ -111,7 +111,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                                              AndAlso Not MatchesLanguageFlag(baselineSql )
     End Function
 
-    Private Sub BindQuery( page As SavedQuery )
+    Private Sub BindQuery( page As ParsedQuery )
         If page Is Nothing Then Throw New ArgumentNullException( NameOf( page ))
 
         Dim tableLookup As New Dictionary( Of String, TableInfo )( StringComparer.OrdinalIgnoreCase )
@@ -268,7 +268,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "####### DIAGRAM #######"
 
-    Private Sub LoadIntoDesigner( page As SavedQuery )
+    Private Sub LoadIntoDesigner( page As ParsedQuery )
         Dim tiDict As New Dictionary( Of String, QueryTable )(
             StringComparer.OrdinalIgnoreCase
             )
@@ -404,7 +404,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
     End Sub
 
-    Private Sub ApplyGroupBys( page As SavedQuery, tiDict As Dictionary( Of String, QueryTable
+    Private Sub ApplyGroupBys( page As ParsedQuery, tiDict As Dictionary( Of String, QueryTable
                         ) )
         For Each gby As GroupByEntry In page.GroupBys
             Dim column As QueryColumn
