@@ -43,12 +43,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Using dlg As New SqlAnalyzeDialog( GetEditorSql( ) )
             If dlg.ShowDialog( Me ) = DialogResult.OK Then
-                Dim page As ParsedQuery
+                Dim parsedQuery As ParsedQuery
                 Try
                     ' Parse and validate against the schema before touching _query, so a bad
                     ' import leaves the current design unchanged.
-                    page = QueryParser.Parse( dlg.SqlText )
-                    BindQuery( page )
+                    parsedQuery = QueryParser.Parse( dlg.SqlText )
+                    BindQuery( parsedQuery )
                 Catch ex As Exception
                     SharedTaskDialog.MsgOk( ex.Message, _
                                             SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, _
@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                     End If
                 End If
 
-                LoadIntoDesigner( page )
+                LoadIntoDesigner( parsedQuery )
             End If
         End Using
 
@@ -111,12 +111,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
                                              AndAlso Not MatchesLanguageFlag(baselineSql )
     End Function
 
-    Private Sub BindQuery( page As ParsedQuery )
-        If page Is Nothing Then Throw New ArgumentNullException( NameOf( page ))
+    Private Sub BindQuery( parsedQuery As ParsedQuery )
+        If parsedQuery Is Nothing Then Throw New ArgumentNullException( NameOf( parsedQuery ))
 
         Dim tableLookup As New Dictionary( Of String, TableInfo )( StringComparer.OrdinalIgnoreCase )
 
-        For Each te As TableEntry In page.Tables
+        For Each te As TableEntry In parsedQuery.Tables
             Dim schemaTable As TableInfo = FindSchemaTable( te.SchemaName, te.TableName )
             If schemaTable Is Nothing Then
                 Throw New InvalidOperationException( String.Format( Localizer.GetText( "", "La tabella '{0}' non esiste nel database corrente." ),
@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             End If
         Next
 
-        For Each join As JoinEntry In page.Joins
+        For Each join As JoinEntry In parsedQuery.Joins
             Dim leftTable As TableInfo = Nothing
             Dim rightTable As TableInfo = Nothing
             ' Both sides of a join must name a table or alias declared in the query.
@@ -149,13 +149,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
             ValidateColumn( rightTable, join.RightQualifier, join.RightColumn )
         Next
 
-        For Each ec As ColumnEntry In page.Columns
+        For Each ec As ColumnEntry In parsedQuery.Columns
             ' Expression columns are not checked against the schema; only plain columns are.
             If String.IsNullOrWhiteSpace( ec.Expression _
                                           ) Then
                 Dim schemaTable As TableInfo = FindTableForColumn( ec.Qualifier, ec.ColumnName, tableLookup )
                 ' Two copies of one table make an unqualified column ambiguous, as the load finds.
-                If schemaTable IsNot Nothing AndAlso String.IsNullOrWhiteSpace( ec.Qualifier ) AndAlso page.Tables.Where( Function( t ) FindSchemaTable( t.SchemaName, t.TableName ) Is schemaTable ).Count() > 1 Then
+                If schemaTable IsNot Nothing AndAlso String.IsNullOrWhiteSpace( ec.Qualifier ) AndAlso parsedQuery.Tables.Where( Function( t ) FindSchemaTable( t.SchemaName, t.TableName ) Is schemaTable ).Count() > 1 Then
                     schemaTable = Nothing
                 End If
                 If schemaTable Is Nothing Then
@@ -268,7 +268,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "####### DIAGRAM #######"
 
-    Private Sub LoadIntoDesigner( page As ParsedQuery )
+    Private Sub LoadIntoDesigner( parsedQuery As ParsedQuery )
         Dim tiDict As New Dictionary( Of String, QueryTable )(
             StringComparer.OrdinalIgnoreCase
             )
@@ -276,11 +276,11 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' Reset clears the current design. Tables must be built before joins, columns and clauses,
         ' because those steps look them up in tiDict.
         _query.Reset()
-        _query.Distinct = page.Distinct
-        _query.TopCount = page.TopCount
+        _query.Distinct = parsedQuery.Distinct
+        _query.TopCount = parsedQuery.TopCount
 
         Dim tableIndex As Integer = 0
-        For Each te As TableEntry In page.Tables
+        For Each te As TableEntry In parsedQuery.Tables
             Dim ti As QueryTable
 
             ti = New QueryTable() With {
@@ -304,7 +304,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             tableIndex += 1
         Next
 
-        For Each js As JoinEntry In page.Joins
+        For Each js As JoinEntry In parsedQuery.Joins
             Dim leftTi As QueryTable = Nothing
             Dim rightTi As QueryTable = Nothing
             If Not tiDict.TryGetValue( js.LeftQualifier, leftTi ) OrElse Not tiDict.
@@ -327,7 +327,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 )
         Next
 
-        For Each ec As ColumnEntry In page.Columns
+        For Each ec As ColumnEntry In parsedQuery.Columns
             Dim col As New QueryColumn() With {
                 .AliasName = ec.AliasName,
                 .Visible   = True,
@@ -366,10 +366,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         ' Grouping and the other clauses run after the columns exist, so they can attach to the
         ' rows created above.
-        ApplyGroupBys( page, tiDict )
-        ApplyFilterClauses( page, tiDict )
-        ApplyHavingClauses( page, tiDict )
-        ApplySortOrder( page, tiDict )
+        ApplyGroupBys( parsedQuery, tiDict )
+        ApplyFilterClauses( parsedQuery, tiDict )
+        ApplyHavingClauses( parsedQuery, tiDict )
+        ApplySortOrder( parsedQuery, tiDict )
 
         ' Aliases are assigned before the diagram loads the query, so the canvas shows the final
         ' names.
@@ -404,9 +404,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
     End Sub
 
-    Private Sub ApplyGroupBys( page As ParsedQuery, tiDict As Dictionary( Of String, QueryTable
+    Private Sub ApplyGroupBys( parsedQuery As ParsedQuery, tiDict As Dictionary( Of String, QueryTable
                         ) )
-        For Each gby As GroupByEntry In page.GroupBys
+        For Each gby As GroupByEntry In parsedQuery.GroupBys
             Dim column As QueryColumn
             If Not String.IsNullOrWhiteSpace( gby.Expression _
                                               ) Then
