@@ -191,8 +191,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Function FindTableForColumn( qualifier As String, colName As String, lookup As Dictionary( Of String, TableInfo
                         ) ) As TableInfo
         ' A qualifier, when present, takes priority over searching by column name.
-        Dim te As TableInfo = FindSchemaTableByQualifier( qualifier, lookup )
-        If te IsNot Nothing Then Return te
+        Dim table As TableInfo = FindSchemaTableByQualifier( qualifier, lookup )
+        If table IsNot Nothing Then Return table
 
         If String.IsNullOrWhiteSpace( qualifier ) AndAlso Not String.IsNullOrWhiteSpace( colName ) Then
             ' Distinct is needed because each TableInfo is stored under both its alias and its

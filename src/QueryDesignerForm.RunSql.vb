@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "Run SQL"
     ''' <summary>Handles the execution of SQL queries asynchronously when the run SQL button is clicked. It checks for an active connection, validates the SQL to be executed, and manages UI updates during the query execution. The method also handles query cancellation and displays results or error messages accordingly.</summary>
-    Private Async Sub btnRunSql_Click(sender As Object, e As EventArgs) Handles btnExecute.Click
+    Private Async Sub btnExecute_Click(sender As Object, e As EventArgs) Handles btnExecute.Click
         If _connection Is Nothing Then
             SharedTaskDialog.MsgOk(Localizer.Translate(StringTable.ReadString(52460), StringTable.ReadString(52485)), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Text, Me) : Return
         End If
