@@ -2,7 +2,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Inherits Form
 
     ''' <summary>
-    ''' Tells the ui to delete an object from the diagram.
+    ''' Asks, then removes the selected table, view or column and drops its references from the design.
     ''' </summary>
     Private Sub DeleteSelectedItem(sender As Object, e As EventArgs)
 
