@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' Unlike filters, an unresolved HAVING reuses a grid column whose expression already matches,
     ''' so repeated aggregates share one row.
     ''' </summary>
-    Private Sub ApplyHavingClauses(sqlQuery As ParsedQuery, tableMap As Dictionary(Of String, QueryTable))
+    Private Sub ApplyHavingClauses(sqlQuery As SavedQuery, tableMap As Dictionary(Of String, QueryTable))
         For Each having In sqlQuery.Havings
             Dim conditionText = having.Condition
             Dim queryColumn = ResolveColumn(having.Qualifier, having.ColumnName, tableMap, True)
@@ -36,7 +36,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' Filters resolve only through a table (no unqualified shortcut), and each unresolved filter
     ''' gets its own new hidden column even if an identical one exists.
     ''' </summary>
-    Private Sub ApplyFilterClauses(sqlQuery As ParsedQuery, tableMap As Dictionary(Of String, QueryTable))
+    Private Sub ApplyFilterClauses(sqlQuery As SavedQuery, tableMap As Dictionary(Of String, QueryTable))
         For Each filter In sqlQuery.Filters
             Dim conditionText = filter.Condition
             Dim queryColumn = ResolveColumn(filter.Qualifier, filter.ColumnName, tableMap, False)
@@ -56,7 +56,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
     End Sub
 
-    Private Sub ApplySortOrder(sqlQuery As ParsedQuery, tableMap As Dictionary(Of String, QueryTable))
+    Private Sub ApplySortOrder(sqlQuery As SavedQuery, tableMap As Dictionary(Of String, QueryTable))
         ' Counts only sorts that resolve, so ranks stay contiguous (1, 2, 3...) even when a sort
         ' is skipped.
         Dim sortOrder = 1

@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Using dlg As New SqlAnalyzeDialog( GetEditorSql( ) )
             If dlg.ShowDialog( Me ) = DialogResult.OK Then
-                Dim parsedQuery As ParsedQuery
+                Dim parsedQuery As SavedQuery
                 Try
                     ' Parse and validate against the schema before touching _query, so a bad
                     ' import leaves the current design unchanged.
@@ -111,7 +111,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                                              AndAlso Not MatchesLanguageFlag(baselineSql )
     End Function
 
-    Private Sub BindQuery( parsedQuery As ParsedQuery )
+    Private Sub BindQuery( parsedQuery As SavedQuery )
         If parsedQuery Is Nothing Then Throw New ArgumentNullException( NameOf( parsedQuery ))
 
         Dim tableLookup As New Dictionary( Of String, TableInfo )( StringComparer.OrdinalIgnoreCase )
@@ -268,7 +268,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "####### DIAGRAM #######"
 
-    Private Sub LoadIntoDesigner( parsedQuery As ParsedQuery )
+    Private Sub LoadIntoDesigner( parsedQuery As SavedQuery )
         Dim tiDict As New Dictionary( Of String, QueryTable )(
             StringComparer.OrdinalIgnoreCase
             )
@@ -404,7 +404,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
     End Sub
 
-    Private Sub ApplyGroupBys( parsedQuery As ParsedQuery, tiDict As Dictionary( Of String, QueryTable
+    Private Sub ApplyGroupBys( parsedQuery As SavedQuery, tiDict As Dictionary( Of String, QueryTable
                         ) )
         For Each gby As GroupByEntry In parsedQuery.GroupBys
             Dim column As QueryColumn

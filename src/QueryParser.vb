@@ -1,7 +1,7 @@
 Imports IxviVik
 
 ''' <summary>
-''' Reads one SELECT statement into a ParsedQuery for the designer: a tokenizer, then a split of the
+''' Reads one SELECT statement into a SavedQuery for the designer: a tokenizer, then a split of the
 ''' statement into its clauses at the top parenthesis level. Anything it cannot read throws a
 ''' FormatException, so the designer never gets half a design.
 ''' </summary>
@@ -34,14 +34,14 @@ Friend NotInheritable Class QueryParser
         Tokenize()
     End Sub
 
-    Public Shared Function Parse(sql As String) As ParsedQuery
+    Public Shared Function Parse(sql As String) As SavedQuery
         Return New QueryParser(sql).ReadSelect()
     End Function
 
     ''' <summary>
     ''' The same as Parse, under the name the script-to-design switch uses.
     ''' </summary>
-    Public Shared Function LoadFromSql(sql As String) As ParsedQuery
+    Public Shared Function LoadFromSql(sql As String) As SavedQuery
         Return Parse(sql)
     End Function
 
@@ -108,14 +108,14 @@ Friend NotInheritable Class QueryParser
         Return If(i < _sql.Length, _sql(i), ControlChars.NullChar)
     End Function
 
-    Private Function ReadSelect() As ParsedQuery
+    Private Function ReadSelect() As SavedQuery
         While _tok.Count > 0 AndAlso _tok(_tok.Count - 1).Text = ";"
             _tok.RemoveAt(_tok.Count - 1)
         End While
         If Not Word(0, "SELECT") Then Throw New FormatException("Only a SELECT statement can be imported.")
         If _tok.Any(Function(t) t.Text = ";") Then Throw New FormatException("Only one statement can be imported.")
 
-        Dim query As New ParsedQuery()
+        Dim query As New SavedQuery()
         Dim i = 1
         If Word(i, "DISTINCT") Then
             query.Distinct = True
@@ -211,7 +211,7 @@ Friend NotInheritable Class QueryParser
     ''' Tables after FROM, a comma or CROSS JOIN are listed alone; after [INNER|LEFT|RIGHT [OUTER]]
     ''' JOIN the ON condition becomes a JoinEntry.
     ''' </summary>
-    Private Sub ReadFrom(query As ParsedQuery, first As Integer, last As Integer)
+    Private Sub ReadFrom(query As SavedQuery, first As Integer, last As Integer)
         Dim k = first
         Dim joinType As QueryJoinType? = Nothing
         Do

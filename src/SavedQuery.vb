@@ -4,7 +4,7 @@ Imports IxviVik
 ''' A SELECT statement taken apart by QueryParser: the parts the designer rebuilds its query from.
 ''' Texts start empty rather than Nothing.
 ''' </summary>
-Friend NotInheritable Class ParsedQuery
+Friend NotInheritable Class SavedQuery
     Public Property Tables As List(Of TableEntry) = New List(Of TableEntry)()
     Public Property Joins As List(Of JoinEntry) = New List(Of JoinEntry)()
     Public Property Columns As List(Of ColumnEntry) = New List(Of ColumnEntry)()
