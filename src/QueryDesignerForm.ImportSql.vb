@@ -4,14 +4,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Inherits Form
 
     ' ══════════════════════════════════════════════════════════════════════════
-    '  Campi privati
-    ' ══════════════════════════════════════════════════════════════════════════
-
-    ' ══════════════════════════════════════════════════════════════════════════
     '  EVENTI — DB
     ' ══════════════════════════════════════════════════════════════════════════
 
-    Private Sub OnSaveSessionClick( sender As Object, e As EventArgs ) Handles btnImportSql.Click
+    Private Sub OnImportSqlClick( sender As Object, e As EventArgs ) Handles btnImportSql.Click
 
         ' Schema lookups during import need a connected schema; without one, only a message is
         ' shown.
@@ -47,12 +43,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         Using dlg As New SqlAnalyzeDialog( GetEditorSql( ) )
             If dlg.ShowDialog( Me ) = DialogResult.OK Then
-                Dim page As SavedQuery
+                Dim parsedQuery As SavedQuery
                 Try
                     ' Parse and validate against the schema before touching _query, so a bad
                     ' import leaves the current design unchanged.
-                    page = QueryParser.Parse( dlg.SqlText )
-                    BindQuery( page )
+                    parsedQuery = QueryParser.Parse( dlg.SqlText )
+                    BindQuery( parsedQuery )
                 Catch ex As Exception
                     SharedTaskDialog.MsgOk( ex.Message, _
                                             SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, _
@@ -73,7 +69,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                     End If
                 End If
 
-                LoadIntoDesigner( page )
+                LoadIntoDesigner( parsedQuery )
             End If
         End Using
 
@@ -115,12 +111,12 @@ Partial Friend NotInheritable Class QueryDesignerForm
                                              AndAlso Not MatchesLanguageFlag(baselineSql )
     End Function
 
-    Private Sub BindQuery( page As SavedQuery )
-        If page Is Nothing Then Throw New ArgumentNullException( NameOf( page ))
+    Private Sub BindQuery( parsedQuery As SavedQuery )
+        If parsedQuery Is Nothing Then Throw New ArgumentNullException( NameOf( parsedQuery ))
 
         Dim tableLookup As New Dictionary( Of String, TableInfo )( StringComparer.OrdinalIgnoreCase )
 
-        For Each te As TableEntry In page.Tables
+        For Each te As TableEntry In parsedQuery.Tables
             Dim schemaTable As TableInfo = FindSchemaTable( te.SchemaName, te.TableName )
             If schemaTable Is Nothing Then
                 Throw New InvalidOperationException( String.Format( Localizer.GetText( "", "La tabella '{0}' non esiste nel database corrente." ),
@@ -139,7 +135,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             End If
         Next
 
-        For Each join As JoinEntry In page.Joins
+        For Each join As JoinEntry In parsedQuery.Joins
             Dim leftTable As TableInfo = Nothing
             Dim rightTable As TableInfo = Nothing
             ' Both sides of a join must name a table or alias declared in the query.
@@ -153,13 +149,13 @@ Partial Friend NotInheritable Class QueryDesignerForm
             ValidateColumn( rightTable, join.RightQualifier, join.RightColumn )
         Next
 
-        For Each ec As ColumnEntry In page.Columns
+        For Each ec As ColumnEntry In parsedQuery.Columns
             ' Expression columns are not checked against the schema; only plain columns are.
             If String.IsNullOrWhiteSpace( ec.Expression _
                                           ) Then
                 Dim schemaTable As TableInfo = FindTableForColumn( ec.Qualifier, ec.ColumnName, tableLookup )
                 ' Two copies of one table make an unqualified column ambiguous, as the load finds.
-                If schemaTable IsNot Nothing AndAlso String.IsNullOrWhiteSpace( ec.Qualifier ) AndAlso page.Tables.Where( Function( t ) FindSchemaTable( t.SchemaName, t.TableName ) Is schemaTable ).Count() > 1 Then
+                If schemaTable IsNot Nothing AndAlso String.IsNullOrWhiteSpace( ec.Qualifier ) AndAlso parsedQuery.Tables.Where( Function( t ) FindSchemaTable( t.SchemaName, t.TableName ) Is schemaTable ).Count() > 1 Then
                     schemaTable = Nothing
                 End If
                 If schemaTable Is Nothing Then
@@ -195,8 +191,8 @@ Partial Friend NotInheritable Class QueryDesignerForm
     Private Function FindTableForColumn( qualifier As String, colName As String, lookup As Dictionary( Of String, TableInfo
                         ) ) As TableInfo
         ' A qualifier, when present, takes priority over searching by column name.
-        Dim te As TableInfo = FindTableByName2( qualifier, lookup )
-        If te IsNot Nothing Then Return te
+        Dim table As TableInfo = FindSchemaTableByQualifier( qualifier, lookup )
+        If table IsNot Nothing Then Return table
 
         If String.IsNullOrWhiteSpace( qualifier ) AndAlso Not String.IsNullOrWhiteSpace( colName ) Then
             ' Distinct is needed because each TableInfo is stored under both its alias and its
@@ -218,7 +214,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Return Nothing
     End Function
 
-    Private Function FindTableByName2( qualifier As String, lookup As Dictionary( Of String, TableInfo
+    Private Function FindSchemaTableByQualifier( qualifier As String, lookup As Dictionary( Of String, TableInfo
                         ) ) As TableInfo
         ' A blank qualifier never matches; the caller then falls back to searching by column name.
         If String.IsNullOrWhiteSpace( qualifier ) Then Return Nothing
@@ -272,7 +268,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 #Region "####### DIAGRAM #######"
 
-    Private Sub LoadIntoDesigner( page As SavedQuery )
+    Private Sub LoadIntoDesigner( parsedQuery As SavedQuery )
         Dim tiDict As New Dictionary( Of String, QueryTable )(
             StringComparer.OrdinalIgnoreCase
             )
@@ -280,12 +276,11 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' Reset clears the current design. Tables must be built before joins, columns and clauses,
         ' because those steps look them up in tiDict.
         _query.Reset()
-        _query.Distinct = page.Distinct
-        _query.TopCount = page.TopCount
+        _query.Distinct = parsedQuery.Distinct
+        _query.TopCount = parsedQuery.TopCount
 
-        ' ── Passo 1: crea le tabelle della query ──────────────────────────────
         Dim tableIndex As Integer = 0
-        For Each te As TableEntry In page.Tables
+        For Each te As TableEntry In parsedQuery.Tables
             Dim ti As QueryTable
 
             ti = New QueryTable() With {
@@ -309,8 +304,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             tableIndex += 1
         Next
 
-        ' ── Passo 2: crea le join con oggetti diretti ─────────────────────────
-        For Each js As JoinEntry In page.Joins
+        For Each js As JoinEntry In parsedQuery.Joins
             Dim leftTi As QueryTable = Nothing
             Dim rightTi As QueryTable = Nothing
             If Not tiDict.TryGetValue( js.LeftQualifier, leftTi ) OrElse Not tiDict.
@@ -333,8 +327,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 )
         Next
 
-        ' ── Passo 3: crea le colonne della query ──────────────────────────────
-        For Each ec As ColumnEntry In page.Columns
+        For Each ec As ColumnEntry In parsedQuery.Columns
             Dim col As New QueryColumn() With {
                 .AliasName = ec.AliasName,
                 .Visible   = True,
@@ -373,10 +366,10 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
         ' Grouping and the other clauses run after the columns exist, so they can attach to the
         ' rows created above.
-        ApplyGroupBys( page, tiDict )
-        ApplyFilterClauses( page, tiDict )
-        ApplyHavingClauses( page, tiDict )
-        ApplySortOrder( page, tiDict )
+        ApplyGroupBys( parsedQuery, tiDict )
+        ApplyFilterClauses( parsedQuery, tiDict )
+        ApplyHavingClauses( parsedQuery, tiDict )
+        ApplySortOrder( parsedQuery, tiDict )
 
         ' Aliases are assigned before the diagram loads the query, so the canvas shows the final
         ' names.
@@ -388,7 +381,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         txtTop.Text = If(_query.TopCount.HasValue, _query.TopCount.Value.ToString(), String.Empty)
 
         RebuildGridRows()
-        AggiornaNotaGruppiConError()
+        MarkUngroupedColumns()
 
         RefreshSql( True )
         ' Imported content has not been saved yet, so the designer is marked dirty.
@@ -400,7 +393,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' valid SQL, so its Group By cell gets an error note. Rows were just rebuilt, so the others
     ''' carry none.
     ''' </summary>
-    Private Sub AggiornaNotaGruppiConError( )
+    Private Sub MarkUngroupedColumns( )
         Dim grouped As Boolean = _query.Columns.Any( Function( c ) c.GroupBy OrElse Not String.IsNullOrWhiteSpace( c.Aggregate ) )
         For Each row As DataGridViewRow In grid.Rows
             Dim col As QueryColumn = TryCast( row.Tag, QueryColumn )
@@ -411,18 +404,18 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Next
     End Sub
 
-    Private Sub ApplyGroupBys( page As SavedQuery, tiDict As Dictionary( Of String, QueryTable
+    Private Sub ApplyGroupBys( parsedQuery As SavedQuery, tiDict As Dictionary( Of String, QueryTable
                         ) )
-        For Each gby As GroupByEntry In page.GroupBys
-            Dim gridRow As QueryColumn
+        For Each gby As GroupByEntry In parsedQuery.GroupBys
+            Dim column As QueryColumn
             If Not String.IsNullOrWhiteSpace( gby.Expression _
                                               ) Then
-                gridRow = GetOrAddColumn( gby.Expression, False )
+                column = GetOrAddColumn( gby.Expression, False )
             Else
-                gridRow = ResolveColumn( gby.Qualifier, gby.ColumnName, tiDict, True )
+                column = ResolveColumn( gby.Qualifier, gby.ColumnName, tiDict, True )
             End If
             ' A GROUP BY entry that resolves to no column is skipped without an error.
-            If gridRow IsNot Nothing Then gridRow.GroupBy = True
+            If column IsNot Nothing Then column.GroupBy = True
         Next
     End Sub
 

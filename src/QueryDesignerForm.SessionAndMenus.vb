@@ -30,26 +30,26 @@ Partial Friend NotInheritable Class QueryDesignerForm
             End If
 
             ' Conexión
-            Dim cr As New ConnectionInfo With {
+            Dim connection As New ConnectionInfo With {
                 .Dialect = CType(design.Dialect, DatabaseDialect),
                 .ConnectionString = SessionStore.DecodeBase64(design.ConnectionString),
                 .DisplayName = design.ConnectionDisplayName
             }
 
             ' Forzar re-construir connection y provider aun si es el mismo dialeto y cs
-            Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(cr.Dialect)
+            Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(connection.Dialect)
             ' The schema is read before ClearQuery, so a session whose database cannot be read
             ' leaves the current design in place.
-            Dim cn As DatabaseSchema = prov.GetEntry(cr.ConnectionString)
+            Dim schema As DatabaseSchema = prov.GetEntry(connection.ConnectionString)
 
-            If String.IsNullOrWhiteSpace(cr.DisplayName) Then cr.DisplayName = prov.GetValue(cr.ConnectionString)
+            If String.IsNullOrWhiteSpace(connection.DisplayName) Then connection.DisplayName = prov.GetValue(connection.ConnectionString)
 
             ' Cleared only after the new schema was obtained; from here on the form holds the new
             ' connection and schema.
             ClearQuery()
 
-            _schema = cn
-            _connection = cr
+            _schema = schema
+            _connection = connection
 
             ' Reconstruir QueryDesign
             Dim sourcesById As New Dictionary(Of String, QueryTable)(StringComparer.OrdinalIgnoreCase)
@@ -181,9 +181,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             FillLastFiles()
         Catch ex As Exception
             ' Only the message text is shown.
-            Dim strError As String = ex.Message
-
-            SharedTaskDialog.MsgOk(strError, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(77133), StringTable.ReadString(77176)), Me)
+            SharedTaskDialog.MsgOk(ex.Message, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(77133), StringTable.ReadString(77176)), Me)
         Finally
             Cursor = Cursors.Default
             _isSyncing = False
@@ -223,7 +221,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
         Dim table As TableInfo = If(node Is Nothing, Nothing, TryCast(node.Tag, TableInfo))
         If table IsNot Nothing Then
             If EnsureFormatAllowed(False) Then
-                Dim effect As DragDropEffects = tree.DoDragDrop(table, DragDropEffects.Copy)
+                tree.DoDragDrop(table, DragDropEffects.Copy)
             End If
         End If
     End Sub
@@ -273,7 +271,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
     Private Sub btnSaveSession_Click(sender As Object, e As EventArgs) Handles btnSaveSession.Click
 
-        Dim Result As Boolean = SaveDocument(False)
+        SaveDocument(False)
 
     End Sub
 
@@ -294,15 +292,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     Private Sub btnRefreshTree_Click(sender As Object, e As EventArgs) Handles btnRefreshTree.Click
-        _remover.RefreshIfConnected()
+        _tableDialogs.RefreshIfConnected()
     End Sub
 
     Private Sub btnCreateDatabase_Click(sender As Object, e As EventArgs) Handles btnCreateDatabase.Click
-        _remover.ShowDatabaseInfo()
+        _tableDialogs.ShowDatabaseInfo()
     End Sub
 
     Private Sub btnExecuteProfiler_Click(sender As Object, e As EventArgs) Handles btnExecuteProfiler.Click
-        If Not (useProfiler()) Then
+        If Not (CanUseProfiler()) Then
             SharedTaskDialog.MsgOk(Localizer.Translate(StringTable.ReadString(77293), StringTable.ReadString(77344)), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Localizer.Translate(StringTable.ReadString(69381), StringTable.ReadString(69412)), Me)
             Return
         End If
@@ -326,7 +324,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 .UseShellExecute = False,
                 .Arguments = GetProfilerApplicationArguments()
             }
-            Dim proc As Process = Process.Start(procInfo)
+            Process.Start(procInfo)
         Catch ex As Exception
             SharedTaskDialog.MsgOk(String.Format(CultureInfo.CurrentCulture, Localizer.Translate(StringTable.ReadString(77711), StringTable.ReadString(77750)), ex.Message), SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate(StringTable.ReadString(69381), StringTable.ReadString(69412)), Me)
         End Try
@@ -335,7 +333,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     ''' <summary>
     ''' The profiler works only on a SQL Server connection.
     ''' </summary>
-    Private Function useProfiler() As Boolean
+    Private Function CanUseProfiler() As Boolean
         Return _connection IsNot Nothing AndAlso _connection.Dialect = DatabaseDialect.SqlServer
     End Function
 
@@ -397,15 +395,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 
     Private Sub btnCreateTable_Click(sender As Object, e As EventArgs) Handles btnCreateTable.Click
-        _remover.EditConnection()
+        _tableDialogs.EditConnection()
     End Sub
 
     Private Sub btnCreateIndex_Click(sender As Object, e As EventArgs) Handles btnCreateIndex.Click
-        _remover.EditSchema()
+        _tableDialogs.EditSchema()
     End Sub
 
     Private Sub btnCreateView_Click(sender As Object, e As EventArgs) Handles btnCreateView.Click
-        _remover.EditDatabaseSettings()
+        _tableDialogs.EditDatabaseSettings()
     End Sub
 
     Private Sub QueryDesignerForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
@@ -413,32 +411,32 @@ Partial Friend NotInheritable Class QueryDesignerForm
         ' These shortcuts only fire without Ctrl or Shift. F5 opens the SQL designer and F10
         ' refreshes the connection.
         If e.KeyCode = Keys.F5 Then
-            OnSaveSessionClick(btnImportSql, EventArgs.Empty)
+            OnImportSqlClick(btnImportSql, EventArgs.Empty)
         ElseIf e.KeyCode = Keys.F10 Then
-            _remover.RefreshIfConnected()
+            _tableDialogs.RefreshIfConnected()
         End If
     End Sub
 
     Private Sub btnHelp_Click(sender As Object, e As EventArgs) Handles btnHelp.Click
 
-        Dim exeName As String
-        Dim folderName As String
+        Dim helpFolder As String
+        Dim helpFile As String
 
-        exeName = If(Debugger.IsAttached = True, StringTable.ReadString(77908), My.Application.Info.DirectoryPath)
+        helpFolder = If(Debugger.IsAttached = True, StringTable.ReadString(77908), My.Application.Info.DirectoryPath)
 
-        folderName = Path.Combine(exeName, StringTable.ReadString(78023))
+        helpFile = Path.Combine(helpFolder, StringTable.ReadString(78023))
         ' The first language entry selects a different help file.
         If cboLanguage.SelectedIndex = 0 Then
-            folderName = Path.Combine(exeName, StringTable.ReadString(78070))
+            helpFile = Path.Combine(helpFolder, StringTable.ReadString(78070))
         End If
 
-        If Not File.Exists(folderName) Then
-            Dim Response As MsgBoxResult = MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & folderName), MsgBoxStyle.Exclamation)
+        If Not File.Exists(helpFile) Then
+            MsgBox(Localizer.Translate(StringTable.ReadString(78117), StringTable.ReadString(78142) & helpFile), MsgBoxStyle.Exclamation)
 
         Else
             ' Shell execute opens the help file with the program associated with its type.
-            Dim procInfo As New ProcessStartInfo(folderName) With {.UseShellExecute = True}
-            Dim proc As Process = Process.Start(procInfo)
+            Dim procInfo As New ProcessStartInfo(helpFile) With {.UseShellExecute = True}
+            Process.Start(procInfo)
         End If
 
     End Sub
