@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 	Private Async Function RunQueryAsync() As Task
 		Dim command = QueryCommandBuilder.BuildCommand(_query, _connection.Dialect)
-		' AndAlso shows this prompt only for a command without columns; any answer other than Yes
+		' AndAlso shows this prompt only for a command without filters; any answer other than Yes
 		' stops here.
 		If Not QueryCommandBuilder.HasFilters(_query) AndAlso IxviVik.SharedTaskDialog.MsgYesNo("Execute SQL?", IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, "Question: Asking User", IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
 			statusLabel.Text = "Cancelled by User"
