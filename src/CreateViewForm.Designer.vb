@@ -1,4 +1,4 @@
-Partial Class ScriptEditorForm
+Partial Class CreateViewForm
     Inherits Form
 
     Private ReadOnly viewNameTextBox As New TextBox()

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class ScriptExportForm
+Partial Friend NotInheritable Class CreateDatabaseForm
 
     Private ReadOnly pathTextBox As New TextBox()
     Private ReadOnly browseButton As New Button()

@@ -1,4 +1,4 @@
-Partial Class GenerateScriptForm
+Partial Class CreateIndexForm
     Inherits Form
 
     Private ReadOnly tableComboBox As New ComboBox()

@@ -1,6 +1,6 @@
 Imports IxviVik
 
-Partial Friend NotInheritable Class ScriptExportForm
+Partial Friend NotInheritable Class CreateDatabaseForm
     Inherits Form
 
     Private ReadOnly connectionInfo As ConnectionInfo

@@ -1,4 +1,4 @@
-Partial Class TableScriptForm
+Partial Class CreateTableForm
     Inherits Form
 
     Private ReadOnly _tableNameTextBox As New TextBox()

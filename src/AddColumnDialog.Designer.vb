@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class ScriptTableDialog
+Partial Friend NotInheritable Class AddColumnDialog
     Inherits Form
 
     Private ReadOnly _nameTextBox As New TextBox()

@@ -3,7 +3,7 @@ Imports IxviVik
 ''' <summary>
 ''' Dialog that wraps a user-typed query in a view statement and runs it on the given connection.
 ''' </summary>
-Friend NotInheritable Class ScriptEditorForm
+Friend NotInheritable Class CreateViewForm
 
     Private ReadOnly _connection As ConnectionInfo
 
