@@ -298,7 +298,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     Private Sub btnCreateDatabase_Click(sender As Object, e As EventArgs) Handles btnCreateDatabase.Click
-        _remover.ShowDatabaseInfo()
+        _remover.CreateDatabase()
     End Sub
 
     Private Sub btnExecuteProfiler_Click(sender As Object, e As EventArgs) Handles btnExecuteProfiler.Click
@@ -397,15 +397,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 
     Private Sub btnCreateTable_Click(sender As Object, e As EventArgs) Handles btnCreateTable.Click
-        _remover.EditConnection()
+        _remover.CreateTable()
     End Sub
 
     Private Sub btnCreateIndex_Click(sender As Object, e As EventArgs) Handles btnCreateIndex.Click
-        _remover.EditSchema()
+        _remover.CreateIndex()
     End Sub
 
     Private Sub btnCreateView_Click(sender As Object, e As EventArgs) Handles btnCreateView.Click
-        _remover.EditDatabaseSettings()
+        _remover.CreateView()
     End Sub
 
     Private Sub QueryDesignerForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown

@@ -312,7 +312,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	''' </summary>
 	Private Sub BuildContextMenu()
 		_contextMenu = New ContextMenuStrip()
-		_contextCopyItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _remover.EditTable(TryCast(tree.SelectedNode?.Tag, TableInfo)))
+		_contextCopyItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _remover.AddColumn(TryCast(tree.SelectedNode?.Tag, TableInfo)))
 		_contextPasteItem = New ToolStripMenuItem(StringTable.ReadString(38015), Nothing, Sub() diagram_TableDropped(TryCast(tree.SelectedNode?.Tag, TableInfo), New Point(30, 30)))
 		_contextDeleteItem = New ToolStripMenuItem(StringTable.ReadString(69618), Nothing, AddressOf DeleteSelectedItem)
 		_contextMenu.Items.AddRange(New ToolStripItem() {_contextCopyItem, _contextPasteItem, _contextDeleteItem})

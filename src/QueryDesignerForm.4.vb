@@ -38,9 +38,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
             If IxviVik.SharedTaskDialog.MsgYesNo(Question, IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes, Localizer.Translate(StringTable.ReadString(42743), StringTable.ReadString(42758)), IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) = IxviVik.SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
                 Dim Ok As Boolean
                 If column IsNot Nothing Then
-                    Ok = _remover.TryCreateTable(table, column)
+                    Ok = _remover.TryDropTable(table, column)
                 Else
-                    Ok = _remover.TryCreateTable(table)
+                    Ok = _remover.TryDropTable(table)
                 End If
                 ' References are dropped only when the remover reports success.
                 If Ok Then

@@ -43,7 +43,7 @@ Friend NotInheritable Class TableDialogController
         End If
     End Sub
 
-    Public Sub ShowDatabaseInfo()
+    Public Sub CreateDatabase()
         Dim database As ConnectionInfo = RequireDatabase()
         If (database Is Nothing) Then
             Return
@@ -55,13 +55,13 @@ Friend NotInheritable Class TableDialogController
         End Using
     End Sub
 
-    Public Sub EditConnection()
+    Public Sub CreateTable()
         Dim database As ConnectionInfo = RequireDatabase()
         If (database Is Nothing) Then
             Return
         End If
 
-        ' ODBC sources get an information message and no dialog. EditSchema and EditTable
+        ' ODBC sources get an information message and no dialog. CreateIndex and AddColumn
         ' apply the same rule.
         If (database.Dialect = DatabaseDialect.Odbc) Then
             SharedTaskDialog.MsgOk(Localizer.Translate(StringTable.ReadString(52614), StringTable.ReadString(52669)), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Localizer.Translate(StringTable.ReadString(52925), StringTable.ReadString(52948)), owner)
@@ -76,7 +76,7 @@ Friend NotInheritable Class TableDialogController
         End Using
     End Sub
 
-    Public Sub EditDatabaseSettings()
+    Public Sub CreateView()
         Dim database As ConnectionInfo = RequireDatabase()
         If (database Is Nothing) Then
             Return
@@ -89,7 +89,7 @@ Friend NotInheritable Class TableDialogController
         End Using
     End Sub
 
-    Public Sub EditSchema()
+    Public Sub CreateIndex()
         Dim database As ConnectionInfo = RequireDatabase()
         If (database Is Nothing) Then
             Return
@@ -108,7 +108,7 @@ Friend NotInheritable Class TableDialogController
     End Sub
 
     ' Opens the table dialog for a table that is not a view.
-    Public Sub EditTable(ByVal table As TableInfo)
+    Public Sub AddColumn(ByVal table As TableInfo)
         Dim database As ConnectionInfo = RequireDatabase()
         ' RequireDatabase runs first, so a missing database is reported even when table is
         ' Nothing. A Nothing table returns with no message.
@@ -135,11 +135,11 @@ Friend NotInheritable Class TableDialogController
     ''' <summary>
     ''' With no column, the statement depends only on table.IsView.
     ''' </summary>
-    Public Function TryCreateTable(ByVal table As TableInfo) As Boolean
+    Public Function TryDropTable(ByVal table As TableInfo) As Boolean
         Return TryExecuteTableCommand(table, Nothing)
     End Function
 
-    Public Function TryCreateTable(ByVal table As TableInfo, ByVal column As ColumnInfo) As Boolean
+    Public Function TryDropTable(ByVal table As TableInfo, ByVal column As ColumnInfo) As Boolean
         Return TryExecuteTableCommand(table, column)
     End Function
 

@@ -23,7 +23,7 @@ Public Class CreateDialogsTests
             Dim odbc As New ConnectionInfo With {.Dialect = DatabaseDialect.Odbc, .ConnectionString = "DSN=none"}
             Dim changed As Boolean
             Dim controller = TableDialogController.Create(owner, Function() odbc, Sub() changed = True)
-            Dim shown = SessionTests.CloseMessages(Sub() controller.EditTable(New TableInfo With {.Name = "t"}))
+            Dim shown = SessionTests.CloseMessages(Sub() controller.AddColumn(New TableInfo With {.Name = "t"}))
             Assert.Equal({StringTable.ReadString(53369)}, shown)
             Assert.False(changed)
         End Using
