@@ -55,8 +55,7 @@ Friend NotInheritable Class CancellableQuery
                                              End Function
             ' The work runs on the thread pool, and any exception it throws is carried by the
             ' returned task.
-            Dim result As Task(Of DataTable) = Task.Run(work)
-            Return result
+            Return Task.Run(work)
         End Function
 
         ''' <summary>
@@ -76,8 +75,7 @@ Friend NotInheritable Class CancellableQuery
             Dim work As Func(Of Long) = Function() As Long
                                             Return Me.ExecuteScalarInt64(connection, sql)
                                         End Function
-            Dim result As Task(Of Long) = Task.Run(work)
-            Return result
+            Return Task.Run(work)
         End Function
 
         ''' <summary>

@@ -48,19 +48,19 @@ Partial Friend NotInheritable Class CopyWizard
         Me.ShowIcon = False
 
         Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .Padding = New Padding(12), .ColumnCount = 3, .RowCount = 8}
-        Dim columnIndex0 = layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 155.0F))
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 155.0F))
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 42.0F))
-        Dim rowIndex0 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
-        Dim rowIndex1 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
         ' This percentage row is the only one that grows, so the table list absorbs any extra
         ' height when resizing.
         layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-        Dim rowIndex3 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
-        Dim rowIndex4 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
-        Dim rowIndex5 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
-        Dim rowIndex6 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52.0F))
-        Dim rowIndex7 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 46.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 46.0F))
 
         txtSource.ReadOnly = True
         txtSource.Dock = DockStyle.Fill
@@ -202,7 +202,7 @@ Partial Friend NotInheritable Class CopyWizard
         Try
             Cursor = Cursors.WaitCursor
             For Each tableName In DataTransfer.GetTableNames(_sourceConnection)
-                Dim itemIndex = lstTables.Items.Add(tableName, False)
+                lstTables.Items.Add(tableName, False)
             Next
             lblStatus.Text = String.Format(System.Globalization.CultureInfo.CurrentCulture, Localizer.Translate(StringTable.ReadString(50756), StringTable.ReadString(50803)), lstTables.Items.Count)
         Catch ex As Exception

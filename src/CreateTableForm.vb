@@ -288,7 +288,7 @@ Partial Friend NotInheritable Class CreateTableForm
             Return
         End If
 
-        Dim committed As Boolean = _columnsGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
+        _columnsGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
     End Sub
 
     Private Sub OnColumnsGridDataError(sender As Object, e As DataGridViewDataErrorEventArgs)
@@ -362,14 +362,14 @@ Partial Friend NotInheritable Class CreateTableForm
     End Sub
 
     Private Sub OnDeleteColumnsClicked(sender As Object, e As EventArgs)
-        Dim deleted As Boolean = TryDeleteSelectedColumns()
+        TryDeleteSelectedColumns()
     End Sub
 
     Private Function TryDeleteSelectedColumns() As Boolean
         If _columnsGrid.CurrentCell IsNot Nothing AndAlso ReferenceEquals(_columnsGrid.CurrentCell.OwningColumn, _typeColumn) Then
             _columnsGrid.EndEdit()
         Else
-            Dim committed As Boolean = _columnsGrid.EndEdit()
+            _columnsGrid.EndEdit()
         End If
 
         Dim rowsToDelete As New List(Of DataGridViewRow)()

@@ -362,7 +362,7 @@ Partial Friend NotInheritable Class ResultsForm
                 ' A saved row is deleted in the database right away, not on Save. Delete followed
                 ' by AcceptChanges then drops it locally, so GetChanges no longer holds it and
                 ' UpdateTable does not send it again.
-                Dim affected = DataTableUpdater.DeleteRow(updateTargetInfo, editedRow)
+                DataTableUpdater.DeleteRow(updateTargetInfo, editedRow)
                 editedRow.Delete()
                 editedRow.AcceptChanges()
             End If
