@@ -12,9 +12,9 @@ Partial Friend NotInheritable Class CopyWizard
 
         _initialConnection = connection
         _state = state
-        ' When _state is 0 the passed connection becomes the target and the source starts empty.
+        ' When _state is Off the passed connection becomes the target and the source starts empty.
         ' Otherwise it becomes the source and its tables load at once.
-        If _state = 0 Then
+        If _state = SwitchState.Off Then
             _targetConnection = _initialConnection
         Else
             _sourceConnection = _initialConnection
@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class CopyWizard
 
 
     Private Sub BuildLayout()
-        Me.Text = If(_state <> 0, Localizer.Translate(StringTable.ReadString(49830), StringTable.ReadString(49881)), Localizer.Translate(StringTable.ReadString(49912), StringTable.ReadString(49963)))
+        Me.Text = If(_state <> SwitchState.Off, Localizer.Translate(StringTable.ReadString(49830), StringTable.ReadString(49881)), Localizer.Translate(StringTable.ReadString(49912), StringTable.ReadString(49963)))
         Me.StartPosition = FormStartPosition.CenterParent
         Me.FormBorderStyle = FormBorderStyle.Sizable
         Me.MinimumSize = New Size(720, 520)
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class CopyWizard
         rbReplace.Text = Localizer.Translate(StringTable.ReadString(50220), StringTable.ReadString(50259))
         rbReplace.AutoSize = True
 
-        btnCopy.Text = If(_state = 0, Localizer.Translate(StringTable.ReadString(50380), StringTable.ReadString(50421)), Localizer.Translate(StringTable.ReadString(50324), StringTable.ReadString(50365)))
+        btnCopy.Text = If(_state = SwitchState.Off, Localizer.Translate(StringTable.ReadString(50380), StringTable.ReadString(50421)), Localizer.Translate(StringTable.ReadString(50324), StringTable.ReadString(50365)))
         btnCopy.Width = 100
         btnCancel.Text = Localizer.Translate(StringTable.ReadString(35424), StringTable.ReadString(35258))
         btnCancel.Width = 100
@@ -258,8 +258,8 @@ Partial Friend NotInheritable Class CopyWizard
             If SharedTaskDialog.MsgYesNo(Localizer.Translate(StringTable.ReadString(51279), StringTable.ReadString(51340)), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, Text, SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then Return
         End If
 
-        ' Append is passed as AccessMode 0 and replace as 1. This cast depends on that numbering.
-        Dim mode = CType(If(rbReplace.Checked, 1, 0), AccessMode)
+        ' Append is passed as AccessMode.ReadOnly and replace as AccessMode.ReadWrite.
+        Dim mode = If(rbReplace.Checked, AccessMode.ReadWrite, AccessMode.ReadOnly)
         Dim rowsCopied As Integer = 0
         Dim tablesCreated As Integer = 0
         Dim indexesCreated As Integer = 0
