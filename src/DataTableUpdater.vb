@@ -17,8 +17,8 @@ Friend NotInheritable Class DataTableUpdater
     ''' </summary>
     ''' <param name="table">The table for which to save changes.</param>
     ''' <returns>The number of rows saved.</returns>
-    Public Shared Function UpdateTable(ByVal connection As TableBinding, ByVal table As DataTable) As Integer
-        If connection Is Nothing OrElse Not connection.CanEdit Then
+    Public Shared Function UpdateTable(ByVal binding As TableBinding, ByVal table As DataTable) As Integer
+        If binding Is Nothing OrElse Not binding.CanEdit Then
             Throw New InvalidOperationException("Connection is not ready for editing.")
         End If
         If table Is Nothing Then
@@ -30,7 +30,7 @@ Friend NotInheritable Class DataTableUpdater
             Return 0
         End If
 
-        Using conn As DbConnection = DatabaseHelper.CreateConnection(connection.Connection)
+        Using conn As DbConnection = DatabaseHelper.CreateConnection(binding.Connection)
             conn.Open()
 
             Using tran As DbTransaction = conn.BeginTransaction()
@@ -42,11 +42,11 @@ Friend NotInheritable Class DataTableUpdater
                     For Each row As DataRow In table.Rows
                         Select Case row.RowState
                             Case DataRowState.Added
-                                numberOfRowsSaved += InsertRow(conn, tran, connection, row)
+                                numberOfRowsSaved += InsertRow(conn, tran, binding, row)
                             Case DataRowState.Modified
-                                numberOfRowsSaved += UpdateRow(conn, tran, connection, row)
+                                numberOfRowsSaved += UpdateRow(conn, tran, binding, row)
                             Case DataRowState.Deleted
-                                numberOfRowsSaved += DeleteRow(conn, tran, connection, row)
+                                numberOfRowsSaved += DeleteRow(conn, tran, binding, row)
                         End Select
                     Next
 
@@ -65,8 +65,8 @@ Friend NotInheritable Class DataTableUpdater
         End Using
     End Function
 
-    Public Shared Function DeleteRow(ByVal connection As TableBinding, ByVal row As DataRow) As Integer
-        If connection Is Nothing OrElse Not connection.CanEdit Then
+    Public Shared Function DeleteRow(ByVal binding As TableBinding, ByVal row As DataRow) As Integer
+        If binding Is Nothing OrElse Not binding.CanEdit Then
             Throw New InvalidOperationException("Connection is not ready for editing.")
         End If
         If row Is Nothing Then
@@ -79,12 +79,12 @@ Friend NotInheritable Class DataTableUpdater
             Throw New InvalidOperationException("Only rows that exist in the database can be deleted.")
         End If
 
-        Using conn As DbConnection = DatabaseHelper.CreateConnection(connection.Connection)
+        Using conn As DbConnection = DatabaseHelper.CreateConnection(binding.Connection)
             conn.Open()
 
             Using tran As DbTransaction = conn.BeginTransaction()
                 Try
-                    Dim affectedRows As Integer = DeleteRow(conn, tran, connection, row)
+                    Dim affectedRows As Integer = DeleteRow(conn, tran, binding, row)
                     tran.Commit()
 
                     Return affectedRows
@@ -99,7 +99,7 @@ Friend NotInheritable Class DataTableUpdater
 
     Private Shared Function InsertRow(ByVal conn As DbConnection,
                                       ByVal tran As DbTransaction,
-                                      ByVal connection As TableBinding,
+                                      ByVal binding As TableBinding,
                                       ByVal row As DataRow) As Integer
         ' ReadOnly and AutoIncrement columns are left for the database to fill. Null columns are
         ' omitted so that column defaults apply.
@@ -118,14 +118,14 @@ Friend NotInheritable Class DataTableUpdater
             cmd.Transaction = tran
 
             Dim columnNames As String() = columnsToInsert.Select(
-                Function(column) DialectQuoteIdentifier(connection.Connection.Dialect, column.ColumnName)).ToArray()
+                Function(column) DialectQuoteIdentifier(binding.Connection.Dialect, column.ColumnName)).ToArray()
             Dim columnParams As New List(Of String)()
             For columnIndex As Integer = 0 To columnsToInsert.Count - 1
-                columnParams.Add(AddParamWithValue(cmd, connection.Connection.Dialect, "@Column" + columnIndex.ToString(),
+                columnParams.Add(AddParamWithValue(cmd, binding.Connection.Dialect, "@Column" + columnIndex.ToString(),
                                                    row(columnsToInsert(columnIndex), DataRowVersion.Current)))
             Next
 
-            cmd.CommandText = "insert into " + GetQuotedTableName(connection) + "(" +
+            cmd.CommandText = "insert into " + GetQuotedTableName(binding) + "(" +
                 String.Join(", ", columnNames) + ") values (" +
                 String.Join(", ", columnParams) + ")"
 
@@ -135,14 +135,14 @@ Friend NotInheritable Class DataTableUpdater
 
     Private Shared Function UpdateRow(ByVal conn As DbConnection,
                                       ByVal tran As DbTransaction,
-                                      ByVal connection As TableBinding,
+                                      ByVal binding As TableBinding,
                                       ByVal row As DataRow) As Integer
         ' Key columns are never written, because their original values locate the row in the WHERE
         ' clause.
         Dim changedColumns As List(Of DataColumn) = row.Table.Columns.Cast(Of DataColumn)().Where(
             Function(column) Not column.ReadOnly AndAlso
                 column.AutoIncrement = False AndAlso
-                Not connection.KeyColumnNames.Contains(column.ColumnName, StringComparer.OrdinalIgnoreCase) AndAlso
+                Not binding.KeyColumnNames.Contains(column.ColumnName, StringComparer.OrdinalIgnoreCase) AndAlso
                 Not ValueEquals(row(column, DataRowVersion.Original), row(column, DataRowVersion.Current))).ToList()
 
         ' A row marked Modified whose values all compare equal is not an error. No statement is
@@ -157,9 +157,9 @@ Friend NotInheritable Class DataTableUpdater
             Dim columnAssignments As New List(Of String)()
             Dim paramIndex As Integer = 0
             For Each column In changedColumns
-                Dim columnParam As String = AddParamWithValue(cmd, connection.Connection.Dialect, "@Column" + paramIndex.ToString(),
+                Dim columnParam As String = AddParamWithValue(cmd, binding.Connection.Dialect, "@Column" + paramIndex.ToString(),
                                                               row(column, DataRowVersion.Current))
-                columnAssignments.Add(DialectQuoteIdentifier(connection.Connection.Dialect, column.ColumnName) + " = " + columnParam)
+                columnAssignments.Add(DialectQuoteIdentifier(binding.Connection.Dialect, column.ColumnName) + " = " + columnParam)
                 paramIndex += 1
             Next
 
@@ -167,9 +167,9 @@ Friend NotInheritable Class DataTableUpdater
             ' example, two changed columns take @Column0 and @Column1, and the first key value
             ' takes @Column2. This also keeps the Parameters order the same as the placeholder
             ' order in the text, which the positional "?" form for Access depends on.
-            Dim conditionExpr As String = ConditionFor(cmd, connection, row, DataRowVersion.Original, paramIndex)
+            Dim conditionExpr As String = ConditionFor(cmd, binding, row, DataRowVersion.Original, paramIndex)
 
-            cmd.CommandText = "update " + GetQuotedTableName(connection) + " set " + String.Join(", ", columnAssignments) +
+            cmd.CommandText = "update " + GetQuotedTableName(binding) + " set " + String.Join(", ", columnAssignments) +
                 " where " + conditionExpr
 
             Dim affectedRows As Integer = cmd.ExecuteNonQuery()
@@ -187,15 +187,15 @@ Friend NotInheritable Class DataTableUpdater
 
     Private Shared Function DeleteRow(ByVal conn As DbConnection,
                                       ByVal tran As DbTransaction,
-                                      ByVal connection As TableBinding,
+                                      ByVal binding As TableBinding,
                                       ByVal row As DataRow) As Integer
         Using cmd As DbCommand = conn.CreateCommand()
             cmd.Transaction = tran
 
             ' Deleted rows only have an Original version, so the key values must be read from it.
-            Dim conditionExpr As String = ConditionFor(cmd, connection, row, DataRowVersion.Original, 0)
+            Dim conditionExpr As String = ConditionFor(cmd, binding, row, DataRowVersion.Original, 0)
 
-            cmd.CommandText = "delete from " + GetQuotedTableName(connection) + " where " + conditionExpr
+            cmd.CommandText = "delete from " + GetQuotedTableName(binding) + " where " + conditionExpr
 
             Dim affectedRows As Integer = cmd.ExecuteNonQuery()
 
@@ -208,25 +208,25 @@ Friend NotInheritable Class DataTableUpdater
     End Function
 
     Private Shared Function ConditionFor(ByVal cmd As DbCommand,
-                                         ByVal connection As TableBinding,
+                                         ByVal binding As TableBinding,
                                          ByVal row As DataRow,
                                          ByVal valueVersion As DataRowVersion,
                                          ByVal startParamIndex As Integer) As String
         Dim conditionParts As New List(Of String)()
         Dim paramIndex As Integer = startParamIndex
 
-        For Each keyColumnName As String In connection.KeyColumnNames
+        For Each keyColumnName As String In binding.KeyColumnNames
             Dim columnValue As Object = row(keyColumnName, valueVersion)
 
             ' A NULL key value is matched with "is null" because "= NULL" is never true in SQL,
             ' and no parameter is consumed for it.
             If columnValue Is DBNull.Value Then
-                conditionParts.Add(DialectQuoteIdentifier(connection.Connection.Dialect, keyColumnName) + " is null")
+                conditionParts.Add(DialectQuoteIdentifier(binding.Connection.Dialect, keyColumnName) + " is null")
             Else
-                Dim columnParam As String = AddParamWithValue(cmd, connection.Connection.Dialect,
+                Dim columnParam As String = AddParamWithValue(cmd, binding.Connection.Dialect,
                                                               "@Column" + paramIndex.ToString(),
                                                               columnValue)
-                conditionParts.Add(DialectQuoteIdentifier(connection.Connection.Dialect, keyColumnName) + " = " + columnParam)
+                conditionParts.Add(DialectQuoteIdentifier(binding.Connection.Dialect, keyColumnName) + " = " + columnParam)
                 paramIndex += 1
             End If
         Next
@@ -284,14 +284,14 @@ Friend NotInheritable Class DataTableUpdater
         Return conn
     End Function
 
-    Private Shared Function GetQuotedTableName(ByVal connection As TableBinding) As String
-        Dim quotedTableName As String = DialectQuoteIdentifier(connection.Connection.Dialect, connection.SourceTable.Name)
+    Private Shared Function GetQuotedTableName(ByVal binding As TableBinding) As String
+        Dim quotedTableName As String = DialectQuoteIdentifier(binding.Connection.Dialect, binding.SourceTable.Name)
 
         ' Access and SQLite are addressed without a schema prefix, even when a schema name is set.
-        If Not String.IsNullOrWhiteSpace(connection.SourceTable.SchemaName) AndAlso
-                connection.Connection.Dialect <> DatabaseDialect.MicrosoftAccess AndAlso
-                connection.Connection.Dialect <> DatabaseDialect.SQLite Then
-            Return DialectQuoteIdentifier(connection.Connection.Dialect, connection.SourceTable.SchemaName) + "." + quotedTableName
+        If Not String.IsNullOrWhiteSpace(binding.SourceTable.SchemaName) AndAlso
+                binding.Connection.Dialect <> DatabaseDialect.MicrosoftAccess AndAlso
+                binding.Connection.Dialect <> DatabaseDialect.SQLite Then
+            Return DialectQuoteIdentifier(binding.Connection.Dialect, binding.SourceTable.SchemaName) + "." + quotedTableName
         End If
 
         Return quotedTableName
