@@ -2,17 +2,17 @@ Imports System.Globalization
 Imports IxviVik
 
 ''' <summary>
-''' Modal dialog that adds one column to _table over the _model connection with a single ALTER
+''' Modal dialog that adds one column to _table over the _connection with a single ALTER
 ''' TABLE. DialogResult becomes OK only after the command has run without an exception.
 ''' </summary>
 Friend NotInheritable Class AddColumnDialog
 
-    Private ReadOnly _model As ConnectionInfo
+    Private ReadOnly _connection As ConnectionInfo
     Private ReadOnly _table As TableInfo
     Private _typeHintCardVisible As Boolean
 
     Public Sub New(ByVal connection As ConnectionInfo, ByVal table As TableInfo)
-        Me._model = connection
+        Me._connection = connection
         Me._table = table
 
         Me.Text = Localizer.GetString("addColumnDialog.title", "Add column")
@@ -38,7 +38,7 @@ Friend NotInheritable Class AddColumnDialog
         Me._typeComboBox.AutoCompleteSource = AutoCompleteSource.ListItems
         ' The list depends on the dialect. An unlisted dialect yields an empty list, so the
         ' user must type the type.
-        For Each dataType As String In GetSupportedDataTypes(Me._model.Dialect)
+        For Each dataType As String In GetSupportedDataTypes(Me._connection.Dialect)
             Me._typeComboBox.Items.Add(dataType)
         Next
         ' Guard needed because setting SelectedIndex to 0 on an empty list throws
@@ -112,20 +112,20 @@ Friend NotInheritable Class AddColumnDialog
             ' Adds the schema only when SchemaName is non-blank, and quotes each part
             ' separately. Schema "dbo" with table "Orders" gives quoted(dbo) & "." &
             ' quoted(Orders).
-            Dim tableNameQuoted As String = If(String.IsNullOrWhiteSpace(Me._table.SchemaName), DatabaseHelper.QuoteIdentifier(Me._model.Dialect, Me._table.Name), DatabaseHelper.QuoteIdentifier(Me._model.Dialect, Me._table.SchemaName) & "." & DatabaseHelper.QuoteIdentifier(Me._model.Dialect, Me._table.Name))
+            Dim tableNameQuoted As String = If(String.IsNullOrWhiteSpace(Me._table.SchemaName), DatabaseHelper.QuoteIdentifier(Me._connection.Dialect, Me._table.Name), DatabaseHelper.QuoteIdentifier(Me._connection.Dialect, Me._table.SchemaName) & "." & DatabaseHelper.QuoteIdentifier(Me._connection.Dialect, Me._table.Name))
             ' Nothing else inserts spaces around this clause, so the clause string must supply
             ' its own.
-            Dim addClause As String = If(Me._model.Dialect = DatabaseDialect.MicrosoftAccess, StringTable.ReadString(57269), StringTable.ReadString(57258))
+            Dim addClause As String = If(Me._connection.Dialect = DatabaseDialect.MicrosoftAccess, StringTable.ReadString(57269), StringTable.ReadString(57258))
             ' The column name is quoted for the dialect. The data type is appended exactly as
             ' typed, after trimming.
-            Dim sql As String = "ALTER TABLE " & tableNameQuoted & addClause & DatabaseHelper.QuoteIdentifier(Me._model.Dialect, columnName) & " " & dataType
+            Dim sql As String = "ALTER TABLE " & tableNameQuoted & addClause & DatabaseHelper.QuoteIdentifier(Me._connection.Dialect, columnName) & " " & dataType
             ' For Access no nullability clause is appended, so the checkbox only changes the
             ' SQL for other dialects.
-            If Me._model.Dialect <> DatabaseDialect.MicrosoftAccess Then
+            If Me._connection.Dialect <> DatabaseDialect.MicrosoftAccess Then
                 sql &= If(Me._notNullCheckBox.Checked, " NOT NULL", StringTable.ReadString(48152))
             End If
 
-            DatabaseHelper.ExecuteCommand(Me._model, sql)
+            DatabaseHelper.ExecuteCommand(Me._connection, sql)
             SharedTaskDialog.MsgOk(Localizer.GetString("addColumnDialog.success.changeAppliedFormat", "Change applied to file:"), SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Me.Text, Me)
             ' Setting DialogResult on a modal form closes it. This is reached only after the
             ' command and the success message.
@@ -166,7 +166,7 @@ Friend NotInheritable Class AddColumnDialog
 
         ' Checked before the Select because the same entry also appears in a later Case. For
         ' Access it must get this hint instead of that Case's one.
-        If Me._model.Dialect = DatabaseDialect.MicrosoftAccess AndAlso normalized = StringTable.ReadString(48905) Then
+        If Me._connection.Dialect = DatabaseDialect.MicrosoftAccess AndAlso normalized = StringTable.ReadString(48905) Then
             Return StringTable.ReadString(55232)
         End If
 
