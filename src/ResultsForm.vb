@@ -29,7 +29,7 @@ Partial Friend NotInheritable Class ResultsForm
 
     Private updateTargetInfo As TableBinding
     Private deferredGridRefreshQueued As Boolean
-    Private lastEditedRowValues As Dictionary(Of String, Object)
+    Private copiedRowValues As Dictionary(Of String, Object)
 
     ''' <summary>Inicializacao de controles.</summary>
     Private Sub InitializeStrings()
@@ -123,7 +123,7 @@ Partial Friend NotInheritable Class ResultsForm
         If e.Control AndAlso e.KeyCode = Keys.C Then
             ' The key is consumed only when a row was copied. Otherwise the grid's own Ctrl+C
             ' copies the selected cells with headers.
-            If CopyCurrentRowToLastEdited() Then
+            If CopyCurrentRow() Then
                 e.Handled = True
                 e.SuppressKeyPress = True
             End If
@@ -141,7 +141,7 @@ Partial Friend NotInheritable Class ResultsForm
     End Sub
 
     ''' <summary>Ctrl+C: snaps current row values so the next new row can receive them.</summary>
-    Private Function CopyCurrentRowToLastEdited() As Boolean
+    Private Function CopyCurrentRow() As Boolean
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Return False
         Dim rowView = TryCast(grid.CurrentRow.DataBoundItem, DataRowView)
         ' The Current version of a Deleted row cannot be read, so deleted rows are rejected before
@@ -153,14 +153,14 @@ Partial Friend NotInheritable Class ResultsForm
         For Each col As DataColumn In results.Columns
             snapshot(col.ColumnName) = rowView.Row(col.ColumnName, DataRowVersion.Current)
         Next
-        lastEditedRowValues = snapshot
+        copiedRowValues = snapshot
         statusLabel.Text = Localizer.GetString("lblRowCopied", "Linha copiada (Ctrl+V para colar numa nova linha)")
         Return True
     End Function
 
-    ''' <summary>Ctrl+V: inserts a new row pre-filled with lastEditedRowValues.</summary>
+    ''' <summary>Ctrl+V: inserts a new row pre-filled with copiedRowValues.</summary>
     Private Function PasteIntoNewRow() As Boolean
-        If lastEditedRowValues Is Nothing OrElse lastEditedRowValues.Count = 0 Then Return False
+        If copiedRowValues Is Nothing OrElse copiedRowValues.Count = 0 Then Return False
 
         ' Ends any open edit on the current row before a new row is added and focus moves away.
         CommitActiveGridEdit()
@@ -171,8 +171,8 @@ Partial Friend NotInheritable Class ResultsForm
             If col.ReadOnly Then Continue For
             ' Skip auto-increment columns and columns marked GxTrn
             If col.AutoIncrement OrElse col.ExtendedProperties.ContainsKey("GxTrn") Then Continue For
-            If lastEditedRowValues.ContainsKey(col.ColumnName) Then
-                Dim val = lastEditedRowValues(col.ColumnName)
+            If copiedRowValues.ContainsKey(col.ColumnName) Then
+                Dim val = copiedRowValues(col.ColumnName)
                 ' A DataRow does not accept Nothing as a column value; DBNull stores the empty
                 ' value instead.
                 If val Is Nothing Then val = DBNull.Value
@@ -308,7 +308,7 @@ Partial Friend NotInheritable Class ResultsForm
 
     Private Sub btnUndoChanges_Click(sender As Object, e As EventArgs) Handles btnUndoChanges.Click
         If Not TargetIsEditable Then Return
-        If Not bHasPendingChanges() Then Return
+        If Not HasPendingChanges() Then Return
 
         If SharedTaskDialog.MsgYesNo(Localizer.GetString("lblConfirmDiscardChanges", "Descartar todas as alteracoes pendentes?"), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes, Me.Text, SharedTaskDialog.MsgButtonsIconEnum.MsgQuestion, Me) = SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
             ' Drops the open cell edit first, so RejectChanges restores the original values. Added
@@ -373,8 +373,8 @@ Partial Friend NotInheritable Class ResultsForm
                 Localizer.GetString("lblRowRemoved", "Linha removida"),
                 Localizer.GetString("lblRowDeleted", "Linha excluida"))
             Return True
-        Catch ex2 As Exception
-            SharedTaskDialog.MsgOk(ex2.Message, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.GetString("TitleResultEdition", "Edicao de resultados"), Me)
+        Catch ex As Exception
+            SharedTaskDialog.MsgOk(ex.Message, SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.GetString("TitleResultEdition", "Edicao de resultados"), Me)
             Return False
         End Try
     End Function
@@ -406,12 +406,12 @@ Partial Friend NotInheritable Class ResultsForm
         statusLabel.Text = String.Format(Localizer.GetString("lblDataErrorSpreadsheet", "Erro de dados: {0}"), e.Exception.Message)
     End Sub
 
-    Private Function bHasPendingChanges() As Boolean
+    Private Function HasPendingChanges() As Boolean
         Return (results.GetChanges() IsNot Nothing)
     End Function
 
     Private Sub UpdateToolbarState()
-        Dim hasChanges As Boolean = bHasPendingChanges()
+        Dim hasChanges As Boolean = HasPendingChanges()
 
         btnSaveChanges.Enabled = If(TargetIsEditable, hasChanges, False)
         btnUndoChanges.Enabled = If(Not TargetIsEditable, False, hasChanges)
@@ -432,7 +432,7 @@ Partial Friend NotInheritable Class ResultsForm
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         ' If user has pending edits, ask if they want to close (but just reject – no save offer)
-        If TargetIsEditable AndAlso bHasPendingChanges() Then
+        If TargetIsEditable AndAlso HasPendingChanges() Then
             ' Answering Yes closes without saving. Any other answer cancels the close and keeps
             ' the pending changes.
             If SharedTaskDialog.MsgYesNo(Localizer.GetString("lblPendingChangesClose", "Existem alteracoes pendentes. Deseja fechar sem salvar (descartando alteracoes)?"), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes, Text, SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then
@@ -443,7 +443,7 @@ Partial Friend NotInheritable Class ResultsForm
         MyBase.OnFormClosing(e)
     End Sub
 
-    Private Sub Grid_RowsChanged(sender As Object, e As DataGridViewRowEventArgs) Handles grid.UserAddedRow
+    Private Sub Grid_UserAddedRow(sender As Object, e As DataGridViewRowEventArgs) Handles grid.UserAddedRow
         RequestGridRefresh()
     End Sub
 
