@@ -48,11 +48,11 @@ Partial Friend NotInheritable Class CreateDatabaseForm
     Private Sub BrowseButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' A save dialog is used because the database file does not exist yet; the text box changes
         ' only when the user confirms.
-        Using ofd = New SaveFileDialog()
+        Using saveDialog = New SaveFileDialog()
             ' Any dialect other than SQLite gets the first filter, which here means Access.
-            ofd.Filter = Localizer.Translate(If(connectionInfo.Dialect <> DatabaseDialect.SQLite, StringTable.ReadString(41137), StringTable.ReadString(41263)), StringTable.ReadString(If(connectionInfo.Dialect <> DatabaseDialect.SQLite, 41170, 41296)))
-            If ofd.ShowDialog(Me) = DialogResult.OK Then
-                pathTextBox.Text = ofd.FileName
+            saveDialog.Filter = Localizer.Translate(If(connectionInfo.Dialect <> DatabaseDialect.SQLite, StringTable.ReadString(41137), StringTable.ReadString(41263)), StringTable.ReadString(If(connectionInfo.Dialect <> DatabaseDialect.SQLite, 41170, 41296)))
+            If saveDialog.ShowDialog(Me) = DialogResult.OK Then
+                pathTextBox.Text = saveDialog.FileName
             End If
         End Using
     End Sub
