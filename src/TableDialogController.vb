@@ -107,7 +107,7 @@ Friend NotInheritable Class TableDialogController
         End Using
     End Sub
 
-    ' Opens the table dialog for a table that is not a view.
+    ' Opens the add-column dialog for a table that is not a view.
     Public Sub AddColumn(ByVal table As TableInfo)
         Dim database As ConnectionInfo = RequireDatabase()
         ' RequireDatabase runs first, so a missing database is reported even when table is
