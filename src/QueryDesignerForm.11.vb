@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                     Return
                 End If
                 statusLabel.Text = String.Format(Localizer.Translate(StringTable.ReadString(78907), StringTable.ReadString(78932)), dt.Rows.Count.ToString(StringTable.ReadString(63094)))
-                Dim model = TableBindingBuilder.Build(_connection, _query, dt, editor.SelectedTextIfAny)
+                Dim model = PreviewBuilder.Build(_connection, _query, dt, editor.SelectedTextIfAny)
                 Using frm As New ResultsForm(dt, model)
                     frm.ShowDialog(Me)
                 End Using
@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
             statusLabel.Text = String.Format(Localizer.Translate(StringTable.ReadString(78907), StringTable.ReadString(78932)), dt.Rows.Count.ToString(StringTable.ReadString(63094)))
             ' The caller passes Nothing, so the definition is looked up from the SQL text.
             If table Is Nothing Then table = GetQueryDefinition(tableName)
-            Dim model = TableBindingBuilder.Build(_connection, table, dt, tableName)
+            Dim model = PreviewBuilder.Build(_connection, table, dt, tableName)
             Using frm As New ResultsForm(dt, model)
                 frm.ShowDialog(Me)
             End Using

@@ -50,7 +50,7 @@ Friend NotInheritable Class TableDialogController
         End If
 
         ' The dialog result is not checked and the owner is never notified from here.
-        Using dialog As CreateDatabaseForm = New CreateDatabaseForm(database)
+        Using dialog As ScriptExportForm = New ScriptExportForm(database)
             dialog.ShowDialog(owner)
         End Using
     End Sub
@@ -68,7 +68,7 @@ Friend NotInheritable Class TableDialogController
             Return
         End If
 
-        Using dialog As CreateTableForm = New CreateTableForm(database)
+        Using dialog As TableScriptForm = New TableScriptForm(database)
             ' databaseChanged fires only when the dialog closes with OK.
             If (dialog.ShowDialog(owner) = DialogResult.OK) Then
                 databaseChanged.Invoke()
@@ -82,7 +82,7 @@ Friend NotInheritable Class TableDialogController
             Return
         End If
 
-        Using dialog As CreateViewForm = New CreateViewForm(database)
+        Using dialog As ScriptEditorForm = New ScriptEditorForm(database)
             If (dialog.ShowDialog(owner) = DialogResult.OK) Then
                 databaseChanged.Invoke()
             End If
@@ -100,7 +100,7 @@ Friend NotInheritable Class TableDialogController
             Return
         End If
 
-        Using dialog As CreateIndexForm = New CreateIndexForm(database)
+        Using dialog As GenerateScriptForm = New GenerateScriptForm(database)
             If (dialog.ShowDialog(owner) = DialogResult.OK) Then
                 databaseChanged.Invoke()
             End If
@@ -125,7 +125,7 @@ Friend NotInheritable Class TableDialogController
             Return
         End If
 
-        Using dialog As AddColumnDialog = New AddColumnDialog(database, table)
+        Using dialog As ScriptTableDialog = New ScriptTableDialog(database, table)
             If (dialog.ShowDialog(owner) = DialogResult.OK) Then
                 databaseChanged.Invoke()
             End If

@@ -6,9 +6,9 @@ Public Class CreateDialogsTests
     <Fact>
     Public Sub CreateDatabaseMakesTheSQLiteFile()
         Dim file = Path.Combine(Path.GetTempPath(), "qd_new_" & Guid.NewGuid().ToString("N") & ".db")
-        Using dialog As New CreateDatabaseForm(New ConnectionInfo With {.Dialect = DatabaseDialect.SQLite, .ConnectionString = "Data Source=" & file})
-            CType(GetType(CreateDatabaseForm).GetField("pathTextBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), TextBox).Text = file
-            Dim shown = SessionTests.CloseMessages(Sub() GetType(CreateDatabaseForm).GetMethod("OkButton_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dialog, New Object() {Nothing, EventArgs.Empty}))
+        Using dialog As New ScriptExportForm(New ConnectionInfo With {.Dialect = DatabaseDialect.SQLite, .ConnectionString = "Data Source=" & file})
+            CType(GetType(ScriptExportForm).GetField("pathTextBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), TextBox).Text = file
+            Dim shown = SessionTests.CloseMessages(Sub() GetType(ScriptExportForm).GetMethod("OkButton_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dialog, New Object() {Nothing, EventArgs.Empty}))
             ' Success is reported and the dialog closes with OK.
             Assert.Equal({StringTable.ReadString(54436)}, shown)
             Assert.Equal(DialogResult.OK, dialog.DialogResult)

@@ -63,7 +63,7 @@ Public Class ResultsTests
     Public Async Function EditsOfOneKeyedTableAreSaved(dialect As String) As Task
         Await WithTable(dialect, Async Function(conn, name, sql)
                                      Dim dt = Await New CancellableQuery().GetDataTableAsync(conn, sql)
-                                     Dim binding = TableBindingBuilder.Build(conn, DesignedQuery(KeyedTable(name, True)), dt, sql)
+                                     Dim binding = PreviewBuilder.Build(conn, DesignedQuery(KeyedTable(name, True)), dt, sql)
                                      Assert.True(binding.CanEdit, binding.ReadOnlyReason)
                                      dt.Rows(0)("name") = "x"
                                      dt.Rows(1).Delete()
@@ -80,11 +80,11 @@ Public Class ResultsTests
         dt.Columns.Add("id") : dt.Columns.Add("name")
         Dim joined = DesignedQuery(KeyedTable("a", True), KeyedTable("b", True))
         joined.Joins.Add(New QueryJoin With {.LeftTable = joined.Tables(0), .LeftColumn = "id", .RightTable = joined.Tables(1), .RightColumn = "id"})
-        Dim binding = TableBindingBuilder.Build(New ConnectionInfo(), joined, dt, "")
+        Dim binding = PreviewBuilder.Build(New ConnectionInfo(), joined, dt, "")
         Assert.False(binding.CanEdit)
         Assert.Contains("more than one table", binding.ReadOnlyReason)
-        Assert.Contains("not known", TableBindingBuilder.Build(New ConnectionInfo(), Nothing, dt, "select id, name from a").ReadOnlyReason)
-        Assert.Contains("key", TableBindingBuilder.Build(New ConnectionInfo(), DesignedQuery(KeyedTable("a", False)), dt, "").ReadOnlyReason)
+        Assert.Contains("not known", PreviewBuilder.Build(New ConnectionInfo(), Nothing, dt, "select id, name from a").ReadOnlyReason)
+        Assert.Contains("key", PreviewBuilder.Build(New ConnectionInfo(), DesignedQuery(KeyedTable("a", False)), dt, "").ReadOnlyReason)
     End Sub
 
     <Fact>

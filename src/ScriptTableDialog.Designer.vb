@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class AddColumnDialog
+Partial Friend NotInheritable Class ScriptTableDialog
     Inherits Form
 
     Private ReadOnly _nameTextBox As New TextBox()

@@ -4,7 +4,7 @@ Imports IxviVik
 ''' Dialog that builds an index statement from a chosen base table, an index name and the checked
 ''' columns, then runs it on the given connection.
 ''' </summary>
-Friend NotInheritable Class CreateIndexForm
+Friend NotInheritable Class GenerateScriptForm
 
     Private ReadOnly _connection As ConnectionInfo
     Private ReadOnly _tables As New List(Of TableInfo)()

@@ -2,7 +2,7 @@
 ''' Decides whether a result grid can write its edits back: only a result of one schema table,
 ''' with no joins, grouping or expressions, that holds all of that table's key columns.
 ''' </summary>
-Friend Module TableBindingBuilder
+Friend Module PreviewBuilder
 
     ''' <summary>
     ''' Builds the binding for a result. query is the designed query the SQL came from, or Nothing

@@ -1,4 +1,4 @@
-Partial Class CreateViewForm
+Partial Class ScriptEditorForm
     Inherits Form
 
     Private ReadOnly viewNameTextBox As New TextBox()

@@ -5,7 +5,7 @@ Imports IxviVik
 ''' Modal dialog that adds one column to _table over the _connection with a single ALTER
 ''' TABLE. DialogResult becomes OK only after the command has run without an exception.
 ''' </summary>
-Friend NotInheritable Class AddColumnDialog
+Friend NotInheritable Class ScriptTableDialog
 
     Private ReadOnly _connection As ConnectionInfo
     Private ReadOnly _table As TableInfo

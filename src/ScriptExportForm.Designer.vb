@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class CreateDatabaseForm
+Partial Friend NotInheritable Class ScriptExportForm
 
     Private ReadOnly pathTextBox As New TextBox()
     Private ReadOnly browseButton As New Button()

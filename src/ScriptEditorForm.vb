@@ -3,7 +3,7 @@ Imports IxviVik
 ''' <summary>
 ''' Dialog that wraps a user-typed query in a view statement and runs it on the given connection.
 ''' </summary>
-Friend NotInheritable Class CreateViewForm
+Friend NotInheritable Class ScriptEditorForm
 
     Private ReadOnly _connection As ConnectionInfo
 

@@ -1,4 +1,4 @@
-Partial Class CreateIndexForm
+Partial Class GenerateScriptForm
     Inherits Form
 
     Private ReadOnly tableComboBox As New ComboBox()

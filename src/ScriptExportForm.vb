@@ -1,6 +1,6 @@
 Imports IxviVik
 
-Partial Friend NotInheritable Class CreateDatabaseForm
+Partial Friend NotInheritable Class ScriptExportForm
     Inherits Form
 
     Private ReadOnly connectionInfo As ConnectionInfo

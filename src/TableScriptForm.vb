@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Globalization
 Imports IxviVik
 
-Partial Friend NotInheritable Class CreateTableForm
+Partial Friend NotInheritable Class TableScriptForm
 
     Private ReadOnly _connection As ConnectionInfo
     Private _suppressTypeUpdate As Boolean

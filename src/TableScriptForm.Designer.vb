@@ -1,4 +1,4 @@
-Partial Class CreateTableForm
+Partial Class TableScriptForm
     Inherits Form
 
     Private ReadOnly _tableNameTextBox As New TextBox()
