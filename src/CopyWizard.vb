@@ -12,9 +12,9 @@ Partial Friend NotInheritable Class CopyWizard
 
         _initialConnection = connection
         _state = state
-        ' When _state is 0 the passed connection becomes the target and the source starts empty.
+        ' When _state is Off the passed connection becomes the target and the source starts empty.
         ' Otherwise it becomes the source and its tables load at once.
-        If _state = 0 Then
+        If _state = SwitchState.Off Then
             _targetConnection = _initialConnection
         Else
             _sourceConnection = _initialConnection
@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class CopyWizard
 
 
     Private Sub BuildLayout()
-        Me.Text = If(_state <> 0, Localizer.Translate(StringTable.ReadString(49830), StringTable.ReadString(49881)), Localizer.Translate(StringTable.ReadString(49912), StringTable.ReadString(49963)))
+        Me.Text = If(_state <> SwitchState.Off, Localizer.Translate(StringTable.ReadString(49830), StringTable.ReadString(49881)), Localizer.Translate(StringTable.ReadString(49912), StringTable.ReadString(49963)))
         Me.StartPosition = FormStartPosition.CenterParent
         Me.FormBorderStyle = FormBorderStyle.Sizable
         Me.MinimumSize = New Size(720, 520)
@@ -48,19 +48,19 @@ Partial Friend NotInheritable Class CopyWizard
         Me.ShowIcon = False
 
         Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .Padding = New Padding(12), .ColumnCount = 3, .RowCount = 8}
-        Dim columnIndex0 = layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 155.0F))
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 155.0F))
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 42.0F))
-        Dim rowIndex0 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
-        Dim rowIndex1 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 36.0F))
         ' This percentage row is the only one that grows, so the table list absorbs any extra
         ' height when resizing.
         layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-        Dim rowIndex3 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
-        Dim rowIndex4 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
-        Dim rowIndex5 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
-        Dim rowIndex6 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52.0F))
-        Dim rowIndex7 = layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 46.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 34.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52.0F))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 46.0F))
 
         txtSource.ReadOnly = True
         txtSource.Dock = DockStyle.Fill
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class CopyWizard
         rbReplace.Text = Localizer.Translate(StringTable.ReadString(50220), StringTable.ReadString(50259))
         rbReplace.AutoSize = True
 
-        btnCopy.Text = If(_state = 0, Localizer.Translate(StringTable.ReadString(50380), StringTable.ReadString(50421)), Localizer.Translate(StringTable.ReadString(50324), StringTable.ReadString(50365)))
+        btnCopy.Text = If(_state = SwitchState.Off, Localizer.Translate(StringTable.ReadString(50380), StringTable.ReadString(50421)), Localizer.Translate(StringTable.ReadString(50324), StringTable.ReadString(50365)))
         btnCopy.Width = 100
         btnCancel.Text = Localizer.Translate(StringTable.ReadString(35424), StringTable.ReadString(35258))
         btnCancel.Width = 100
@@ -202,7 +202,7 @@ Partial Friend NotInheritable Class CopyWizard
         Try
             Cursor = Cursors.WaitCursor
             For Each tableName In DataTransfer.GetTableNames(_sourceConnection)
-                Dim itemIndex = lstTables.Items.Add(tableName, False)
+                lstTables.Items.Add(tableName, False)
             Next
             lblStatus.Text = String.Format(System.Globalization.CultureInfo.CurrentCulture, Localizer.Translate(StringTable.ReadString(50756), StringTable.ReadString(50803)), lstTables.Items.Count)
         Catch ex As Exception
@@ -258,8 +258,8 @@ Partial Friend NotInheritable Class CopyWizard
             If SharedTaskDialog.MsgYesNo(Localizer.Translate(StringTable.ReadString(51279), StringTable.ReadString(51340)), SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseNo, Text, SharedTaskDialog.MsgButtonsIconEnum.MsgExclamation, Me) <> SharedTaskDialog.MsgButtonsYesNoEnum.MsgResponseYes Then Return
         End If
 
-        ' Append is passed as AccessMode 0 and replace as 1. This cast depends on that numbering.
-        Dim mode = CType(If(rbReplace.Checked, 1, 0), AccessMode)
+        ' Append is passed as AccessMode.ReadOnly and replace as AccessMode.ReadWrite.
+        Dim mode = If(rbReplace.Checked, AccessMode.ReadWrite, AccessMode.ReadOnly)
         Dim rowsCopied As Integer = 0
         Dim tablesCreated As Integer = 0
         Dim indexesCreated As Integer = 0

@@ -296,7 +296,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
     End Sub
 
     Private Sub btnCreateDatabase_Click(sender As Object, e As EventArgs) Handles btnCreateDatabase.Click
-        _tableDialogs.ShowDatabaseInfo()
+        _tableDialogs.CreateDatabase()
     End Sub
 
     Private Sub btnExecuteProfiler_Click(sender As Object, e As EventArgs) Handles btnExecuteProfiler.Click
@@ -395,15 +395,15 @@ Partial Friend NotInheritable Class QueryDesignerForm
 
 
     Private Sub btnCreateTable_Click(sender As Object, e As EventArgs) Handles btnCreateTable.Click
-        _tableDialogs.EditConnection()
+        _tableDialogs.CreateTable()
     End Sub
 
     Private Sub btnCreateIndex_Click(sender As Object, e As EventArgs) Handles btnCreateIndex.Click
-        _tableDialogs.EditSchema()
+        _tableDialogs.CreateIndex()
     End Sub
 
     Private Sub btnCreateView_Click(sender As Object, e As EventArgs) Handles btnCreateView.Click
-        _tableDialogs.EditDatabaseSettings()
+        _tableDialogs.CreateView()
     End Sub
 
     Private Sub QueryDesignerForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown

@@ -312,7 +312,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	''' </summary>
 	Private Sub BuildContextMenu()
 		_contextMenu = New ContextMenuStrip()
-		_contextEditTableItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _tableDialogs.EditTable(TryCast(tree.SelectedNode?.Tag, TableInfo)))
+		_contextEditTableItem = New ToolStripMenuItem(StringTable.ReadString(53636), Nothing, Sub() _tableDialogs.AddColumn(TryCast(tree.SelectedNode?.Tag, TableInfo)))
 		_contextAddToDiagramItem = New ToolStripMenuItem(StringTable.ReadString(38015), Nothing, Sub() diagram_TableDropped(TryCast(tree.SelectedNode?.Tag, TableInfo), New Point(30, 30)))
 		_contextDeleteItem = New ToolStripMenuItem(StringTable.ReadString(69618), Nothing, AddressOf DeleteSelectedItem)
 		_contextMenu.Items.AddRange(New ToolStripItem() {_contextEditTableItem, _contextAddToDiagramItem, _contextDeleteItem})
