@@ -27,8 +27,8 @@ Partial Friend NotInheritable Class SqlEditorControl
         StringTable.ReadString(43387), StringTable.ReadString(43402), StringTable.ReadString(43419), StringTable.ReadString(43434),
         StringTable.ReadString(43445), StringTable.ReadString(43464), StringTable.ReadString(43483)}
 
-    Public Event SqlTextChanged As SqlTextChangedHandler
-    Public Delegate Sub SqlTextChangedHandler()
+    Public Event SqlTextChanged As CompletionHandler
+    Public Delegate Sub CompletionHandler()
 
     Public Property EditorText() As String
         Get
