@@ -99,7 +99,7 @@ Friend NotInheritable Class CancellableQuery
                     ' line.
                     SetCurrentCommand(cmd)
                     Try
-                        Using da As DbDataAdapter = DatabaseHelper2.CreateDataAdapter(connection.Dialect, cmd)
+                        Using da As DbDataAdapter = DataAccessHelper.CreateDataAdapter(connection.Dialect, cmd)
                             Dim dt As New DataTable(StringTable.ReadString(43552))
                             ' The table starts with no columns, so they are built from the
                             ' result's schema.

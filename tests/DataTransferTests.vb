@@ -28,7 +28,7 @@ Public Class DataTransferTests
     End Sub
 
     Private Shared Function Rows(connection As ConnectionInfo, table As String) As String()
-        Dim data = DatabaseHelper2.ExecuteDataTable(connection, "SELECT * FROM " & DatabaseHelper.QuoteIdentifier(connection.Dialect, table) & " ORDER BY 1")
+        Dim data = DataAccessHelper.ExecuteDataTable(connection, "SELECT * FROM " & DatabaseHelper.QuoteIdentifier(connection.Dialect, table) & " ORDER BY 1")
         Return data.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is DBNull, "NULL", v.ToString())))).ToArray()
     End Function
 

@@ -6,7 +6,7 @@ Imports Npgsql
 ''' <summary>
 ''' DB-specific operations.
 ''' </summary>
-Friend NotInheritable Class DatabaseHelper2
+Friend NotInheritable Class DataAccessHelper
         ''' <summary>
         ''' The constructor is private because the class has only shared members.
         ''' </summary>
