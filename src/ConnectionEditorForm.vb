@@ -987,7 +987,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             ' The cursor is restored in Finally whether the test succeeds or throws.
             Me.Cursor = Cursors.WaitCursor
             Dim info = Me.CreateConnectionInfo()
-            Dim result = SchemaReaderFactory.CreateSchemaReader(info.Dialect).GetValue(info.ConnectionString)
+            Dim result = SchemaReaderFactory.CreateSchemaReader(info.Dialect).DescribeConnection(info.ConnectionString)
             IxviVik.SharedTaskDialog.MsgOk(Localizer.Translate("Test result:", "Test result:") & Environment.NewLine & result, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgInformation, Me.Text, Me)
         Catch ex As Exception
             IxviVik.SharedTaskDialog.MsgOk(ex.Message, IxviVik.SharedTaskDialog.MsgButtonsIconEnum.MsgCritical, Localizer.Translate("Test connection", "Connection test failed"), Me)

@@ -22,7 +22,7 @@ Friend NotInheritable Class GenerateScriptForm
 
         ' The schema is read once, so tables created after the dialog opens are not listed; a read
         ' failure escapes the constructor. Views are left out.
-        Dim schema As DatabaseSchema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).GetEntry(_connection.ConnectionString)
+        Dim schema As DatabaseSchema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).ReadSchema(_connection.ConnectionString)
         For Each table In schema.Tables
             If Not table.IsView Then
                 _tables.Add(table)

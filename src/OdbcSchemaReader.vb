@@ -12,14 +12,14 @@ Friend NotInheritable Class OdbcSchemaReader
     ''' Opening the connection tests the connection string; the result shows which driver and
     ''' database were reached.
     ''' </summary>
-    Public Overrides Function GetValue(Cs As String) As String
+    Public Overrides Function DescribeConnection(Cs As String) As String
         Using C As New Odbc.OdbcConnection(Cs)
             C.Open()
             Return C.Driver & " / " & C.Database
         End Using
     End Function
 
-    Public Overrides Sub SetValue(Cs As String, Q As String)
+    Public Overrides Sub CheckQuery(Cs As String, Q As String)
         Using C As New Odbc.OdbcConnection(Cs)
             Using M As New Odbc.OdbcCommand(Q, C)
                 C.Open()
@@ -29,7 +29,7 @@ Friend NotInheritable Class OdbcSchemaReader
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(Cs As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(Cs As String) As DatabaseSchema
         Dim Schema As New DatabaseSchema()
 
         Using C As New Odbc.OdbcConnection(Cs)

@@ -7,7 +7,7 @@ Imports System.Data.OleDb
 Friend NotInheritable Class OleDbSchemaReader
 Inherits SchemaReaderBase
 
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New OleDbConnection(connectionString)
             connection.Open()
             ' Opening first makes a file that cannot be opened throw here, instead of a name being
@@ -16,7 +16,7 @@ Inherits SchemaReaderBase
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String,
+    Public Overrides Sub CheckQuery(connectionString As String,
                                   sql As String)
         Using connection As New OleDbConnection(connectionString)
             Using command As New OleDbCommand(sql,
@@ -36,7 +36,7 @@ Inherits SchemaReaderBase
     ''' Failures listing tables or columns abort the whole call. Primary key and index failures are
     ''' swallowed, so those flags stay False.
     ''' </summary>
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
         Dim schema As New DatabaseSchema
 
         Using oleDbConnection1 As New OleDbConnection(connectionString)

@@ -14,14 +14,14 @@ Friend NotInheritable Class MySqlSchemaProvider
     ''' Opening the connection first means a bad connection string or an unreachable server
     ''' throws here instead of returning text.
     ''' </summary>
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New MySqlConnection(connectionString)
             connection.Open()
             Return connection.DataSource & StringTable.ReadString(3561) & connection.Database
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New MySqlConnection(connectionString)
             ' Whitespace is trimmed before the trailing semicolons, so "SELECT 1; " becomes
             ' "SELECT 1" before the prefix is added.
@@ -37,7 +37,7 @@ Friend NotInheritable Class MySqlSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
         Dim schema As New DatabaseSchema()
         Using connection As New MySqlConnection(connectionString)
             connection.Open()
@@ -114,14 +114,14 @@ End Class
 Friend NotInheritable Class PostgreSqlSchemaProvider
     Inherits SchemaReaderBase
 
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New NpgsqlConnection(connectionString)
             connection.Open()
             Return connection.Host & StringTable.ReadString(3561) & connection.Database
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New NpgsqlConnection(connectionString)
             Using command As New NpgsqlCommand(StringTable.ReadString(7648) & sql.Trim().TrimEnd(";"c), connection)
                 connection.Open()
@@ -133,7 +133,7 @@ Friend NotInheritable Class PostgreSqlSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
 
         Dim schema As New DatabaseSchema()
         Using connection As New NpgsqlConnection(connectionString)
@@ -225,7 +225,7 @@ End Class
 Friend NotInheritable Class SqliteSchemaProvider
     Inherits SchemaReaderBase
 
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New SQLiteConnection(connectionString)
             connection.Open()
             ' SQLite reports only the data source, with no separate database name.
@@ -233,7 +233,7 @@ Friend NotInheritable Class SqliteSchemaProvider
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New SQLiteConnection(connectionString)
 
             Using command As New SQLiteCommand(StringTable.ReadString(12138) & sql.Trim().TrimEnd(";"c), connection)
@@ -246,7 +246,7 @@ Friend NotInheritable Class SqliteSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
 
         Dim schema As New DatabaseSchema()
         Using connection As New SQLiteConnection(connectionString)

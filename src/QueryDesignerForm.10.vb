@@ -40,9 +40,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(cr.Dialect)
             ' The schema is read before ClearQuery, so a session whose database cannot be read
             ' leaves the current design in place.
-            Dim cn As DatabaseSchema = prov.GetEntry(cr.ConnectionString)
+            Dim cn As DatabaseSchema = prov.ReadSchema(cr.ConnectionString)
 
-            If String.IsNullOrWhiteSpace(cr.DisplayName) Then cr.DisplayName = prov.GetValue(cr.ConnectionString)
+            If String.IsNullOrWhiteSpace(cr.DisplayName) Then cr.DisplayName = prov.DescribeConnection(cr.ConnectionString)
 
             ' Cleared only after the new schema was obtained; from here on the form holds the new
             ' connection and schema.

@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
 	Private Sub ConnectToDatabase()
 		Try
 			Me.Cursor = Cursors.WaitCursor
-			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).GetEntry(_connection.ConnectionString)
+			_schema = SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).ReadSchema(_connection.ConnectionString)
 			RebuildTree()
 			editor.SetSchema(_schema, _query, DialectCatalog.ResolveDialectOrDefault(_connection))
 		Catch ex As Exception

@@ -212,7 +212,7 @@ Partial Friend NotInheritable Class QueryDesignerForm
                 End If
                 sqlToExecute = QueryCommandBuilder.BuildCommand(_query, _connection.Dialect).CommandSql
             End If
-            SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).SetValue(_connection.ConnectionString, sqlToExecute)
+            SchemaReaderFactory.CreateSchemaReader(_connection.Dialect).CheckQuery(_connection.ConnectionString, sqlToExecute)
             SharedTaskDialog.MsgOk(Localizer.GetString("frmQueryModeler.Execute.Success", "SQL executed successfully"),
                                    SharedTaskDialog.MsgButtonsIconEnum.MsgInformation,
                                    Localizer.GetString("frmQueryModeler.Execute.Title", "Validate connection"), Me)

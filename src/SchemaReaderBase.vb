@@ -1,9 +1,9 @@
 Friend MustInherit Class SchemaReaderBase
     Implements IKeyValueStore
 
-    Public MustOverride Function GetEntry(ByVal key As String) As DatabaseSchema Implements IKeyValueStore.GetEntry
-    Public MustOverride Function GetValue(ByVal key As String) As String Implements IKeyValueStore.GetValue
-    Public MustOverride Sub SetValue(ByVal key As String, ByVal value As String) Implements IKeyValueStore.SetValue
+    Public MustOverride Function ReadSchema(ByVal connectionString As String) As DatabaseSchema Implements IKeyValueStore.ReadSchema
+    Public MustOverride Function DescribeConnection(ByVal connectionString As String) As String Implements IKeyValueStore.DescribeConnection
+    Public MustOverride Sub CheckQuery(ByVal connectionString As String, ByVal sql As String) Implements IKeyValueStore.CheckQuery
 
     ''' <summary>
     ''' DBNull becomes an empty string, so callers never get Nothing for a null field.

@@ -31,7 +31,7 @@ Friend NotInheritable Class SqlServerSchemaReader
         End Select
     End Function
 
-    Public Overrides Function GetValue(
+    Public Overrides Function DescribeConnection(
             connectionString As String) As String
 
         Using connection = New SqlConnection(connectionString)
@@ -41,14 +41,14 @@ Friend NotInheritable Class SqlServerSchemaReader
         End Using
     End Function
 
-    Public Overrides Sub SetValue(
+    Public Overrides Sub CheckQuery(
             connectionString As String,
-            value As String)
+            sql As String)
         Using connection = New SqlConnection(connectionString)
             ' The given script is placed on its own lines between two fixed pieces of text and run
             ' as one batch.
             Using command As New SqlCommand(
-                StringTable.ReadString(3568) + Environment.NewLine + value + _
+                StringTable.ReadString(3568) + Environment.NewLine + sql + _
                     Environment.NewLine +
                     StringTable.ReadString(3597), connection)
                 connection.Open()
@@ -57,7 +57,7 @@ Friend NotInheritable Class SqlServerSchemaReader
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(
+    Public Overrides Function ReadSchema(
             connectionString As String) _
             As DatabaseSchema
 

@@ -12,8 +12,8 @@ Public Class ConnectionTests
     Public Sub TestConnectionNamesTheDatabaseOrFails(dialect As Integer, good As String, bad As String)
         Dim file = Path.Combine(Path.GetTempPath(), "qd_conn_" & Guid.NewGuid().ToString("N") & ".db")
         Dim reader = SchemaReaderFactory.CreateSchemaReader(CType(dialect, DatabaseDialect))
-        Assert.False(String.IsNullOrWhiteSpace(reader.GetValue(good.Replace("{0}", file))))
-        Assert.ThrowsAny(Of Exception)(Function() reader.GetValue(bad))
+        Assert.False(String.IsNullOrWhiteSpace(reader.DescribeConnection(good.Replace("{0}", file))))
+        Assert.ThrowsAny(Of Exception)(Function() reader.DescribeConnection(bad))
         IO.File.Delete(file)
     End Sub
 

@@ -21,7 +21,7 @@ End Interface
 
 
 Friend Interface IKeyValueStore
-    Function GetEntry(ByVal key As String) As DatabaseSchema
-    Function GetValue(ByVal key As String) As String
-    Sub SetValue(ByVal key As String, ByVal value As String)
+    Function ReadSchema(ByVal connectionString As String) As DatabaseSchema
+    Function DescribeConnection(ByVal connectionString As String) As String
+    Sub CheckQuery(ByVal connectionString As String, ByVal sql As String)
 End Interface
