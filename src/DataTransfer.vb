@@ -117,7 +117,7 @@ Friend NotInheritable Class DataTransfer
     ''' when it knows the name, else a type chosen by the column's .NET type.
     ''' </summary>
     Private Shared Function MapType(dialect As DatabaseDialect, column As ColumnDefinition) As String
-        Dim mapped = ConvertFunctionToDialect(dialect, column.ProviderTypeName)
+        Dim mapped = ConvertTypeToDialect(dialect, column.ProviderTypeName)
         If Not String.Equals(mapped, column.ProviderTypeName.Trim(), StringComparison.OrdinalIgnoreCase) Then Return mapped
         Dim postgres = dialect = DatabaseDialect.PostgreSql
         Select Case Type.GetTypeCode(column.DataType)

@@ -7,7 +7,7 @@ Module DialectFunctionMapper
     ''' empty string. Types that are not recognised come back trimmed but with their original casing
     ''' and arguments.
     ''' </summary>
-    Public Function ConvertFunctionToDialect(ByVal dialect As DatabaseDialect, ByVal rawType As String) As String
+    Public Function ConvertTypeToDialect(ByVal dialect As DatabaseDialect, ByVal rawType As String) As String
         Dim source = If(rawType, String.Empty)
         Dim rawTrim = source.Trim()
         If rawTrim.Length = 0 Then Return String.Empty

@@ -98,7 +98,7 @@ Friend NotInheritable Class OdbcSchemaReader
                     TT.Columns.Add(New ColumnInfo With {
                         .Name = ReadString(R, "COLUMN_NAME"),
                         .DataType = TD,
-                        .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.Odbc, TD),
+                        .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.Odbc, TD),
                         .CharacterMaximumLength = Ln,
                         .IsNullable = Not String.Equals(ReadString(R, "NULLABLE"), "0", StringComparison.Ordinal),
                         .Ordinal = ReadInt(R, "ORDINAL_POSITION")

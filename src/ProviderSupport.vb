@@ -70,7 +70,7 @@ Friend NotInheritable Class MySqlSchemaProvider
                             tableMeta.Columns.Add(New ColumnInfo() With {
                         .Name = reader.GetString(2),
                                              .DataType = reader.GetString(3),
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.MySql, reader.GetString(3)),
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.MySql, reader.GetString(3)),
                         .CharacterMaximumLength = ReadNullableInt(reader, 9),
                         .IsNullable = reader.GetString(4) = StringTable.ReadString(8401),
                         .Ordinal = reader.GetInt32(5),
@@ -163,7 +163,7 @@ Friend NotInheritable Class PostgreSqlSchemaProvider
                                 tableMeta.Columns.Add(New ColumnInfo() With {
                                              .Name = reader.GetString(2),
                                              .DataType = reader.GetString(3),
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.PostgreSql, reader.GetString(3)),
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.PostgreSql, reader.GetString(3)),
                                           .CharacterMaximumLength = ReadNullableInt(reader, 9),
                                 .IsNullable = reader.GetString(4) = StringTable.ReadString(8401),
                                 .Ordinal = reader.GetInt32(5),
@@ -281,7 +281,7 @@ Friend NotInheritable Class SqliteSchemaProvider
                                              .Ordinal = reader.GetInt32(0) + 1,
                                              .Name = reader.GetString(1),
                                              .DataType = displayDataType,
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.SQLite, displayDataType),
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.SQLite, displayDataType),
                                              .CharacterMaximumLength = ParseTopCount(displayDataType),
                                 .IsNullable = reader.GetInt32(3) = 0,
                                 .IsPrimaryKey = reader.GetInt32(5) > 0,

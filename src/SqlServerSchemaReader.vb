@@ -100,7 +100,7 @@ Friend NotInheritable Class SqlServerSchemaReader
                                     .Name = reader.GetString(2),
                                     .DataType = reader.GetString(3),
                                     .DisplayDataType =
-                                    DialectFunctionMapper.ConvertFunctionToDialect(
+                                    DialectFunctionMapper.ConvertTypeToDialect(
                                         DatabaseDialect.SqlServer, reader.GetString(3)),
                                     .IsNullable = reader.GetBoolean(4),
                                     .Ordinal = reader.GetInt32(5),
