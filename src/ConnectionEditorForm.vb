@@ -830,7 +830,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
     ''' through e.Result.
     ''' </summary>
     Private Sub odbcDsnWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles odbcDsnWorker.DoWork
-        e.Result = OdbcDriverCatalog.LoadSortedDrivers()
+        e.Result = OdbcDriverCatalog.LoadSortedDataSources()
     End Sub
 
     Private Sub odbcDsnWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles odbcDsnWorker.RunWorkerCompleted
@@ -939,7 +939,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
         ' Driver details are loaded lazily, only the first time a profile is selected. Refresh
         ' repaints the combo after the profile changes.
         If profile IsNot Nothing AndAlso Not profile.DetailsLoaded Then
-            OdbcDriverCatalog.LoadDriverDetails(profile)
+            OdbcDriverCatalog.LoadDataSourceDetails(profile)
             Me.cboOdbcDsn.Refresh()
         End If
 

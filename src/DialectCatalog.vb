@@ -553,7 +553,7 @@ Module DialectCatalog
         End If
 
         ' Setting ConnectionString throws on malformed text, and the empty Catch swallows that
-        ' and anything FindDriver throws. The display-name candidates gathered above are kept
+        ' and anything FindDataSource throws. The display-name candidates gathered above are kept
         ' either way. Any connection-string candidate added before the exception is kept too.
         Try
             Dim builder As New System.Data.Common.DbConnectionStringBuilder() With {
@@ -565,9 +565,9 @@ Module DialectCatalog
             If Not String.IsNullOrWhiteSpace(driverText) Then
                 ' Only the catalog's Driver value is added, never the raw driver text, so a
                 ' driver the catalog does not recognise contributes no candidate.
-                Dim classification As ConnectionProfile = OdbcDriverCatalog.FindDriver(driverText)
-                If classification IsNot Nothing Then
-                    AddReference(result, classification.Driver)
+                Dim profile As ConnectionProfile = OdbcDriverCatalog.FindDataSource(driverText)
+                If profile IsNot Nothing Then
+                    AddReference(result, profile.Driver)
                 End If
             End If
         Catch

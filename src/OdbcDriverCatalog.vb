@@ -7,12 +7,12 @@ Friend NotInheritable Class OdbcDriverCatalog
     Private Sub New()
     End Sub
 
-    Public Shared Function GetDrivers() As List(Of ConnectionProfile)
-        Return LoadSortedDrivers()
+    Public Shared Function GetDataSources() As List(Of ConnectionProfile)
+        Return LoadSortedDataSources()
     End Function
 
-    Public Shared Function LoadSortedDrivers() As List(Of ConnectionProfile)
-        Dim drivers As New Dictionary(Of String, ConnectionProfile)(StringComparer.OrdinalIgnoreCase)
+    Public Shared Function LoadSortedDataSources() As List(Of ConnectionProfile)
+        Dim dataSources As New Dictionary(Of String, ConnectionProfile)(StringComparer.OrdinalIgnoreCase)
         ' The registry view follows the process bitness, so only data sources visible to this
         ' process's architecture are listed, and each profile is tagged with that architecture.
         Dim view As RegistryView = If(IntPtr.Size = 8, RegistryView.Registry64, RegistryView.Registry32)
@@ -20,30 +20,30 @@ Friend NotInheritable Class OdbcDriverCatalog
 
         ' The user hive is read before the system hive, so on a name clash the user entry keeps
         ' the plain name as its key and the system entry gets a scope-suffixed key.
-        AddDriversFromHive(
+        AddDataSourcesFromHive(
             RegistryHive.CurrentUser,
             view,
             "Software\",
             "User",
             architecture,
-            drivers)
+            dataSources)
 
-        AddDriversFromHive(
+        AddDataSourcesFromHive(
             RegistryHive.LocalMachine,
             view,
             "Software\",
             "System",
             architecture,
-            drivers)
+            dataSources)
 
-        Dim result As New List(Of ConnectionProfile)(drivers.Values)
+        Dim result As New List(Of ConnectionProfile)(dataSources.Values)
         result.Sort(Function(left, right)
                         Return StringComparer.CurrentCultureIgnoreCase.Compare(left.Name, right.Name)
                     End Function)
         Return result
     End Function
 
-    Public Shared Sub LoadDriverDetails(profile As ConnectionProfile)
+    Public Shared Sub LoadDataSourceDetails(profile As ConnectionProfile)
         If profile Is Nothing OrElse profile.DetailsLoaded Then
             Return
         End If
@@ -78,12 +78,12 @@ Friend NotInheritable Class OdbcDriverCatalog
         End Try
     End Sub
 
-    Public Shared Function FindDriver(driverName As String) As ConnectionProfile
+    Public Shared Function FindDataSource(dataSourceName As String) As ConnectionProfile
         ' Rereads the registry on every call and returns the first case-insensitive name match in
         ' sorted order, or Nothing.
-        For Each candidate As ConnectionProfile In LoadSortedDrivers()
-            If String.Equals(candidate.Name, driverName, StringComparison.OrdinalIgnoreCase) Then
-                LoadDriverDetails(candidate)
+        For Each candidate As ConnectionProfile In LoadSortedDataSources()
+            If String.Equals(candidate.Name, dataSourceName, StringComparison.OrdinalIgnoreCase) Then
+                LoadDataSourceDetails(candidate)
                 Return candidate
             End If
         Next
@@ -91,23 +91,23 @@ Friend NotInheritable Class OdbcDriverCatalog
         Return Nothing
     End Function
 
-    Private Shared Sub AddDriversFromHive(
+    Private Shared Sub AddDataSourcesFromHive(
         hive As RegistryHive,
         view As RegistryView,
         rootPath As String,
         scope As String,
         architecture As String,
-        drivers As Dictionary(Of String, ConnectionProfile))
+        dataSources As Dictionary(Of String, ConnectionProfile))
         Try
             Using baseKey = RegistryKey.OpenBaseKey(hive, view)
                 ' Each data source is a value name under ODBC Data Sources; its details are in the
                 ' ODBC.INI subkey of the same name.
-                Using installKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBC.INI\ODBC Data Sources", False)
-                    If installKey Is Nothing Then
+                Using dataSourcesKey As RegistryKey = baseKey.OpenSubKey(rootPath & "ODBC\ODBC.INI\ODBC Data Sources", False)
+                    If dataSourcesKey Is Nothing Then
                         Return
                     End If
 
-                    For Each valueName As String In installKey.GetValueNames()
+                    For Each valueName As String In dataSourcesKey.GetValueNames()
                         If String.IsNullOrWhiteSpace(valueName) Then
                             Continue For
                         End If
@@ -115,11 +115,11 @@ Friend NotInheritable Class OdbcDriverCatalog
                         Dim key As String = valueName
                         ' The dictionary compares case-insensitively, so names differing only in
                         ' case count as duplicates.
-                        If drivers.ContainsKey(key) Then
+                        If dataSources.ContainsKey(key) Then
                             key &= " [" & scope
                         End If
 
-                        drivers(key) = New ConnectionProfile() With {
+                        dataSources(key) = New ConnectionProfile() With {
                             .Name = valueName,
                             .Scope = scope,
                             .Architecture = architecture,
