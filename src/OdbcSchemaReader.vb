@@ -12,33 +12,33 @@ Friend NotInheritable Class OdbcSchemaReader
     ''' Opening the connection tests the connection string; the result shows which driver and
     ''' database were reached.
     ''' </summary>
-    Public Overrides Function DescribeConnection(Cs As String) As String
-        Using C As New Odbc.OdbcConnection(Cs)
-            C.Open()
-            Return C.Driver & " / " & C.Database
+    Public Overrides Function DescribeConnection(connectionString As String) As String
+        Using connection As New Odbc.OdbcConnection(connectionString)
+            connection.Open()
+            Return connection.Driver & " / " & connection.Database
         End Using
     End Function
 
-    Public Overrides Sub CheckQuery(Cs As String, Q As String)
-        Using C As New Odbc.OdbcConnection(Cs)
-            Using M As New Odbc.OdbcCommand(Q, C)
-                C.Open()
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
+        Using connection As New Odbc.OdbcConnection(connectionString)
+            Using command As New Odbc.OdbcCommand(sql, connection)
+                connection.Open()
                 ' SchemaOnly checks the query and reads its result shape without fetching rows.
-                M.ExecuteReader(CommandBehavior.SchemaOnly).Close()
+                command.ExecuteReader(CommandBehavior.SchemaOnly).Close()
             End Using
         End Using
     End Sub
 
-    Public Overrides Function ReadSchema(Cs As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
         Dim Schema As New DatabaseSchema()
 
-        Using C As New Odbc.OdbcConnection(Cs)
-            C.Open()
+        Using connection As New Odbc.OdbcConnection(connectionString)
+            connection.Open()
 
-            Dim ST = C.GetSchema("Tables")
+            Dim tables = connection.GetSchema("Tables")
 
             ' The Tables collection holds tables only; views come from the Views collection.
-            For Each R As DataRow In ST.Rows.Cast(Of DataRow)().Concat(C.GetSchema("Views").Rows.Cast(Of DataRow)())
+            For Each R As DataRow In tables.Rows.Cast(Of DataRow)().Concat(connection.GetSchema("Views").Rows.Cast(Of DataRow)())
                 Dim TableType As String = ReadString(R, "TABLE_TYPE")
                 ' This is a substring test, so any type containing TABLE or VIEW is kept; rows
                 ' with an empty type are skipped.
@@ -64,42 +64,42 @@ Friend NotInheritable Class OdbcSchemaReader
                 End If
             Next
 
-            Dim SC = C.GetSchema("Columns")
+            Dim columns = connection.GetSchema("Columns")
 
-            For Each R As DataRow In SC.Rows
-                Dim TN As String = ReadString(R, "TABLE_NAME")
+            For Each R As DataRow In columns.Rows
+                Dim tableName As String = ReadString(R, "TABLE_NAME")
                 Dim SchemaName As String = ReadString(R, "TABLE_SCHEM")
                 If SchemaName.Length = 0 Then
                     SchemaName = ReadString(R, "TABLE_OWNER")
                 End If
-                Dim TT = Schema.FindTable(SchemaName, TN)
-                If TT Is Nothing Then
+                Dim table = Schema.FindTable(SchemaName, tableName)
+                If table Is Nothing Then
                     ' If the schema does not match, the first table with the same name in any
                     ' schema is used.
-                    TT = Schema.Tables.Find(Function(tx) String.Equals(tx.Name, TN, StringComparison.OrdinalIgnoreCase))
+                    table = Schema.Tables.Find(Function(tx) String.Equals(tx.Name, tableName, StringComparison.OrdinalIgnoreCase))
                 End If
-                If TT IsNot Nothing Then
-                    Dim TD As String = ReadString(R, "TYPE_NAME")
-                    If TD.Length = 0 Then
-                        TD = ReadString(R, "DATA_TYPE")
+                If table IsNot Nothing Then
+                    Dim typeName As String = ReadString(R, "TYPE_NAME")
+                    If typeName.Length = 0 Then
+                        typeName = ReadString(R, "DATA_TYPE")
                     End If
 
                     ' The length comes from COLUMN_SIZE, in characters, then CHAR_OCTET_LENGTH, then
                     ' ParseTopCount on the type text.
-                    Dim Ln As Integer? = ReadNullableInt(R, "COLUMN_SIZE")
-                    If Ln Is Nothing Then
-                        Ln = ReadNullableInt(R, "CHAR_OCTET_LENGTH")
+                    Dim length As Integer? = ReadNullableInt(R, "COLUMN_SIZE")
+                    If length Is Nothing Then
+                        length = ReadNullableInt(R, "CHAR_OCTET_LENGTH")
                     End If
-                    If Ln Is Nothing Then
-                        Ln = ParseTopCount(TD)
+                    If length Is Nothing Then
+                        length = ParseTopCount(typeName)
                     End If
                     ' NULLABLE is 0 for a column that takes no nulls; a missing or null NULLABLE
                     ' counts as nullable, and a missing ORDINAL_POSITION gives 0.
-                    TT.Columns.Add(New ColumnInfo With {
+                    table.Columns.Add(New ColumnInfo With {
                         .Name = ReadString(R, "COLUMN_NAME"),
-                        .DataType = TD,
-                        .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.Odbc, TD),
-                        .CharacterMaximumLength = Ln,
+                        .DataType = typeName,
+                        .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.Odbc, typeName),
+                        .CharacterMaximumLength = length,
                         .IsNullable = Not String.Equals(ReadString(R, "NULLABLE"), "0", StringComparison.Ordinal),
                         .Ordinal = ReadInt(R, "ORDINAL_POSITION")
                     })
@@ -109,16 +109,16 @@ Friend NotInheritable Class OdbcSchemaReader
             ' The Indexes collection needs a table name, so it is read a table at a time. If it
             ' fails, that table's keys stay unmarked and the tables are still returned. Every
             ' indexed column is marked as indexed, and a column of a unique index as a key.
-            For Each TT In Schema.Tables
+            For Each table In Schema.Tables
                 Try
 
-                    Dim SC2 = C.GetSchema("Indexes", New String() {Nothing, If(TT.SchemaName.Length = 0, Nothing, TT.SchemaName), TT.Name})
-                    For Each R As DataRow In SC2.Rows
-                        Dim CN As String = ReadString(R, "COLUMN_NAME")
-                        Dim CT = TT.Columns.Find(Function(tx) String.Equals(tx.Name, CN, StringComparison.OrdinalIgnoreCase))
-                        If CT IsNot Nothing Then
-                            CT.IsPrimaryKey = CT.IsPrimaryKey OrElse ReadInt(R, "NON_UNIQUE") = 0
-                            CT.IsIndexed = True
+                    Dim indexes = connection.GetSchema("Indexes", New String() {Nothing, If(table.SchemaName.Length = 0, Nothing, table.SchemaName), table.Name})
+                    For Each R As DataRow In indexes.Rows
+                        Dim columnName As String = ReadString(R, "COLUMN_NAME")
+                        Dim column = table.Columns.Find(Function(tx) String.Equals(tx.Name, columnName, StringComparison.OrdinalIgnoreCase))
+                        If column IsNot Nothing Then
+                            column.IsPrimaryKey = column.IsPrimaryKey OrElse ReadInt(R, "NON_UNIQUE") = 0
+                            column.IsIndexed = True
                         End If
                     Next
                 Catch
@@ -130,18 +130,18 @@ Friend NotInheritable Class OdbcSchemaReader
     End Function
 
 
-    Private Shared Function ReadString(R As DataRow, CN As String) As String
-        If R.Table.Columns.Contains(CN) AndAlso Not R.IsNull(CN) Then
-            Return Convert.ToString(R(CN))
+    Private Shared Function ReadString(row As DataRow, columnName As String) As String
+        If row.Table.Columns.Contains(columnName) AndAlso Not row.IsNull(columnName) Then
+            Return Convert.ToString(row(columnName))
         End If
         Return String.Empty
     End Function
 
-    Private Shared Function ReadInt(R As DataRow, CN As String) As Integer
-        If R.Table.Columns.Contains(CN) AndAlso Not R.IsNull(CN) Then
-            Dim T As Integer
-            If Integer.TryParse(Convert.ToString(R(CN)), T) Then
-                Return T
+    Private Shared Function ReadInt(row As DataRow, columnName As String) As Integer
+        If row.Table.Columns.Contains(columnName) AndAlso Not row.IsNull(columnName) Then
+            Dim value As Integer
+            If Integer.TryParse(Convert.ToString(row(columnName)), value) Then
+                Return value
             End If
         End If
         ' Nothing here means 0, which also covers text that cannot be parsed.
