@@ -39,11 +39,11 @@ Inherits SchemaReaderBase
     Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
         Dim schema As New DatabaseSchema
 
-        Using oleDbConnection1 As New OleDbConnection(connectionString)
-            oleDbConnection1.Open()
+        Using connection As New OleDbConnection(connectionString)
+            connection.Open()
 
             'Tables
-            Dim tablesTable As DataTable = oleDbConnection1.GetOleDbSchemaTable(
+            Dim tablesTable As DataTable = connection.GetOleDbSchemaTable(
                 OleDbSchemaGuid.Tables, New Object(3) {})
 
             ' The all-Nothing restriction array returns every table type. The test below keeps
@@ -72,21 +72,21 @@ Inherits SchemaReaderBase
             For Each t As TableInfo In schema.Tables
                 ' The table name goes in restriction slot 2 of four, so each table costs one
                 ' schema call.
-                Dim columnsTable As DataTable = oleDbConnection1.GetOleDbSchemaTable(
+                Dim columnsTable As DataTable = connection.GetOleDbSchemaTable(
                     OleDbSchemaGuid.Columns, New Object(3) {Nothing, Nothing, t.Name, Nothing})
 
                 If columnsTable IsNot Nothing Then
-                    For Each ree As DataRow In columnsTable.Rows
+                    For Each row As DataRow In columnsTable.Rows
                         ' Nullability defaults to True when the rowset has no such column.
                         ' Identity is set by either the flag column or the AutoNumber bit.
                         t.Columns.Add(New ColumnInfo With {
-                                          .Name = Convert.ToString(ree(StringTable.ReadString(7317))),
-                                          .DataType = Convert.ToString(ree(StringTable.ReadString(7340))),
-                                          .DisplayDataType = GetDisplayDataType(ree),
+                                          .Name = Convert.ToString(row(StringTable.ReadString(7317))),
+                                          .DataType = Convert.ToString(row(StringTable.ReadString(7340))),
+                                          .DisplayDataType = GetDisplayDataType(row),
                                           .IsNullable = If(columnsTable.Columns.Contains(StringTable.ReadString(7359)),
-                                                           Convert.ToBoolean(ree(StringTable.ReadString(7359))), True),
-                                          .Ordinal = Convert.ToInt32(ree(StringTable.ReadString(7382))),
-                                          .IsIdentity = (ReadBoolean(ree, StringTable.ReadString(7415))) OrElse (IsAutoNumber(ree))
+                                                           Convert.ToBoolean(row(StringTable.ReadString(7359))), True),
+                                          .Ordinal = Convert.ToInt32(row(StringTable.ReadString(7382))),
+                                          .IsIdentity = (ReadBoolean(row, StringTable.ReadString(7415))) OrElse (IsAutoNumber(row))
                                       })
                     Next
                     ' Columns end up in position order whatever order the rowset returns them in.
@@ -99,7 +99,7 @@ Inherits SchemaReaderBase
                 'Primary keys
                 Try
                     ' This rowset takes three restrictions, with the table name in slot 2.
-                    Dim primaryKeysTable As DataTable = oleDbConnection1.GetOleDbSchemaTable(
+                    Dim primaryKeysTable As DataTable = connection.GetOleDbSchemaTable(
                         OleDbSchemaGuid.Primary_Keys, New Object(2) {Nothing, Nothing, t.Name})
 
                     If (primaryKeysTable IsNot Nothing) Then
@@ -117,7 +117,7 @@ Inherits SchemaReaderBase
                 Try
                     ' This rowset takes five restrictions, with the table name in the last slot.
                     ' Any index, unique or not, marks its columns.
-                    Dim indexesTable As DataTable = oleDbConnection1.GetOleDbSchemaTable(
+                    Dim indexesTable As DataTable = connection.GetOleDbSchemaTable(
                         OleDbSchemaGuid.Indexes, New Object(4) {Nothing, Nothing, Nothing, Nothing, t.Name})
 
                     If indexesTable IsNot Nothing Then
