@@ -275,9 +275,9 @@ Inherits SchemaReaderBase
 
         If row.Table.Columns.Contains(StringTable.ReadString(7340)) AndAlso Not row.IsNull(StringTable.ReadString(7340)) Then
             Dim typeCode As Integer
-            ' Type code 3 is OleDbType.Integer. Only that type is checked for the AutoNumber bit.
+            ' Only OleDbType.Integer is checked for the AutoNumber bit.
             If Integer.TryParse(Convert.ToString(row(StringTable.ReadString(7340))), typeCode) AndAlso
-               typeCode = 3 AndAlso
+               typeCode = OleDbType.Integer AndAlso
                row.Table.Columns.Contains(StringTable.ReadString(7623)) AndAlso Not row.IsNull(StringTable.ReadString(7623)) Then
                 ' Bit 0x10 only marks a fixed length, which every integer column has; an AutoNumber
                 ' column has flags 90 (0x5A). A flag value that cannot be converted throws here,
