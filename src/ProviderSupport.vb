@@ -271,7 +271,7 @@ Friend NotInheritable Class SqliteSchemaProvider
                     Using reader As SQLiteDataReader = command.ExecuteReader()
 
                         While reader.Read()
-                            Dim displayDataType As String = ReadString(reader, 2)
+                            Dim declaredType As String = ReadString(reader, 2)
                             ' Column 0 is zero-based and Ordinal is stored one-based, so the
                             ' first column (0) gets Ordinal 1. A value above 0 in column 5
                             ' marks the column as part of the primary key. IsGenerated is read
@@ -280,13 +280,13 @@ Friend NotInheritable Class SqliteSchemaProvider
                             tableMeta.Columns.Add(New ColumnInfo() With {
                                              .Ordinal = reader.GetInt32(0) + 1,
                                              .Name = reader.GetString(1),
-                                             .DataType = displayDataType,
-                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.SQLite, displayDataType),
-                                             .CharacterMaximumLength = ParseTopCount(displayDataType),
+                                             .DataType = declaredType,
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.SQLite, declaredType),
+                                             .CharacterMaximumLength = ParseTopCount(declaredType),
                                 .IsNullable = reader.GetInt32(3) = 0,
                                 .IsPrimaryKey = reader.GetInt32(5) > 0,
                                 .IsIndexed = reader.GetInt32(5) > 0,
-                                             .IsIdentity = reader.GetInt32(5) > 0 AndAlso String.Equals(displayDataType.Trim(), StringTable.ReadString(12445), StringComparison.OrdinalIgnoreCase),
+                                             .IsIdentity = reader.GetInt32(5) > 0 AndAlso String.Equals(declaredType.Trim(), StringTable.ReadString(12445), StringComparison.OrdinalIgnoreCase),
                                              .IsGenerated = If(reader.FieldCount > 6 AndAlso Not reader.IsDBNull(6), (Convert.ToInt32(reader.GetValue(6)) > 0), False)
                         })
                         End While
@@ -299,13 +299,13 @@ Friend NotInheritable Class SqliteSchemaProvider
                     Continue For
                 End If
 
-                Dim columns As New List(Of String)()
+                Dim indexNames As New List(Of String)()
                 Using command As New SQLiteCommand(StringTable.ReadString(12460) & SQLiteName(tableMeta.Name) & StringTable.ReadString(2127), connection)
                     Using reader = command.ExecuteReader()
 
                         While reader.Read()
                             If Not reader.IsDBNull(1) Then
-                                columns.Add(reader.GetString(1))
+                                indexNames.Add(reader.GetString(1))
                             End If
                         End While
                     End Using
@@ -313,8 +313,8 @@ Friend NotInheritable Class SqliteSchemaProvider
 
                 ' The index names are collected first and queried afterwards. This closes the
                 ' index-list reader before more commands run on the same connection.
-                For Each columnName As String In columns
-                    Using command As New SQLiteCommand(StringTable.ReadString(12497) & SQLiteName(columnName) & StringTable.ReadString(2127), connection)
+                For Each indexName As String In indexNames
+                    Using command As New SQLiteCommand(StringTable.ReadString(12497) & SQLiteName(indexName) & StringTable.ReadString(2127), connection)
                         Using reader = command.ExecuteReader()
 
                             While reader.Read()
