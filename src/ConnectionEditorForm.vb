@@ -13,7 +13,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
 
     Private odbcDsnLoaded As Boolean
     Private odbcDsnLoadPending As Boolean
-    Private formReadyForOdbcPopulation As Boolean
+    Private connectionTextNeedsParse As Boolean
     Private formLoaded As Boolean
     Private pendingOdbcSelectionName As String = String.Empty
     Private WithEvents odbcDsnWorker As BackgroundWorker
@@ -444,7 +444,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
 
         Me.SetConnectionText(builder.ConnectionString)
         ' The text now matches the fields, so leaving the box must not re-parse it.
-        Me.formReadyForOdbcPopulation = False
+        Me.connectionTextNeedsParse = False
     End Sub
 
     Private Function ParseCurrentConnectionString() As DbConnectionStringBuilder
@@ -572,14 +572,14 @@ Partial Friend NotInheritable Class ConnectionEditorForm
         If Not Me.suppressConnectionStringSync Then
             ' Only user typing marks the text as needing a parse. Writes through SetConnectionText
             ' are excluded by the sync flag.
-            Me.formReadyForOdbcPopulation = True
+            Me.connectionTextNeedsParse = True
         End If
     End Sub
 
     Private Sub txtConnection_Leave(sender As Object, e As EventArgs) Handles txtConnection.Leave
         ' Parsing waits until focus leaves, so half-typed strings are never pushed into the
         ' fields.
-        If Me.formReadyForOdbcPopulation Then
+        If Me.connectionTextNeedsParse Then
             Me.ParseConnectionString(False)
         End If
     End Sub
@@ -649,7 +649,7 @@ Partial Friend NotInheritable Class ConnectionEditorForm
             Me.suppressParameterCaptureChanged = False
         End Try
 
-        Me.formReadyForOdbcPopulation = False
+        Me.connectionTextNeedsParse = False
         Me.UpdateCredentialState()
     End Sub
 
