@@ -56,28 +56,28 @@ Friend NotInheritable Class ConnectionHistory
         Return entries.OrderByDescending(Function(entry) entry.LastUsed).FirstOrDefault()
     End Function
 
-    Public Shared Sub SaveConnection(session As ConnectionInfo)
-        If session Is Nothing OrElse String.IsNullOrWhiteSpace(session.ConnectionString) Then
+    Public Shared Sub SaveConnection(connection As ConnectionInfo)
+        If connection Is Nothing OrElse String.IsNullOrWhiteSpace(connection.ConnectionString) Then
             Return
         End If
 
         Dim items = LoadHistory(True)
         ' One entry is kept per dialect and connection string, compared ignoring case.
-        Dim existing = items.FirstOrDefault(Function(entry) entry.Dialect = session.Dialect AndAlso String.Equals(entry.ConnectionString, session.ConnectionString.Trim(), StringComparison.OrdinalIgnoreCase))
+        Dim existing = items.FirstOrDefault(Function(entry) entry.Dialect = connection.Dialect AndAlso String.Equals(entry.ConnectionString, connection.ConnectionString.Trim(), StringComparison.OrdinalIgnoreCase))
         If existing Is Nothing Then
             existing = New ConnectionInfo With {.Id = Guid.NewGuid()}
             items.Add(existing)
         End If
 
-        existing.Dialect = session.Dialect
-        existing.ConnectionString = session.ConnectionString.Trim()
-        existing.DisplayName = session.DisplayName
+        existing.Dialect = connection.Dialect
+        existing.ConnectionString = connection.ConnectionString.Trim()
+        existing.DisplayName = connection.DisplayName
         existing.LastUsed = DateTime.Now
 
         ' The caller's object receives the stored id and timestamp, so a later RemoveConnection
         ' can match it by id.
-        session.Id = existing.Id
-        session.LastUsed = existing.LastUsed
+        connection.Id = existing.Id
+        connection.LastUsed = existing.LastUsed
         Directory.CreateDirectory(BaseFolder)
         ' Only the thirty most recently used entries are written, so older ones are dropped on
         ' each save.
@@ -85,15 +85,15 @@ Friend NotInheritable Class ConnectionHistory
         documentRoot.Save(RecentFile)
     End Sub
 
-    Public Shared Sub RemoveConnection(session As ConnectionInfo)
-        If session Is Nothing Then
+    Public Shared Sub RemoveConnection(connection As ConnectionInfo)
+        If connection Is Nothing Then
             Return
         End If
 
         Dim items = LoadHistory(True)
         ' Removes every entry with the same id, and also every entry with the same dialect and
         ' connection string.
-        items.RemoveAll(Function(entry) entry.Id = session.Id OrElse (entry.Dialect = session.Dialect AndAlso String.Equals(entry.ConnectionString, session.ConnectionString, StringComparison.OrdinalIgnoreCase)))
+        items.RemoveAll(Function(entry) entry.Id = connection.Id OrElse (entry.Dialect = connection.Dialect AndAlso String.Equals(entry.ConnectionString, connection.ConnectionString, StringComparison.OrdinalIgnoreCase)))
 
         Directory.CreateDirectory(BaseFolder)
         ' No thirty-entry cap is applied here; this only rewrites what remains.
