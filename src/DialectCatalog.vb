@@ -74,7 +74,7 @@ Module DialectCatalog
     ''' </summary>
     Public Function FormatSyntax(func As SqlFunctionInfo) As String
         If func Is Nothing Then Return String.Empty
-        Return Localizer.GetText(ProcessLegacyStringConcatenation(func, StringTable.ReadString(13507)), GetLocalizedCode(func.Syntax))
+        Return Localizer.GetText(BuildLookupKey(func, StringTable.ReadString(13507)), GetLocalizedCode(func.Syntax))
     End Function
 
     ''' <summary>
@@ -83,7 +83,7 @@ Module DialectCatalog
     ''' </summary>
     Public Function FormatDescription(func As SqlFunctionInfo) As String
         If func Is Nothing Then Return String.Empty
-        Return Localizer.GetText(ProcessLegacyStringConcatenation(func, StringTable.ReadString(13520)), GetLocalizedDescription(func.Description))
+        Return Localizer.GetText(BuildLookupKey(func, StringTable.ReadString(13520)), GetLocalizedDescription(func.Description))
     End Function
 
     ''' <summary>
@@ -94,7 +94,7 @@ Module DialectCatalog
     ''' same under every UI culture. A missing dialect or a null name contributes an empty
     ''' segment instead of throwing.
     ''' </summary>
-    Private Function ProcessLegacyStringConcatenation(func As SqlFunctionInfo, label As String) As String
+    Private Function BuildLookupKey(func As SqlFunctionInfo, label As String) As String
         ' Entries built by CreateFunctionEntry always carry a dialect. Entries built elsewhere
         ' may not, and they get an empty dialect segment.
         Dim dialect = If(func.Dialect.HasValue, func.Dialect.Value.ToString(), String.Empty)
