@@ -56,7 +56,7 @@ Friend NotInheritable Class DatabaseHelper
             Try
                 command.CommandText = sql
                 ' The affected-row count is not used.
-                Dim ignored As Integer = command.ExecuteNonQuery()
+                command.ExecuteNonQuery()
             Finally
                 If (command IsNot Nothing) Then
                     command.Dispose()
@@ -99,12 +99,12 @@ Friend NotInheritable Class DatabaseHelper
         Try
             ' The path is inserted into the string without any escaping.
             Dim ddl As String = StringTable.ReadString(54248) + filePath + StringTable.ReadString(54341)
-            Dim ignored As Object = accessType.InvokeMember(StringTable.ReadString(54392), System.Reflection.BindingFlags.InvokeMethod, Nothing, dbEngine, New Object() {ddl}, System.Globalization.CultureInfo.InvariantCulture)
+            accessType.InvokeMember(StringTable.ReadString(54392), System.Reflection.BindingFlags.InvokeMethod, Nothing, dbEngine, New Object() {ddl}, System.Globalization.CultureInfo.InvariantCulture)
         Finally
             ' Runs even if InvokeMember throws. FinalReleaseComObject drops every
             ' runtime-callable-wrapper reference to the engine at once.
             If (dbEngine IsNot Nothing) AndAlso Runtime.InteropServices.Marshal.IsComObject(dbEngine) Then
-                Dim released As Integer = Runtime.InteropServices.Marshal.FinalReleaseComObject(dbEngine)
+                Runtime.InteropServices.Marshal.FinalReleaseComObject(dbEngine)
             End If
         End Try
     End Sub
