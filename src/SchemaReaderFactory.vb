@@ -6,8 +6,8 @@ Module SchemaReaderFactory
     ''' Each supported dialect gets its own reader. Any other value throws NotSupportedException,
     ''' which names the dialect.
     ''' </summary>
-    Public Function CreateSchemaReader(D As DatabaseDialect) As IKeyValueStore
-        Select Case D
+    Public Function CreateSchemaReader(dialect As DatabaseDialect) As IKeyValueStore
+        Select Case dialect
             Case DatabaseDialect.SqlServer
                 Return New SqlServerSchemaReader()
             Case DatabaseDialect.MicrosoftAccess
@@ -21,7 +21,7 @@ Module SchemaReaderFactory
             Case DatabaseDialect.Odbc
                 Return New OdbcSchemaReader()
             Case Else
-                Throw New NotSupportedException("Dialect not supported " & D.ToString)
+                Throw New NotSupportedException("Dialect not supported " & dialect.ToString)
         End Select
     End Function
 
