@@ -74,7 +74,7 @@ Module DialectCatalog
     ''' </summary>
     Public Function FormatSyntax(func As SqlFunctionInfo) As String
         If func Is Nothing Then Return String.Empty
-        Return Localizer.GetText(ProcessLegacyStringConcatenation(func, StringTable.ReadString(13507)), GetLocalizedCode(func.Syntax))
+        Return Localizer.GetText(BuildLookupKey(func, StringTable.ReadString(13507)), GetLocalizedCode(func.Syntax))
     End Function
 
     ''' <summary>
@@ -83,7 +83,7 @@ Module DialectCatalog
     ''' </summary>
     Public Function FormatDescription(func As SqlFunctionInfo) As String
         If func Is Nothing Then Return String.Empty
-        Return Localizer.GetText(ProcessLegacyStringConcatenation(func, StringTable.ReadString(13520)), GetLocalizedDescription(func.Description))
+        Return Localizer.GetText(BuildLookupKey(func, StringTable.ReadString(13520)), GetLocalizedDescription(func.Description))
     End Function
 
     ''' <summary>
@@ -94,7 +94,7 @@ Module DialectCatalog
     ''' same under every UI culture. A missing dialect or a null name contributes an empty
     ''' segment instead of throwing.
     ''' </summary>
-    Private Function ProcessLegacyStringConcatenation(func As SqlFunctionInfo, label As String) As String
+    Private Function BuildLookupKey(func As SqlFunctionInfo, label As String) As String
         ' Entries built by CreateFunctionEntry always carry a dialect. Entries built elsewhere
         ' may not, and they get an empty dialect segment.
         Dim dialect = If(func.Dialect.HasValue, func.Dialect.Value.ToString(), String.Empty)
@@ -553,7 +553,7 @@ Module DialectCatalog
         End If
 
         ' Setting ConnectionString throws on malformed text, and the empty Catch swallows that
-        ' and anything FindDriver throws. The display-name candidates gathered above are kept
+        ' and anything FindDataSource throws. The display-name candidates gathered above are kept
         ' either way. Any connection-string candidate added before the exception is kept too.
         Try
             Dim builder As New System.Data.Common.DbConnectionStringBuilder() With {
@@ -565,9 +565,9 @@ Module DialectCatalog
             If Not String.IsNullOrWhiteSpace(driverText) Then
                 ' Only the catalog's Driver value is added, never the raw driver text, so a
                 ' driver the catalog does not recognise contributes no candidate.
-                Dim classification As ConnectionProfile = OdbcDriverCatalog.FindDriver(driverText)
-                If classification IsNot Nothing Then
-                    AddReference(result, classification.Driver)
+                Dim profile As ConnectionProfile = OdbcDriverCatalog.FindDataSource(driverText)
+                If profile IsNot Nothing Then
+                    AddReference(result, profile.Driver)
                 End If
             End If
         Catch

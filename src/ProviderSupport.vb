@@ -14,14 +14,14 @@ Friend NotInheritable Class MySqlSchemaProvider
     ''' Opening the connection first means a bad connection string or an unreachable server
     ''' throws here instead of returning text.
     ''' </summary>
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New MySqlConnection(connectionString)
             connection.Open()
             Return connection.DataSource & StringTable.ReadString(3561) & connection.Database
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New MySqlConnection(connectionString)
             ' Whitespace is trimmed before the trailing semicolons, so "SELECT 1; " becomes
             ' "SELECT 1" before the prefix is added.
@@ -37,7 +37,7 @@ Friend NotInheritable Class MySqlSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
         Dim schema As New DatabaseSchema()
         Using connection As New MySqlConnection(connectionString)
             connection.Open()
@@ -70,7 +70,7 @@ Friend NotInheritable Class MySqlSchemaProvider
                             tableMeta.Columns.Add(New ColumnInfo() With {
                         .Name = reader.GetString(2),
                                              .DataType = reader.GetString(3),
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.MySql, reader.GetString(3)),
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.MySql, reader.GetString(3)),
                         .CharacterMaximumLength = ReadNullableInt(reader, 9),
                         .IsNullable = reader.GetString(4) = StringTable.ReadString(8401),
                         .Ordinal = reader.GetInt32(5),
@@ -114,14 +114,14 @@ End Class
 Friend NotInheritable Class PostgreSqlSchemaProvider
     Inherits SchemaReaderBase
 
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New NpgsqlConnection(connectionString)
             connection.Open()
             Return connection.Host & StringTable.ReadString(3561) & connection.Database
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New NpgsqlConnection(connectionString)
             Using command As New NpgsqlCommand(StringTable.ReadString(7648) & sql.Trim().TrimEnd(";"c), connection)
                 connection.Open()
@@ -133,7 +133,7 @@ Friend NotInheritable Class PostgreSqlSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
 
         Dim schema As New DatabaseSchema()
         Using connection As New NpgsqlConnection(connectionString)
@@ -163,7 +163,7 @@ Friend NotInheritable Class PostgreSqlSchemaProvider
                                 tableMeta.Columns.Add(New ColumnInfo() With {
                                              .Name = reader.GetString(2),
                                              .DataType = reader.GetString(3),
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.PostgreSql, reader.GetString(3)),
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.PostgreSql, reader.GetString(3)),
                                           .CharacterMaximumLength = ReadNullableInt(reader, 9),
                                 .IsNullable = reader.GetString(4) = StringTable.ReadString(8401),
                                 .Ordinal = reader.GetInt32(5),
@@ -225,7 +225,7 @@ End Class
 Friend NotInheritable Class SqliteSchemaProvider
     Inherits SchemaReaderBase
 
-    Public Overrides Function GetValue(connectionString As String) As String
+    Public Overrides Function DescribeConnection(connectionString As String) As String
         Using connection As New SQLiteConnection(connectionString)
             connection.Open()
             ' SQLite reports only the data source, with no separate database name.
@@ -233,7 +233,7 @@ Friend NotInheritable Class SqliteSchemaProvider
         End Using
     End Function
 
-    Public Overrides Sub SetValue(connectionString As String, sql As String)
+    Public Overrides Sub CheckQuery(connectionString As String, sql As String)
         Using connection As New SQLiteConnection(connectionString)
 
             Using command As New SQLiteCommand(StringTable.ReadString(12138) & sql.Trim().TrimEnd(";"c), connection)
@@ -246,7 +246,7 @@ Friend NotInheritable Class SqliteSchemaProvider
         End Using
     End Sub
 
-    Public Overrides Function GetEntry(connectionString As String) As DatabaseSchema
+    Public Overrides Function ReadSchema(connectionString As String) As DatabaseSchema
 
         Dim schema As New DatabaseSchema()
         Using connection As New SQLiteConnection(connectionString)
@@ -271,7 +271,7 @@ Friend NotInheritable Class SqliteSchemaProvider
                     Using reader As SQLiteDataReader = command.ExecuteReader()
 
                         While reader.Read()
-                            Dim displayDataType As String = ReadString(reader, 2)
+                            Dim declaredType As String = ReadString(reader, 2)
                             ' Column 0 is zero-based and Ordinal is stored one-based, so the
                             ' first column (0) gets Ordinal 1. A value above 0 in column 5
                             ' marks the column as part of the primary key. IsGenerated is read
@@ -280,13 +280,13 @@ Friend NotInheritable Class SqliteSchemaProvider
                             tableMeta.Columns.Add(New ColumnInfo() With {
                                              .Ordinal = reader.GetInt32(0) + 1,
                                              .Name = reader.GetString(1),
-                                             .DataType = displayDataType,
-                                             .DisplayDataType = DialectFunctionMapper.ConvertFunctionToDialect(DatabaseDialect.SQLite, displayDataType),
-                                             .CharacterMaximumLength = ParseTopCount(displayDataType),
+                                             .DataType = declaredType,
+                                             .DisplayDataType = DialectFunctionMapper.ConvertTypeToDialect(DatabaseDialect.SQLite, declaredType),
+                                             .CharacterMaximumLength = ParseTopCount(declaredType),
                                 .IsNullable = reader.GetInt32(3) = 0,
                                 .IsPrimaryKey = reader.GetInt32(5) > 0,
                                 .IsIndexed = reader.GetInt32(5) > 0,
-                                             .IsIdentity = reader.GetInt32(5) > 0 AndAlso String.Equals(displayDataType.Trim(), StringTable.ReadString(12445), StringComparison.OrdinalIgnoreCase),
+                                             .IsIdentity = reader.GetInt32(5) > 0 AndAlso String.Equals(declaredType.Trim(), StringTable.ReadString(12445), StringComparison.OrdinalIgnoreCase),
                                              .IsGenerated = If(reader.FieldCount > 6 AndAlso Not reader.IsDBNull(6), (Convert.ToInt32(reader.GetValue(6)) > 0), False)
                         })
                         End While
@@ -299,13 +299,13 @@ Friend NotInheritable Class SqliteSchemaProvider
                     Continue For
                 End If
 
-                Dim columns As New List(Of String)()
+                Dim indexNames As New List(Of String)()
                 Using command As New SQLiteCommand(StringTable.ReadString(12460) & SQLiteName(tableMeta.Name) & StringTable.ReadString(2127), connection)
                     Using reader = command.ExecuteReader()
 
                         While reader.Read()
                             If Not reader.IsDBNull(1) Then
-                                columns.Add(reader.GetString(1))
+                                indexNames.Add(reader.GetString(1))
                             End If
                         End While
                     End Using
@@ -313,8 +313,8 @@ Friend NotInheritable Class SqliteSchemaProvider
 
                 ' The index names are collected first and queried afterwards. This closes the
                 ' index-list reader before more commands run on the same connection.
-                For Each columnName As String In columns
-                    Using command As New SQLiteCommand(StringTable.ReadString(12497) & SQLiteName(columnName) & StringTable.ReadString(2127), connection)
+                For Each indexName As String In indexNames
+                    Using command As New SQLiteCommand(StringTable.ReadString(12497) & SQLiteName(indexName) & StringTable.ReadString(2127), connection)
                         Using reader = command.ExecuteReader()
 
                             While reader.Read()

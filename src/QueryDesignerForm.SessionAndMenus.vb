@@ -40,9 +40,9 @@ Partial Friend NotInheritable Class QueryDesignerForm
             Dim prov As IKeyValueStore = SchemaReaderFactory.CreateSchemaReader(connection.Dialect)
             ' The schema is read before ClearQuery, so a session whose database cannot be read
             ' leaves the current design in place.
-            Dim schema As DatabaseSchema = prov.GetEntry(connection.ConnectionString)
+            Dim schema As DatabaseSchema = prov.ReadSchema(connection.ConnectionString)
 
-            If String.IsNullOrWhiteSpace(connection.DisplayName) Then connection.DisplayName = prov.GetValue(connection.ConnectionString)
+            If String.IsNullOrWhiteSpace(connection.DisplayName) Then connection.DisplayName = prov.DescribeConnection(connection.ConnectionString)
 
             ' Cleared only after the new schema was obtained; from here on the form holds the new
             ' connection and schema.
